@@ -1295,7 +1295,7 @@ Module Database
                 Dim oTransform As Transform = .Transform
                 sExpression = oTransform.Expression
                 arrRegex = .Regex()
-                bStringTemplate = (.StatusType = VSVGTypes.String)
+                bStringTemplate = (.StatusType = StatusTypes.Text)
                 bRegexCheck = (arrRegex(0) <> "")
             End With
         Else
@@ -1483,7 +1483,7 @@ Module Database
                                                 If .Express AndAlso Not (ExpressDictionary.ContainsKey(sDevice)) Then
                                                     ExpressDictionary.Add(sDevice, {.Ref, .PluginDevice})
                                                 End If
-                                                If .StatusType <> VSVGTypes.Calculated AndAlso .PluginDevice <> 0 Then
+                                                If .StatusType <> StatusTypes.Number AndAlso .PluginDevice <> 0 Then
                                                     hs.SetDeviceString(.Ref, "", False)
                                                 End If
                                             End If
@@ -1578,10 +1578,10 @@ Module Database
                                 .Template = Replace(Replace(StringNotNull(rs, "Template"), "^1", "'"), "^2", """")
                                 .Payload = Replace(Replace(StringNotNull(rs, "Payload"), "^1", "'"), "^2", """")
                                 .ChangeType = IntegerNotNull(rs, "ChangeType")
-                                If Not (gValueCallback) Then gValueCallback = (.ChangeType = DeviceChangeType.AnyChange OrElse .ChangeType = DeviceChangeType.BinaryChange OrElse .ChangeType = DeviceChangeType.Propagate)
-                                bStringTemplate = .Accept AndAlso (.ChangeType = DeviceChangeType.RawChange OrElse .ChangeType = DeviceChangeType.ASCIIChange OrElse .ChangeType = DeviceChangeType.AnyChange)
+                                If Not (gValueCallback) Then gValueCallback = (.ChangeType = EventChangeType.ValueChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.ValueAndLogChange)
+                                bStringTemplate = .Accept AndAlso (.ChangeType = EventChangeType.StringChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
                                 gStringCallback = gStringCallback OrElse bStringTemplate
-                                bLogCallback = .Accept AndAlso (.ChangeType = DeviceChangeType.RawChange OrElse .ChangeType = DeviceChangeType.ASCIIChange OrElse .ChangeType = DeviceChangeType.Propagate)
+                                bLogCallback = .Accept AndAlso (.ChangeType = EventChangeType.LogChange OrElse .ChangeType = EventChangeType.ValueAndLogChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
                                 gLogCallback = gLogCallback OrElse bLogCallback
 
                                 If bLogCallback Then
@@ -1651,10 +1651,10 @@ Module Database
                                     .Template = Replace(Replace(StringNotNull(rs, "Template"), "^1", "'"), "^2", """")
                                     .Payload = Replace(Replace(StringNotNull(rs, "Payload"), "^1", "'"), "^2", """")
                                     .ChangeType = IntegerNotNull(rs, "ChangeType")
-                                    If Not (gValueCallback) Then gValueCallback = (.ChangeType = DeviceChangeType.AnyChange OrElse .ChangeType = DeviceChangeType.BinaryChange OrElse .ChangeType = DeviceChangeType.Propagate)
-                                    bLogCallback = .Accept AndAlso (.ChangeType = DeviceChangeType.RawChange OrElse .ChangeType = DeviceChangeType.ASCIIChange OrElse .ChangeType = DeviceChangeType.Propagate)
+                                    If Not (gValueCallback) Then gValueCallback = (.ChangeType = EventChangeType.ValueChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.ValueAndLogChange)
+                                    bLogCallback = .Accept AndAlso (.ChangeType = EventChangeType.LogChange OrElse .ChangeType = EventChangeType.ValueAndLogChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
                                     gLogCallback = gLogCallback OrElse bLogCallback
-                                    bStringTemplate = .Accept AndAlso (.ChangeType = DeviceChangeType.RawChange OrElse .ChangeType = DeviceChangeType.ASCIIChange OrElse .ChangeType = DeviceChangeType.AnyChange)
+                                    bStringTemplate = .Accept AndAlso (.ChangeType = EventChangeType.StringChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
                                     gStringCallback = gStringCallback OrElse bStringTemplate
                                     If bLogCallback Then
                                         'Set Log Device Dictionary
@@ -1681,7 +1681,7 @@ Module Database
                                             'The reflect link has not yet been created.  gWildcardTopicList cannot be populated because no
                                             'reflected mapping has been defined yet
                                             .Topic = gDefaultTopicTemplate
-                                            .StatusType = VSVGTypes.Normal
+                                            .StatusType = StatusTypes.StatusOnly
                                             .QOS = gDefaultQOS
                                             .Retain = gDefaultRetain
                                             .Template = gDefaultPayloadTemplate

@@ -237,7 +237,7 @@ Public Class ExpressProcessMessage
                     If iPluginDevice = 0 Then
                         bStatus = CAPIControl(iRef, sValueMapped, InternationalDecimal(sValueMapped))(0)
                         If Not bStatus Then hsCommon.hsWritelog("zalreVex", "Unable to find CAPI control " & sValueMapped & " for device " & iRef.ToString)
-                    ElseIf .StatusType = MqttAppModule.StatusTypes.Transform Then
+                    ElseIf .StatusType = MqttAppModule.StatusTypes.Number Then
                         If gExpressExpressions Then
                             Dim Trans As Transform = .Transform
                             If Trans.Expression <> "" Then

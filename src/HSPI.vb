@@ -249,6 +249,13 @@ Public Class HSPI
                     hsWritelogEx("zalreVex", "Move Data Folder ", ex.Message)
                 End Try
 
+                InitHW(port)
+                InitializeTriggers()
+                InitializeActions()
+                RegisterWebPage(MQTT_PAGE)
+                RegisterWebPage(BLE_PAGE)
+                RegisterWebPage(MQTT_DOC_PAGE)
+                RegisterConfigPage(MQTT_PAGE)
             End If
             gIOEnabled = True
 
@@ -544,8 +551,9 @@ Public Class HSPI
         hsWritelog("zalreVex Debug", "Shutdown IO")
         Try
             Try
-                ' The client is cleared first, so a command arriving during shutdown returns early
-                ' in CommandControllableDevice, and SendMqttMessage returns -1.
+                ' The client is disconnected and cleared first, so a command arriving during
+                ' shutdown returns early in CommandControllableDevice, and SendMqttMessage returns -1.
+                If oMQTTClient IsNot Nothing AndAlso oMQTTClient.IsConnected Then oMQTTClient.Disconnect()
                 oMQTTClient = Nothing
                 Dim sb As New StringBuilder
                 ' Saved as "key=value|key=value" with no escaping. An empty table is saved as two

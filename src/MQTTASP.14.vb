@@ -107,13 +107,13 @@ Partial Friend Class MQTTASP
         Dim sText As String = iRef.ToString
         Dim iShow As Integer
         'suppress any MQTT device text entry
-        If oMQTT.PluginDevice <> MqttReport.DeviceType.NonPlugin AndAlso sText = "-1" Then iShow = 0 Else iShow = 1
+        If oMQTT.PluginDevice <> RecordType.NonPlugin AndAlso sText = "-1" Then iShow = 0 Else iShow = 1
         ' An Integer used as a condition: 0 is False, 1 is True.
         If iShow Then
             'this will support other Plugins which use topic(s) to control Device status
             Dim jButton As New clsJQuery.jqButton("E" & sIndex, sText, "MQTT Setup", False)
             jButton.includeClickFunction = True
-            If oMQTT.PluginDevice <> MqttReport.DeviceType.NonPlugin Then
+            If oMQTT.PluginDevice <> RecordType.NonPlugin Then
                 ' The topic is user text placed inside a single-quoted JavaScript string, so it
                 ' must be JavaScript-encoded. The non-plugin branch passes only the numeric Ref
                 ' text.
@@ -124,7 +124,7 @@ Partial Friend Class MQTTASP
             jButton.toolTip = "Click to populate device properties and Edit in popup window"
             RefEntry = jButton.Build
             jButton = Nothing
-        ElseIf oMQTT.PluginDevice = MqttReport.DeviceType.NonPluginUnAssoc Then
+        ElseIf oMQTT.PluginDevice = RecordType.Child Then
             Dim jTextBox As New clsJQuery.jqTextBox(MyPageId & "N" & sIndex, "text", "", "MQTT Setup", 4, False)
             jTextBox.dialogCaption = "Enter Existing HS Device Ref"
             jTextBox.toolTip = "Enter an existing HS device to associate this subscribed topic.  This can be the Ref of a non-plugin device or it can be the Ref of another zalreVex device to associate multiple MQTT topics to the same HS device. If new HS device is to be created then check the 'A' box"
@@ -142,7 +142,7 @@ Partial Friend Class MQTTASP
             With oMQTT
                 ' Plug-in owned rows show only the HTML-encoded topic and offer no editable
                 ' fields.
-                If .PluginDevice = MqttReport.DeviceType.Plugin Then
+                If .PluginDevice = RecordType.Child Then
                     TopicEntry = HttpUtility.HtmlEncode(.Source)
                     Exit Function
                 End If

@@ -17,7 +17,7 @@ Partial Friend Class MQTTASP
     ''' </summary>
     Private Sub SetMisc(iStatus As Enums.dvMISC, sValue As String)
         If hs.DeviceExistsRef(iEditRef) Then
-            Dim hspiDevice As Classes.DeviceClass = hs.GetDeviceByRef(iEditRef)
+            Dim hspiDevice As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iEditRef)
             If hspiDevice IsNot Nothing Then
                 If MQTTReceiveDictionary.ContainsKey(sEditTopic) Then
                     Dim myReceive As MqttReport = MQTTReceiveDictionary(sEditTopic)
@@ -59,7 +59,7 @@ Partial Friend Class MQTTASP
             If IsNumeric(sValue) Then
                 Dim iRef As Integer = CInt(sValue)
                 If hs.DeviceExistsRef(iRef) Then
-                    Dim hspiDevice As Classes.DeviceClass = hs.GetDeviceByRef(iRef)
+                    Dim hspiDevice As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
                     ' Devices owned by this plug-in are edited through the receive table by topic;
                     ' all others get a send entry keyed by ref.
                     If Not (hspiDevice.Interface(hs) = "zalreVex") Then
@@ -378,7 +378,7 @@ Partial Friend Class MQTTASP
     Private Sub UpdateLogChange(iRef As Integer, sValue As String)
         If MQTTSendDictionary.ContainsKey(iRef) Then
             Dim mySend As MqttReport = MQTTSendDictionary(iRef)
-            Dim hspiDevice As Classes.DeviceClass
+            Dim hspiDevice As Scheduler.Classes.DeviceClass
             Dim sDisplayName As String = ""
 
             If hs.DeviceExistsRef(iRef) Then

@@ -61,7 +61,7 @@ Partial Friend Class MQTTASP
             Dim iRef As Integer = CInt(sRef)
 
             If hs.DeviceExistsRef(iRef) Then
-                Dim oSend As Classes.DeviceClass = hs.GetDeviceByRef(iRef)
+                Dim oSend As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
 
                 If Not oSend Is Nothing Then
                     ' Only devices owned by another interface can be linked here. Devices of this
@@ -196,7 +196,7 @@ Partial Friend Class MQTTASP
                     ' The ref record is deleted before the publish entry is looked up or created.
                     DeleteRefRecord(iRef)
                     If MQTTSendDictionary.ContainsKey(iRef) = False Then
-                        Dim oDev As Classes.DeviceClass = hs.GetDeviceByRef(iRef)
+                        Dim oDev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
                         AddToMQTTSend(oDev)
                     End If
                     If MQTTSendDictionary.ContainsKey(iRef) = True Then
@@ -241,7 +241,7 @@ Partial Friend Class MQTTASP
     Private Function MQTTName(iRef As Integer) As String
         Dim sRet As String = ""
         If iRef > -1 Then
-            Dim dev As Classes.DeviceClass = hs.GetDeviceByRef(iRef)
+            Dim dev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
             If Not dev Is Nothing Then
                 With dev
                     ' If Location2 is empty and Location is set, the result starts with "|".
@@ -296,7 +296,7 @@ Partial Friend Class MQTTASP
                         ' An existing device is accepted as parent only if it is a Parent_Root.
                         ' Otherwise -1 skips the linking below.
                         If hs.DeviceExistsRef(iParentRef) Then
-                            Dim oPar As Classes.DeviceClass = hs.GetDeviceByRef(iParentRef)
+                            Dim oPar As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iParentRef)
                             If oPar.Relationship(hs) <> Enums.eRelationship.Parent_Root Then
                                 iParentRef = -1
                                 pageCommands.Add("popmessage", sValue & " is not a valid parent device reference")
@@ -337,7 +337,7 @@ Partial Friend Class MQTTASP
                     If sValue = "" Then
                         Dim iRef As Integer = oRec.Ref
                         If hs.DeviceExistsRef(iRef) Then
-                            Dim devc As Classes.DeviceClass = hs.GetDeviceByRef(iRef)
+                            Dim devc As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
                             If devc.Relationship(hs) = Enums.eRelationship.Child Then
                                 Dim aAssoc() As Integer
                                 ' Any failure while reading or unlinking the parent is ignored, so
@@ -346,7 +346,7 @@ Partial Friend Class MQTTASP
                                     aAssoc = devc.AssociatedDevices(hs)
                                     iParentRef = aAssoc(0)
                                     If hs.DeviceExistsRef(iParentRef) Then
-                                        Dim devp As Classes.DeviceClass = hs.GetDeviceByRef(iParentRef)
+                                        Dim devp As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iParentRef)
                                         devp.AssociatedDevice_Remove(hs, iRef)
                                         devp = Nothing
                                     End If

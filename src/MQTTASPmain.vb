@@ -183,7 +183,7 @@ Partial Friend Class MQTTASP
                     ' The SortedSet gives an ordered list with duplicates removed. If sSelected is
                     ' not in the list, no non-blank item is selected.
                     Dim al As New SortedSet(Of String)
-                    For Each key In SegmentDictionary(iSegment - 1)
+                    For Each key As String In SegmentDictionary(iSegment - 1)
                         al.Add(key)
                     Next
                     For Each sItem In al

@@ -103,14 +103,14 @@ Partial Module MqttAppModule
     ''' </summary>
     Public Sub DeleteDeviceAndParentLink(ByVal iRefx As Integer)
         If hs.DeviceExistsRef(iRefx) Then
-            Dim dev As Classes.DeviceClass = hs.GetDeviceByRef(iRefx)
+            Dim dev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRefx)
             If dev.Interface(hs) = PLUGIN_NAME Then
 
                 If dev.AssociatedDevices_Count(hs) > 0 Then
                     Dim arRef() As Integer = dev.AssociatedDevices(hs)
                     For Each iRefChild As Integer In arRef
                         If hs.DeviceExistsRef(iRefChild) Then
-                            Dim devChild As Classes.DeviceClass = hs.GetDeviceByRef(iRefChild)
+                            Dim devChild As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRefChild)
                             Try
                                 devChild.AssociatedDevice_Remove(hs, iRefx)
                             Catch

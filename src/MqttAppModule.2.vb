@@ -611,10 +611,6 @@ Partial Module MqttAppModule
     Public arrScannerY() As String = {"", "", "", "", "", "", "", "", "", ""}
     Public ReceivedScripts As New List(Of ReceivedScriptsClass)
 
-    Public Class ReceivedScriptsClass
-        Public sDestination As String
-        Public sMsg As String
-    End Class
     Public bValueCallbackRegistered As Boolean = False
     Public bStringCallbackRegistered As Boolean = False
     Public bLogCallbackRegistered As Boolean = False

@@ -42,10 +42,10 @@ Partial Module MqttAppModule
                         Else
                             Dim sMessage As String = Encoding.UTF8.GetString(oMsg.Message)
                             ' Element 0 is the device ref and element 1 is the status type.
-                            ' StatusTypes.None selects the CAPI-control path.
+                            ' RecordType.NonPlugin selects the CAPI-control path.
                             Dim iCntrlRef As Integer = iExpressAddresses(0)
                             Dim iExpressStatusType As Integer = iExpressAddresses(1)
-                            If iExpressStatusType = StatusTypes.None Then 'Express String Status Value
+                            If iExpressStatusType = RecordType.NonPlugin Then 'Express String Status Value
                                 If gExpressExpressions OrElse gExpressType Then
                                     If MQTTSendDictionary.ContainsKey(iCntrlRef) Then
                                         oExpressReport = MQTTSendDictionary(iCntrlRef)
@@ -88,7 +88,7 @@ Partial Module MqttAppModule
                                         Dim aStringData() As String = oExpressReport.Regex
                                         sMessage = ApplyRegEx(aStringData, sMessage)
                                     End If
-                                    If oExpressReport.StatusType = StatusTypes.Numeric Then ' Express Numeric Status Value
+                                    If oExpressReport.StatusType = StatusTypes.Number Then ' Express Numeric Status Value
                                         If gExpressExpressions Then
                                             Dim oTransform As Transform = oExpressReport.Transform
                                             If oTransform.Expression <> "" Then
@@ -182,7 +182,7 @@ Partial Module MqttAppModule
                 ' which avoids one device write per message.
                 If iReceiveQueueSize <> gReceiveQueueSize Then
                     If gUpdateStatistics Then
-                        hs.SetDeviceValueByRef(gStatusRef(StatusNames.ReceiveQueue), gReceiveQueueSize, True)
+                        hs.SetDeviceValueByRef(gStatusRef(Statistics.ReceiveQueueSize), gReceiveQueueSize, True)
                     End If
                     iReceiveQueueSize = gReceiveQueueSize
                     If gReceiveQueueSize > gMaxReceiveQueueSize Then
@@ -190,7 +190,7 @@ Partial Module MqttAppModule
                         If iMaxReceiveQueueSize <> gMaxReceiveQueueSize Then
                             iMaxReceiveQueueSize = gMaxReceiveQueueSize
                             If gUpdateStatistics Then
-                                hs.SetDeviceValueByRef(gStatusRef(StatusNames.MaxReceiveQueue), gMaxReceiveQueueSize, True)
+                                hs.SetDeviceValueByRef(gStatusRef(Statistics.MaxQueueSize), gMaxReceiveQueueSize, True)
                             End If
                         End If
                     End If
@@ -271,10 +271,10 @@ Partial Module MqttAppModule
         gLastPublishTopic = sTopic
         gLastPublishPayload = sPayload
         If gUpdateStatistics Then
-            hs.SetDeviceValueByRef(gStatusRef(StatusNames.PublishCount), gPublishCount, True)
-            hs.SetDeviceValueByRef(gStatusRef(StatusNames.PublishCountToday), gPublishCountToday, True)
-            hs.SetDeviceString(gStatusRef(StatusNames.Topic), sTopic, True)
-            hs.SetDeviceString(gStatusRef(StatusNames.Payload), sPayload, True)
+            hs.SetDeviceValueByRef(gStatusRef(Statistics.PublishCount), gPublishCount, True)
+            hs.SetDeviceValueByRef(gStatusRef(Statistics.PublishCountToday), gPublishCountToday, True)
+            hs.SetDeviceString(gStatusRef(Statistics.LastPublishTopic), sTopic, True)
+            hs.SetDeviceString(gStatusRef(Statistics.LastPublishPayload), sPayload, True)
         End If
         ' History is kept only when gDaysOfHistory is above 0, and then either for every publish
         ' or for reports flagged History when checked-history is on.

@@ -564,7 +564,7 @@ Partial Module MqttAppModule
                 Dim sReplace As String = sRegex(1)
                 If sReplace = "" Then sReplace = String.Empty
                 ' Every occurrence is replaced, and an empty replacement deletes the matches.
-                ApplyRegEx = Regex.Replace(sValueIn, sRegex(0), sReplace)
+                ApplyRegEx = RegularExpressions.Regex.Replace(sValueIn, sRegex(0), sReplace)
             End If
         Catch ex As Exception
             hsCommon.hsWritelogEx(PLUGIN_DEBUG, "ApplyRegEx " & sValueIn & ", Pattern=" & sRegex(0) & ", Replace=" & sRegex(1) & ", Match=" & sRegex(2), ex.Message)

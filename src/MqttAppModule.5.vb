@@ -2,7 +2,6 @@ Imports HomeSeerAPI
 
 Partial Module MqttAppModule
 
-    Public Const PLUGIN_DEBUG As String = PLUGIN_NAME & " Debug"
 
 
 

@@ -135,7 +135,7 @@ Partial Module MqttAppModule
 
         gBeaconDisable = Replace(hs.GetINISetting("General", BEACONDISABLE, "0", MQTT_INI_FILE), Chr(34), "")
         gBeaconGroup = Replace(hs.GetINISetting("General", BEACONGROUP, "", MQTT_INI_FILE), Chr(34), "")
-        gBeaconTableVerbosity = Replace(hs.GetINISetting("General", BEACONTABLEVERBOSITY, "", MQTT_INI_FILE), Chr(34), "")
+        gBeaconTableVerbosity = Replace(hs.GetINISetting("General", BEACONTABLEVERBOSITY, "0", MQTT_INI_FILE), Chr(34), "")
         gBeaconAutoChartUpdate = Replace(hs.GetINISetting("General", BEACONAUTOUPDATE, "0", MQTT_INI_FILE), Chr(34), "")
         gBeaconReportingMode = Replace(hs.GetINISetting("General", BEACONREPORTINGMODE, "0", MQTT_INI_FILE), Chr(34), "")
 

@@ -33,7 +33,7 @@ Partial Module MqttAppModule
             oPair.ControlUse = Nothing
             hs.DeviceVSP_AddPair(iRef, oPair)
         Next
-        oMQTT.StatusType = MqttReport.eStatusType.List
+        oMQTT.StatusType = StatusTypes.List
     End Sub
 
     Public Sub ButtonType(iRef As Integer, bControlable As Boolean, VGPList As Dictionary(Of String, Integer), oMQTT As MqttReport)
@@ -148,9 +148,9 @@ Partial Module MqttAppModule
             Next
             ' This must run before StatusType is set to Button below. The flag is cleared only
             ' when the report was still Unknown on entry.
-            If (oMQTT.StatusType = MqttReport.eStatusType.Unknown) Then oMQTT.Misc = oMQTT.Misc And Not Enums.EnumReportTrackingFlags.Report_Has_Graphic
+            If (oMQTT.StatusType = StatusTypes.StatusOnly) Then oMQTT.Misc = oMQTT.Misc And Not Enums.EnumReportTrackingFlags.Report_Has_Graphic
         End If
-        oMQTT.StatusType = MqttReport.eStatusType.Button
+        oMQTT.StatusType = StatusTypes.Button
     End Sub
     Public Sub ColorPickerType(iRef As Integer, bControlable As Boolean, oMQTT As MqttReport)
         Dim oPair As HomeSeerAPI.VSVGPairs.VSPair

@@ -34,11 +34,11 @@ Public Class ProcessMessage
         If gUpdateStatistics Then
             ' Shows messages not accepted. The accepted count has not yet been raised for this
             ' message.
-            hs.SetDeviceValueByRef(gStatusRef(eStatusDef.Subscribe_Messages), gReceiveMessageCount - gReceiveAcceptedCount, True)
-            hs.SetDeviceValueByRef(gStatusRef(eStatusDef.Subscribe_Messages_Today), gReceiveMessageCountToday - gReceiveAcceptedCountToday, True)
-            hs.SetDeviceString(gStatusRef(eStatusDef.Last_Topic), sTopic, True)
-            hs.SetDeviceString(gStatusRef(eStatusDef.Last_Payload), sPayload, True)
-            hs.SetDeviceString(gStatusRef(eStatusDef.Last_Receive), Now.ToString("yyyy-MM-dd HH:mm:ss"), True)
+            hs.SetDeviceValueByRef(gStatusRef(Statistics.ReceiveNotAcceptedCount), gReceiveMessageCount - gReceiveAcceptedCount, True)
+            hs.SetDeviceValueByRef(gStatusRef(Statistics.ReceiveNotAcceptedCountToday), gReceiveMessageCountToday - gReceiveAcceptedCountToday, True)
+            hs.SetDeviceString(gStatusRef(Statistics.LastReceiveTopic), sTopic, True)
+            hs.SetDeviceString(gStatusRef(Statistics.LastReceivePayload), sPayload, True)
+            hs.SetDeviceString(gStatusRef(Statistics.LastReceiveTime), Now.ToString("yyyy-MM-dd HH:mm:ss"), True)
         End If
         Try
             Dim sSplitChar() As String = Split(sTopic, "/")
@@ -87,7 +87,7 @@ Public Class ProcessMessage
                 Dim oReceiveReport As New MqttReport
                 With oReceiveReport
                     .Source = sTopic
-                    .PluginDevice = eDevPlugin.Plugin
+                    .PluginDevice = RecordType.Child
                     .Express = gExpressModeDefault
                 End With
                 MQTTReceiveDictionary.Add(sTopic, oReceiveReport)
@@ -101,10 +101,10 @@ Public Class ProcessMessage
                 gLastReceiveAcceptedTopic = sTopic
                 gLastReceiveAcceptedPayload = sPayload
                 If gUpdateStatistics Then
-                    hs.SetDeviceValueByRef(gStatusRef(eStatusDef.Accepted_Subscribe_Messages), gReceiveAcceptedCount, True)
-                    hs.SetDeviceValueByRef(gStatusRef(eStatusDef.Accepted_Subscribe_Messages_Today), gReceiveAcceptedCountToday, True)
-                    hs.SetDeviceString(gStatusRef(eStatusDef.Last_Accepted_Topic), sTopic, True)
-                    hs.SetDeviceString(gStatusRef(eStatusDef.Last_Accepted_Payload), sPayload, True)
+                    hs.SetDeviceValueByRef(gStatusRef(Statistics.ReceiveAcceptedCount), gReceiveAcceptedCount, True)
+                    hs.SetDeviceValueByRef(gStatusRef(Statistics.ReceiveAcceptedCountToday), gReceiveAcceptedCountToday, True)
+                    hs.SetDeviceString(gStatusRef(Statistics.LastReceiveAcceptedTopic), sTopic, True)
+                    hs.SetDeviceString(gStatusRef(Statistics.LastReceiveAcceptedPayload), sPayload, True)
                 End If
                 If gDaysOfHistory > 0 AndAlso (gRetainAcceptedSubscribeHistory OrElse bSaveParentHistory) Then
                     SaveHistory("0", sTopic, sPayload)
@@ -320,13 +320,13 @@ Public Class ProcessMessage
                     .Payload = sValue
                     ' Ref -1 means no device yet. Each new distinct value is added as a pair, and
                     ' the key is queued in VSPUpdateList.
-                    If .Ref = -1 AndAlso (.StatusType = eStatusType.VSP_CG OrElse .StatusType = eStatusType.VSP_CG_noGraph) Then
+                    If .Ref = -1 AndAlso (.StatusType = StatusTypes.Button OrElse .StatusType = StatusTypes.List) Then
                         If .VGPValue(sValue) = -1 Then
                             .AddVGPNew(sValue)
                             If Not VSPUpdateList.Contains(sSourceKey) Then VSPUpdateList.Add(sSourceKey)
                         End If
                     Else
-                        If .StatusType = eStatusType.VGP Then
+                        If .StatusType = StatusTypes.List Then
                             If Not IsNumeric(sValue) Then
                                 ' VGP devices collect only text values, at most 12 pairs.
                                 If .VGPValue(sValue) = -1 AndAlso .GetVGP.Count < 12 Then
@@ -354,7 +354,7 @@ Public Class ProcessMessage
                     With oReport
                         .Source = sSourceKey
                         .LastDate = Now
-                        .PluginDevice = eDevPlugin.Device
+                        .PluginDevice = RecordType.Child
                         .Ref = -1
                         .Payload = sValue
                         .Express = gExpressModeDefault
@@ -376,9 +376,9 @@ Public Class ProcessMessage
                                 Dim iWildCardRef As Integer = gWildcardTopicList(sSourceKey)
                                 If MQTTSendDictionary.ContainsKey(iWildCardRef) Then
                                     .Ref = iWildCardRef
-                                    .PluginDevice = eDevPlugin.HS
+                                    .PluginDevice = RecordType.NonPlugin
                                     .Topic = gDefaultTopicTemplate
-                                    .StatusType = eStatusType.VGP
+                                    .StatusType = StatusTypes.List
                                     .QOS = gDefaultQOS
                                     .Retain = gDefaultRetain
                                     .Template = gDefaultPayloadTemplate
@@ -390,13 +390,13 @@ Public Class ProcessMessage
                                 End If
                             End If
                         Else
-                            If .Ref <> -1 AndAlso (.StatusType = eStatusType.VSP_CG OrElse .StatusType = eStatusType.VSP_CG_noGraph) Then
+                            If .Ref <> -1 AndAlso (.StatusType = StatusTypes.Button OrElse .StatusType = StatusTypes.List) Then
                                 If .VGPValue(sValue) = -1 Then
                                     .AddVGPNew(sValue)
                                     If Not VSPUpdateList.Contains(sSourceKey) Then VSPUpdateList.Add(sSourceKey)
                                 End If
                             Else
-                                If .StatusType = eStatusType.VGP Then
+                                If .StatusType = StatusTypes.List Then
                                     If .GetVGP.Count < 12 Then
                                         If .VGPValue(sValue) = -1 Then
                                             .AddVGPNew(sValue)

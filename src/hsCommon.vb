@@ -198,7 +198,7 @@ Module hsCommon
                         If Not Parentlist.Contains(sSource) Then Parentlist.Add(sSource)
                     Else
                         With MQTTReceiveDictionary(sSource)
-                            .PluginDevice = PluginType.Parent
+                            .PluginDevice = RecordType.Parent
                             ' A child takes its Express value from an existing parent.
                             MQTTReceiveDictionary(sTopic).Express = .Express
                         End With
@@ -213,7 +213,7 @@ Module hsCommon
                     Dim oMQTTReport As New MqttReport
                     With oMQTTReport
                         .Source = sTopic
-                        .PluginDevice = PluginType.Parent
+                        .PluginDevice = RecordType.Parent
                     End With
                     MQTTReceiveDictionary.Add(sTopic, oMQTTReport)
                     Database.SaveReceive(oMQTTReport)
@@ -310,7 +310,7 @@ Module hsCommon
     ''' strTextString is inserted as raw HTML. For example, ("x", "tablecell", "2", "") gives &lt;td
     ''' class="tablecell" colspan="2" &gt;x&lt;/td&gt;.
     ''' </summary>
-    Public Function FormatCell(strTextString As String, ByRef strFormatType As String, ByRef strColSpan As String, ByRef strAlign As String) As String
+    Public Function FormatCell(strTextString As String, ByRef strFormatType As String, Optional ByRef strColSpan As String = "", Optional ByRef strAlign As String = "") As String
         Dim strBuild As New StringBuilder
         Dim strHTML As New StringBuilder
         Try

@@ -1,0 +1,207 @@
+' Stand-in for the HomeSeer server (not the real HomeSeer): its web server, on loopback. The port is
+' WebPort in [Settings] of Config/HomeSeer.ini (default 8088). GET /<page>?<query> of a registered
+' page gives the plug-in's GetPagePlugin, POST /<page> its PostBackProc; GET / is a plain home page
+' (links and devices); any other path is a file under html/.
+
+Imports System.Collections.Generic
+Imports System.IO
+Imports System.Linq
+Imports System.Net
+Imports System.Text
+Imports System.Threading
+Imports HomeSeerAPI
+Imports Scheduler.Classes
+
+Namespace HSCF.Communication.ScsServices.Service
+
+    Partial Public Class HomeSeerHost
+
+        ' The stand-in has no user accounts: every request comes from this user.
+        Private Const WEB_USER As String = "admin"
+        Private Const WEB_USER_RIGHTS As Integer = 0
+        Private Shared ReadOnly Utf8 As New UTF8Encoding(False)
+
+        Private mListener As HttpListener
+        ' Page name to the name of the plug-in that registered it.
+        Private ReadOnly mPages As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly mLinks As New List(Of WebPageDesc)
+        Private ReadOnly mConfigLinks As New List(Of WebPageDesc)
+
+        Private Sub StartWeb(address As String)
+            Dim port As Integer
+            If Not Integer.TryParse(GetINISetting("Settings", "WebPort", "8088", "HomeSeer.ini"), port) Then port = 8088
+            If String.IsNullOrEmpty(address) Then address = "127.0.0.1"
+            Dim listener As New HttpListener()
+            Dim hosts As New List(Of String) From {address}
+            ' A browser may name loopback either way; both reach the same loopback socket.
+            If address = "localhost" OrElse address.StartsWith("127.") Then
+                If Not hosts.Contains("localhost") Then hosts.Add("localhost")
+                If Not hosts.Contains("127.0.0.1") Then hosts.Add("127.0.0.1")
+            End If
+            For Each h As String In hosts
+                listener.Prefixes.Add("http://" & h & ":" & port & "/")
+            Next
+            Try
+                listener.Start()
+            Catch ex As Exception
+                WriteLog("HomeSeer", "Web server could not start on " & address & ":" & port & ": " & ex.Message)
+                Return
+            End Try
+            mListener = listener
+            Dim t As New Thread(AddressOf Listen) With {.IsBackground = True, .Name = "HomeSeer web"}
+            t.Start()
+            WriteLog("HomeSeer", "Web server at http://" & address & ":" & port & "/")
+        End Sub
+
+        Private Sub StopWeb()
+            Try
+                If mListener IsNot Nothing Then mListener.Close()
+            Catch
+            End Try
+        End Sub
+
+        Private Sub Listen()
+            Do
+                Dim ctx As HttpListenerContext
+                Try
+                    ctx = mListener.GetContext()
+                Catch
+                    Return ' closed
+                End Try
+                ThreadPool.QueueUserWorkItem(Sub() Serve(ctx))
+            Loop
+        End Sub
+
+        Private Sub Serve(ctx As HttpListenerContext)
+            Try
+                Dim name As String = Uri.UnescapeDataString(ctx.Request.Url.AbsolutePath.TrimStart("/"c))
+                Dim plugin As IPlugInAPI = Nothing
+                Dim owner As String = Nothing
+                SyncLock mPages
+                    If mPages.TryGetValue(name, owner) Then plugin = FindPlugin(owner)
+                End SyncLock
+                If name = "" Then
+                    Reply(ctx, 200, "text/html; charset=utf-8", Utf8.GetBytes(HomePage()))
+                ElseIf plugin IsNot Nothing AndAlso ctx.Request.HttpMethod = "POST" Then
+                    Dim body As String
+                    Using r As New StreamReader(ctx.Request.InputStream, Utf8)
+                        body = r.ReadToEnd()
+                    End Using
+                    Dim answer As String = plugin.PostBackProc(name, body, WEB_USER, WEB_USER_RIGHTS)
+                    Reply(ctx, 200, "text/plain; charset=utf-8", Utf8.GetBytes(If(answer, "")))
+                ElseIf plugin IsNot Nothing Then
+                    Dim html As String = plugin.GetPagePlugin(name, WEB_USER, WEB_USER_RIGHTS, ctx.Request.Url.Query.TrimStart("?"c))
+                    Reply(ctx, 200, "text/html; charset=utf-8", Utf8.GetBytes(If(html, "")))
+                Else
+                    Dim root As String = Path.GetFullPath(Path.Combine(mAppPath, "html"))
+                    Dim file As String = Path.GetFullPath(Path.Combine(root, name.Replace("\"c, "/"c)))
+                    If file.StartsWith(root & Path.DirectorySeparatorChar) AndAlso IO.File.Exists(file) Then
+                        Reply(ctx, 200, ContentType(file), IO.File.ReadAllBytes(file))
+                    Else
+                        Reply(ctx, 404, "text/plain; charset=utf-8", Utf8.GetBytes("Not found: /" & name))
+                    End If
+                End If
+            Catch ex As Exception
+                WriteLog("HomeSeer", "Web request " & ctx.Request.RawUrl & " failed: " & ex.Message)
+                Try
+                    Reply(ctx, 500, "text/plain; charset=utf-8", Utf8.GetBytes(ex.Message))
+                Catch
+                End Try
+            End Try
+        End Sub
+
+        Private Shared Sub Reply(ctx As HttpListenerContext, status As Integer, type As String, body As Byte())
+            ctx.Response.StatusCode = status
+            ctx.Response.ContentType = type
+            ctx.Response.ContentLength64 = body.Length
+            ctx.Response.OutputStream.Write(body, 0, body.Length)
+            ctx.Response.Close()
+        End Sub
+
+        Private Shared Function ContentType(file As String) As String
+            Select Case Path.GetExtension(file).ToLowerInvariant()
+                Case ".png" : Return "image/png"
+                Case ".gif" : Return "image/gif"
+                Case ".jpg", ".jpeg" : Return "image/jpeg"
+                Case ".svg" : Return "image/svg+xml"
+                Case ".ico" : Return "image/x-icon"
+                Case ".htm", ".html" : Return "text/html; charset=utf-8"
+                Case ".css" : Return "text/css; charset=utf-8"
+                Case ".js" : Return "application/javascript; charset=utf-8"
+                Case ".txt" : Return "text/plain; charset=utf-8"
+                Case Else : Return "application/octet-stream"
+            End Select
+        End Function
+
+        Private Shared Function Html(s As String) As String
+            Return WebUtility.HtmlEncode(If(s, ""))
+        End Function
+
+        ''' <summary>The registered links and the devices.</summary>
+        Private Function HomePage() As String
+            Dim sb As New StringBuilder
+            sb.Append(GetPageHeader("Home", "HomeSeer stand-in", "", "", False, True, False, False, False))
+            sb.Append("<h1>HomeSeer stand-in</h1><h2>Pages</h2><ul>")
+            SyncLock mPages
+                For Each l As WebPageDesc In mLinks.Concat(mConfigLinks)
+                    sb.Append("<li><a href=""/").Append(Html(Uri.EscapeUriString(l.link))).Append(""">").Append(Html(If(String.IsNullOrEmpty(l.linktext), l.link, l.linktext))).Append("</a></li>")
+                Next
+            End SyncLock
+            sb.Append("</ul><h2>Devices</h2><table border=""1"" cellpadding=""3""><tr><th>Ref</th><th>Name</th><th>Location</th><th>Value</th><th>String</th><th>Last change</th></tr>")
+            For Each dv As DeviceClass In AllDevices()
+                sb.Append("<tr><td>").Append(dv.mRef).Append("</td><td>").Append(Html(dv.mName)).Append("</td><td>").Append(Html(Trim(dv.mLocation2 & " " & dv.mLocation))).
+                   Append("</td><td>").Append(Html(dv.mValue.ToString(Globalization.CultureInfo.InvariantCulture))).Append("</td><td>").Append(Html(dv.mString)).
+                   Append("</td><td>").Append(dv.mLastChange.ToString("yyyy-MM-dd HH:mm:ss")).Append("</td></tr>")
+            Next
+            sb.Append("</table>")
+            sb.Append(GetPageFooter(False))
+            Return sb.ToString
+        End Function
+
+        Public Function RegisterPage(pageName As String, plugInName As String, instance As String) As String Implements IHSApplication.RegisterPage
+            SyncLock mPages
+                mPages(pageName) = plugInName
+            End SyncLock
+            Return ""
+        End Function
+
+        ''' <summary>Remembers the link for the home page (replacing one with the same link).</summary>
+        Public Sub RegisterLink(page As WebPageDesc) Implements IAppCallbackAPI.RegisterLink
+            AddLink(mLinks, page)
+        End Sub
+
+        Public Sub RegisterConfigLink(page As WebPageDesc) Implements IAppCallbackAPI.RegisterConfigLink
+            AddLink(mConfigLinks, page)
+        End Sub
+
+        Private Sub AddLink(list As List(Of WebPageDesc), page As WebPageDesc)
+            If page Is Nothing Then Return
+            SyncLock mPages
+                list.RemoveAll(Function(l) l.link = page.link)
+                list.Add(page)
+            End SyncLock
+        End Sub
+
+        ''' <summary>Starts the page: head with the title and headExtra, the body tag (unless noBodyTag)
+        ''' with bodyExtra inside it, and unless noHeader a line linking home (with the title unless
+        ''' hideTitle). hideMenu and noFooter are not used.</summary>
+        Public Function GetPageHeader(pageName As String, title As String, headExtra As String, bodyExtra As String, hideMenu As Boolean, noHeader As Boolean, noFooter As Boolean, hideTitle As Boolean, noBodyTag As Boolean) As String Implements IHSApplication.GetPageHeader
+            Dim sb As New StringBuilder("<!DOCTYPE html><html><head><meta charset=""utf-8""><title>")
+            sb.Append(Html(title)).Append("</title>").Append(headExtra).Append("</head>")
+            If Not noBodyTag Then sb.Append("<body ").Append(bodyExtra).Append(">")
+            If Not noHeader Then
+                sb.Append("<div><a href=""/"">Home</a>")
+                If Not hideTitle Then sb.Append(" | ").Append(Html(title))
+                sb.Append("</div>")
+            End If
+            Return sb.ToString
+        End Function
+
+        ''' <summary>Ends the page: "&lt;/body&gt;&lt;/html&gt;", or "" when noEndTags.</summary>
+        Public Function GetPageFooter(noEndTags As Boolean) As String Implements IHSApplication.GetPageFooter
+            Return If(noEndTags, "", "</body></html>")
+        End Function
+
+    End Class
+
+End Namespace
