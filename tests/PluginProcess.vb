@@ -31,6 +31,9 @@ Public Class PluginProcess
     End Sub
 
     Public Sub Start()
+        SyncLock sbOutput
+            sbOutput.Clear()
+        End SyncLock
         Dim psi As New ProcessStartInfo("mono", "zalreVex.exe") With {
             .WorkingDirectory = AppPath, .UseShellExecute = False,
             .RedirectStandardOutput = True, .RedirectStandardError = True}
@@ -69,6 +72,11 @@ Public Class PluginProcess
             wc.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
             Return wc.UploadString("http://127.0.0.1:" & WebPort & "/" & Uri.EscapeDataString(sPage), sData)
         End Using
+    End Function
+
+    ''' <summary>Opens a page and returns its id, the prefix of its controls' names.</summary>
+    Public Function PageId(sPage As String) As String
+        Return Text.RegularExpressions.Regex.Match([Get](Uri.EscapeDataString(sPage)), "name=""(I\d{9})").Groups(1).Value
     End Function
 
     ''' <summary>Ends the plug-in the way HomeSeer stops it and waits for the process to end.</summary>
