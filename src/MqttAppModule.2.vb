@@ -353,7 +353,7 @@ Partial Module MqttAppModule
                             Dim oMQTTReceive As MqttReport = MQTTReceiveDictionary.Item(sDevCode)
                             Dim oTransform As Transform = oMQTTReceive.Transform
                             iAccumDevRef = oTransform.AccumDevice
-                            If oTransform.AccumDevice = 2 Then
+                            If oTransform.AccumReset = 2 Then
                                 Dim oDev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iAccumDevRef)
                                 If oDev IsNot Nothing Then
                                     ' The current value is captured and saved before the

@@ -139,14 +139,14 @@ Partial Module MqttAppModule
                                             Dim RateSensitivity = CDbl(oTransform.RateSensitivity)
 
                                             ' The rate is per second. Interval 1 multiplies by 60
-                                            ' and interval 2 by 1440; any other value keeps it per
+                                            ' and interval 2 by 3600; any other value keeps it per
                                             ' second. For example, 100 to 160 over 30 s is 2,
-                                            ' which becomes 120 or 2880.
+                                            ' which becomes 120 or 7200.
                                             Select Case oTransform.RateInterval
                                                 Case 1
                                                     RateAmount *= 60
                                                 Case 2
-                                                    RateAmount *= (60 * 24)
+                                                    RateAmount *= (60 * 60)
 
                                             End Select
 
