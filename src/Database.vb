@@ -1581,7 +1581,7 @@ Module Database
                                 If Not (gValueCallback) Then gValueCallback = (.ChangeType = EventChangeType.ValueChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.ValueAndLogChange)
                                 bStringTemplate = .Accept AndAlso (.ChangeType = EventChangeType.StringChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
                                 gStringCallback = gStringCallback OrElse bStringTemplate
-                                bLogCallback = .Accept AndAlso (.ChangeType = EventChangeType.LogChange OrElse .ChangeType = EventChangeType.ValueAndLogChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
+                                bLogCallback = .Accept AndAlso (.ChangeType = EventChangeType.LogChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndLogChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
                                 gLogCallback = gLogCallback OrElse bLogCallback
 
                                 If bLogCallback Then
@@ -1652,7 +1652,7 @@ Module Database
                                     .Payload = Replace(Replace(StringNotNull(rs, "Payload"), "^1", "'"), "^2", """")
                                     .ChangeType = IntegerNotNull(rs, "ChangeType")
                                     If Not (gValueCallback) Then gValueCallback = (.ChangeType = EventChangeType.ValueChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.ValueAndLogChange)
-                                    bLogCallback = .Accept AndAlso (.ChangeType = EventChangeType.LogChange OrElse .ChangeType = EventChangeType.ValueAndLogChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
+                                    bLogCallback = .Accept AndAlso (.ChangeType = EventChangeType.LogChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndLogChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
                                     gLogCallback = gLogCallback OrElse bLogCallback
                                     bStringTemplate = .Accept AndAlso (.ChangeType = EventChangeType.StringChange OrElse .ChangeType = EventChangeType.AnyChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.StringAndLogChange)
                                     gStringCallback = gStringCallback OrElse bStringTemplate
