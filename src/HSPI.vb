@@ -378,8 +378,10 @@ Public Class HSPI
 
                 If iRef = gStatisticsParentRef Then
                     ' Any nonzero control value on the statistics parent device turns statistics
-                    ' updates on; zero turns them off.
+                    ' updates on; zero turns them off. The device keeps the value, which InitSettings
+                    ' reads at the next start.
                     gUpdateStatistics = (CC.ControlValue <> 0)
+                    hs.SetDeviceValueByRef(iRef, CC.ControlValue, True)
                 End If
 
                 If MQTTReceiveRefDictionary.ContainsKey(iRef) Then
@@ -615,13 +617,12 @@ Public Class HSPI
                 iRefApplies = parms(4)
                 If MQTTSendDictionary.ContainsKey(iRefApplies) Then
                     With MQTTSendDictionary(iRefApplies)
-                        ' ChangeType 3 and 5 publish for both API and client changes; 1 and 6
-                        ' publish only for API changes with Chart set; 2 and 7 publish only for
-                        ' client changes. Accept alone publishes any API change, but client
-                        ' changes need Accept plus a matching type. gDeviceHistoryAll publishes
-                        ' every API change of a listed device.
-                        If gDeviceHistoryAll OrElse .Accept _
-                            OrElse (.Chart AndAlso (.ChangeType = 1 OrElse .ChangeType = 5 OrElse .ChangeType = 6 OrElse .ChangeType = 3)) Then
+                        ' An accepted device is queued when its ChangeType includes value
+                        ' changes (1, 3, 5, 6); string changes (64 below) need 2, 3, 5 or 7.
+                        ' Chart and gDeviceHistoryAll queue every value change of a listed
+                        ' device for its chart history.
+                        If gDeviceHistoryAll OrElse .Chart _
+                            OrElse (.Accept AndAlso (.ChangeType = 1 OrElse .ChangeType = 5 OrElse .ChangeType = 6 OrElse .ChangeType = 3)) Then
 
                             ' Boolean with one value setting -- could be enhanced
                             sChangedValue = parms(2).ToString

@@ -140,6 +140,8 @@ Partial Module MqttAppModule
             Next
         End If
         gStatisticsParentRef = iRef
+        ' The parent starts at 1, so updates start with it.
+        gUpdateStatistics = True
         ' Quoted the same way as REFLIST, so the same quote stripping applies when it is read.
         hs.SaveINISetting("General", "StatisticsParentRef", """" & iRef.ToString & """", MQTT_INI_FILE)
     End Sub
