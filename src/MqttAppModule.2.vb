@@ -356,11 +356,11 @@ Partial Module MqttAppModule
                             If oTransform.AccumReset = 2 Then
                                 Dim oDev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iAccumDevRef)
                                 If oDev IsNot Nothing Then
-                                    ' The current value is captured and saved before the
-                                    ' accumulator is zeroed below. Reversing the order would store
-                                    ' 0.
+                                    ' The accumulator holds the reading less the last midnight
+                                    ' value, so adding it gives this midnight's reading. It is
+                                    ' captured before the accumulator is zeroed below.
                                     Dim value As Double = oDev.devValue(Nothing)
-                                    oTransform.AccumMidnight = value
+                                    oTransform.AccumMidnight += value
                                     SaveTransform(sDevCode, oTransform)
                                     oMQTTReceive.Transform = oTransform
                                 End If
