@@ -334,7 +334,7 @@ Partial Class MQTTASP
             st.Append(chkDebug.Build())
             st.Append("<br>")
             chkDebug = New clsJQuery.jqCheckBox(Me.MyPageId & "ExpressTrigger", "&nbsp;&nbsp;Process Topic event triggers and script callbacks", "MQTT Setup", True, False)
-            chkDebug.checked = gExpressTrigger
+            chkDebug.checked = gExpressTriggers
             chkDebug.toolTip = "Ability to trigger an event or generate a script callback based upon a received Topic"
             st.Append(chkDebug.Build())
             .Append(FormatCell(st.ToString, "tablecell", 1, "Left"))

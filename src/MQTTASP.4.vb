@@ -167,6 +167,11 @@ Partial Friend Class MQTTASP
          sDirection = gMQTTSortDirection
          sSort = gMQTTSortKey
          pSort = gPriorSortKey
+         sHistDirection = gMQTTHistSortDirection
+         sHistSort = gMQTTHistSortKey
+         pHistSort = gPriorHistSortKey
+         ' The Pub List tab shows the stored substitutions; publishing uses the page's copy.
+         gPublistSubstitution.CopyTo(arrPublistSubstitution, 0)
 
          ' A full page build opens with no entry selected for editing.
          iEditRef = -1
@@ -377,6 +382,19 @@ Partial Friend Class MQTTASP
 
          ' A missing Edit parameter gives Nothing.
          sEditSelect = parts("Edit")
+         ' The popup's handlers edit the entry it was opened for: a ref opens its send entry or
+         ' its plug-in topic, any other text a subscribe topic.
+         If IsNumeric(sEditSelect) Then
+            iEditRef = CInt(sEditSelect)
+            If MQTTSendDictionary.ContainsKey(iEditRef) Then
+               sEditTopic = MQTTSendDictionary(iEditRef).Source
+            ElseIf MQTTReceiveRefDictionary.ContainsKey(iEditRef) Then
+               sEditTopic = MQTTReceiveRefDictionary(iEditRef)
+            End If
+         ElseIf sEditSelect <> "" AndAlso MQTTReceiveDictionary.ContainsKey(sEditSelect) Then
+            sEditTopic = sEditSelect
+            iEditRef = MQTTReceiveDictionary(sEditSelect).Ref
+         End If
          ' This marks the page as the popup edit view rather than the tabbed page.
          bEditPopup = True
 

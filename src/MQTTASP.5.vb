@@ -411,7 +411,13 @@ Partial Friend Class MQTTASP
                             .Append(hsCommon.FormatCell("Grouping Parent Ref", "tablerowUpluginodd", "1", "Left"))
                             sbEdit.Clear()
                             sbEdit.Append(Scheduler.PageBuilderAndMenu.clsPageBuilder.DivStart("SubParentEntry", ""))
-                            sbEdit.Append(SubParentEntry(CStr(oMQTTEntry.Misc)))
+                            ' As in UpdateEditSub: a child device shows its first associated device.
+                            Dim sParentRef As String = ""
+                            If hs.DeviceExistsRef(oMQTTEntry.Ref) Then
+                                Dim oChild As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(oMQTTEntry.Ref)
+                                If oChild.AssociatedDevices_Count(hs) > 0 AndAlso oChild.Relationship(hs) = Enums.eRelationship.Child Then sParentRef = oChild.AssociatedDevices(hs)(0).ToString
+                            End If
+                            sbEdit.Append(SubParentEntry(sParentRef))
                             sbEdit.Append(Scheduler.PageBuilderAndMenu.clsPageBuilder.DivEnd)
                             .Append(hsCommon.FormatCell(sbEdit.ToString, "tablerowUpluginodd", "1", "Left"))
                         End If

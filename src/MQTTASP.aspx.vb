@@ -40,7 +40,7 @@ Partial Friend Class MQTTASP
 
                 If SendRowDictionary.ContainsKey(iRef) Then
                     Dim sRow As String = SendRowDictionary(iRef)
-                    divToUpdate.Add("K", HSTopicEntry(oPub, sRow))
+                    divToUpdate.Add("K" & sRow, HSTopicEntry(oPub, sRow))
                 End If
                 UpdateEditPub(oPub)
 
@@ -111,7 +111,7 @@ Partial Friend Class MQTTASP
                             gSendRebuildNeeded = True
                             If SendRowDictionary.ContainsKey(iRef) Then
                                 Dim sRow As String = SendRowDictionary(iRef)
-                                divToUpdate.Add("K", HSTopicEntry(oPub, sRow))
+                                divToUpdate.Add("K" & sRow, HSTopicEntry(oPub, sRow))
                             End If
                             UpdateEditPub(oPub)
                         End If
@@ -443,7 +443,7 @@ Partial Friend Class MQTTASP
         Try
             If MQTTReceiveDictionary.ContainsKey(sSource) = True Then
                 Dim oRec As MqttReport = MQTTReceiveDictionary(sSource)
-                oRec.Topic = sValue
+                oRec.QOS = CByte(sValue)
                 SaveReceive(oRec)
             End If
         Catch ex As Exception
@@ -455,7 +455,7 @@ Partial Friend Class MQTTASP
         Try
             If MQTTReceiveDictionary.ContainsKey(sSource) = True Then
                 Dim oRec As MqttReport = MQTTReceiveDictionary(sSource)
-                oRec.Topic = sValue
+                oRec.Retain = (sValue = "1")
                 SaveReceive(oRec)
             End If
         Catch ex As Exception
@@ -474,7 +474,7 @@ Partial Friend Class MQTTASP
                 Dim oRec As MqttReport = MQTTReceiveDictionary(sSource)
                 Dim sArray() As String
                 sArray = oRec.Regex
-                sArray(2) = CheckToInteger(sValue)
+                sArray(2) = sValue
                 oRec.Regex = sArray
                 SaveReceive(oRec)
             End If
