@@ -16,6 +16,7 @@ Public Class PluginProcess
     Private oProcess As Process
     Private ReadOnly sbOutput As New StringBuilder
 
+    ''' <summary>sIni: more lines for [General] of zalreVex.ini; each run gets a client id of its own.</summary>
     Public Sub New(Optional sIni As String = "")
         AppPath = Path.Combine(Path.GetTempPath(), "zalreVex-test-" & Guid.NewGuid.ToString("N"))
         Dim sBuild As String = Path.GetDirectoryName(GetType(GALRIRIA.HSPI).Assembly.Location)
@@ -26,7 +27,7 @@ Public Class PluginProcess
         WebPort = FreePort()
         Directory.CreateDirectory(Path.Combine(AppPath, "Config"))
         File.WriteAllText(Path.Combine(AppPath, "Config", "HomeSeer.ini"), "[Settings]" & vbLf & "WebPort=" & WebPort & vbLf)
-        File.WriteAllText(Path.Combine(AppPath, "Config", "zalreVex.ini"), "[General]" & vbLf & "MQTTBroker=127.0.0.1" & vbLf & "MQTTBrokerPort=1883" & vbLf & sIni)
+        File.WriteAllText(Path.Combine(AppPath, "Config", "zalreVex.ini"), "[General]" & vbLf & "MQTTBroker=127.0.0.1" & vbLf & "MQTTBrokerPort=1883" & vbLf & sIni & If(sIni.Contains("MQTTCLIENTID"), "", vbLf & "MQTTCLIENTID=test-" & Guid.NewGuid.ToString("N")))
         Start()
     End Sub
 
