@@ -9,6 +9,7 @@ Imports Xunit
 ''' </summary>
 Public Class SetupPageTests
     Private Const PAGE As String = "MQTT Setup"
+    Private Const EMPTY_ANSWER As String = "{""divs"":{},""commands"":[]}"
 
     ''' <summary>A plug-in with a client id of its own, so runs side by side keep their broker
     ''' connection.</summary>
@@ -18,6 +19,11 @@ Public Class SetupPageTests
 
     Private Shared Function Post(p As PluginProcess, sId As String, sSuffix As String, sValue As String) As String
         Return p.Post(PAGE, sId & sSuffix & "=" & Uri.EscapeDataString(sValue))
+    End Function
+
+    ''' <summary>Opens the page (with an optional query) and returns its page id.</summary>
+    Private Shared Function Open(p As PluginProcess, Optional sQuery As String = "") As String
+        Return Regex.Match(p.Get("MQTT%20Setup" & sQuery), "name=""(I\d{9})").Groups(1).Value
     End Function
 
     Private Shared Function NewTopic(sLeaf As String) As String
@@ -31,17 +37,19 @@ Public Class SetupPageTests
     End Sub
 
     ''' <summary>Publishes the topic until the page's association table, filtered on the topic's
-    ''' first segment, lists it; returns its row number (the text of the row's Edit link).</summary>
-    Private Shared Function RowOf(p As PluginProcess, sId As String, sTopic As String, sPayload As String) As String
-        Dim sRow As String = ""
+    ''' first segment, lists it; returns the row's HTML in the answer and its row number (the text
+    ''' of the row's Edit link).</summary>
+    Private Shared Function RowOf(p As PluginProcess, sId As String, sTopic As String, ByRef sRowHtml As String) As String
+        Dim sRow As String = "", sAnswer As String = ""
         Post(p, sId, "SegmentFilter1", sTopic.Split("/"c)(0))
         PluginProcess.WaitFor(Function()
-                                  Publish(sTopic, sPayload)
+                                  Publish(sTopic, "21.5")
                                   Threading.Thread.Sleep(500)
-                                  Dim sAnswer As String = Post(p, sId, "ShowAssociations", "x")
+                                  sAnswer = Post(p, sId, "ShowAssociations", "x")
                                   sRow = Regex.Match(sAnswer, "Edit=" & Regex.Escape(sTopic) & "'\); return false;\\""\\u003e(\d+)").Groups(1).Value
                                   Return sRow <> ""
                               End Function, 60, "the topic did not reach the association table")
+        sRowHtml = sAnswer
         Return sRow
     End Function
 
@@ -49,17 +57,140 @@ Public Class SetupPageTests
         Return File.ReadAllText(Path.Combine(p.AppPath, "Config", "zalreVex.ini"))
     End Function
 
+    ''' <summary>The inner HTML the answer gives for one div (JSON-escaped).</summary>
+    Private Shared Function DivOf(sAnswer As String, sDiv As String) As String
+        Return Regex.Match(sAnswer, """" & sDiv & """:""((?:[^""\\]|\\.)*)""").Groups(1).Value
+    End Function
+
     <Fact>
-    Public Sub AcceptingAReceivedTopicMakesADeviceThatTakesTheNextPayload()
+    Public Sub AcceptingAReceivedTopicMakesADeviceThatTakesTheNextPayloadAndFlagsAreKept()
         Dim sTopic As String = NewTopic("temp")
         Using p As PluginProcess = NewPlugin()
             Dim sId As String = p.PageId(PAGE)
-            Dim sRow As String = RowOf(p, sId, sTopic, "21.5")
+            Dim sHtml As String = ""
+            Dim sRow As String = RowOf(p, sId, sTopic, sHtml)
             Assert.Contains("id=\""A" & sRow & "\"" checked", Post(p, sId, "A" & sRow, "checked"))
             Dim sDevice As String = "<td>temp</td><td>" & sTopic.Split("/"c)(0) & "</td><td>"
             Assert.Contains(sDevice, p.Get(""))
             Publish(sTopic, "23.25")
             PluginProcess.WaitFor(Function() p.Get("").Contains(sDevice & "23.25<"), 20, "the device did not take the payload")
+            Post(p, sId, "H" & sRow, "checked")
+
+            p.Stop()
+            p.Start()
+            sId = p.PageId(PAGE)
+            sRow = RowOf(p, sId, sTopic, sHtml)
+            Assert.Contains("id=\""H" & sRow & "\"" checked", sHtml)
+            Assert.Contains("id=\""A" & sRow & "\"" checked", sHtml)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BrokerPortIsSavedAndANonNumericPortIsRefused()
+        Using p As PluginProcess = NewPlugin("DebugLog=1")
+            Dim sId As String = p.PageId(PAGE)
+            Assert.Contains("[""popmessage"",""abc is not a number""]", Post(p, sId, "MQTTBrokerPort", "abc"))
+            Assert.Contains("MQTTBrokerPort=1883", Ini(p))
+            Post(p, sId, "MQTTBrokerPort", "1884")
+            Assert.Contains("MQTTBrokerPort=""1884""", Ini(p))
+            ' The client is dropped and the connection thread tries the new port.
+            Dim sDebug As String = Path.Combine(p.AppPath, "Data", "zalreVex", "zalreVex Debug.txt")
+            PluginProcess.WaitFor(Function() File.ReadAllText(sDebug).Contains("127.0.0.1:1884"), 30, "no connect to the new port")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditPopupChangesAreSavedAndShownAfterRestart()
+        Dim sTopic As String = NewTopic("level")
+        Using p As PluginProcess = NewPlugin()
+            Post(p, Open(p), "ManSource", sTopic)
+            Dim sEdit As String = "?Edit=" & Uri.EscapeDataString(sTopic)
+            Dim sId As String = Open(p, sEdit)
+            Post(p, sId, "SubPayload", "{""v"":$$VALUE:}")
+            Post(p, sId, "SubType", "2")
+            Post(p, sId, "SubRetain", "1")
+            Post(p, sId, "SubExtract", "1")
+            p.Stop()
+            p.Start()
+            Dim sPage As String = p.Get("MQTT%20Setup" & sEdit)
+            Assert.Matches("SubPayload""[^>]*value=""\{&quot;v&quot;:\$\$VALUE:\}""", sPage)
+            For Each sChecked As String In {"SubType_2", "SubRetain_1", "SubExtract_1"}
+                Assert.Matches(sChecked & """ value=""\d"" checked", sPage)
+            Next
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExecutedPubListPublishesItsRows()
+        Dim sTopic As String = NewTopic("out")
+        Dim lReceived As New List(Of String)
+        Dim c = PluginProcess.BrokerClient()
+        AddHandler c.MqttMsgPublishReceived, Sub(s, e)
+                                                 SyncLock lReceived
+                                                     lReceived.Add(e.Topic & "=" & Encoding.UTF8.GetString(e.Message))
+                                                 End SyncLock
+                                             End Sub
+        c.Subscribe({sTopic}, {CByte(0)})
+        Using p As PluginProcess = NewPlugin()
+            Dim sId As String = p.PageId(PAGE)
+            Post(p, sId, "PublistNew", "h7list")
+            Post(p, sId, "PublistSubstitution1", "on")
+            Post(p, sId, "Q0", sTopic & "=$$1:")
+            Assert.Contains("Q1", Post(p, sId, "Q1", sTopic & "=b=2"))
+            Post(p, sId, "ExecutePublist", "Execute")
+            PluginProcess.WaitFor(Function() lReceived.Count >= 2, 10, "the list was not published")
+            Assert.Equal({sTopic & "=on", sTopic & "=b=2"}, lReceived.ToArray)
+        End Using
+        c.Disconnect()
+    End Sub
+
+    <Fact>
+    Public Sub StatisticsCountOnThePollAndResetZeroesThem()
+        Dim sTopic As String = NewTopic("count")
+        ' Only associated topics are subscribed, so no other traffic is counted.
+        Using p As PluginProcess = NewPlugin("NoDiscovery=1")
+            Dim sId As String = p.PageId(PAGE)
+            Post(p, sId, "ManSource", sTopic)
+            PluginProcess.WaitFor(Function()
+                                      Publish(sTopic, "1")
+                                      Threading.Thread.Sleep(500)
+                                      Return DivOf(Post(p, sId, "updatecounts", ""), "ReceiveAcceptCount") <> "0"
+                                  End Function, 40, "the poll did not count the message")
+            Post(p, sId, "ResetStatistics", "Reset")
+            Dim sAnswer As String = Post(p, sId, "updatecounts", "")
+            Assert.Equal("0", DivOf(sAnswer, "ReceiveAcceptCount"))
+            Assert.Equal("0", DivOf(sAnswer, "MaxQueueDepthDiv"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HistoryShowsStoredMessagesWhenHistoryIsKept()
+        Dim sTopic As String = NewTopic("hist")
+        Using p As PluginProcess = NewPlugin("DaysOfHistory=1" & vbLf & "RetainSubscribeHistory=1")
+            Dim sId As String = p.PageId(PAGE)
+            Assert.Contains("HistoryDates", p.Get("MQTT%20Setup"))
+            Post(p, sId, "HistoryFilter1", sTopic.Split("/"c)(0))
+            PluginProcess.WaitFor(Function()
+                                      Publish(sTopic, "stored1")
+                                      Threading.Thread.Sleep(500)
+                                      Return DivOf(Post(p, sId, "ShowHistory", "x"), "HistWindowDiv").Contains("stored1")
+                                  End Function, 40, "the message did not show in the history")
+        End Using
+    End Sub
+
+    ''' <summary>Only the first key with the page id counts; a post without one, or with an
+    ''' unknown suffix, changes nothing; a row number outside the table is logged.</summary>
+    <Fact>
+    Public Sub PostsAreDecodedByPageIdSuffixAndRow()
+        Using p As PluginProcess = NewPlugin()
+            Dim sId As String = p.PageId(PAGE)
+            Assert.Equal(EMPTY_ANSWER, p.Post(PAGE, sId & "="))
+            Assert.Equal(EMPTY_ANSWER, Post(p, sId, "NoSuchControl", "1"))
+            Assert.Equal("", Post(p, sId, "A99999", "checked"))
+            Assert.Contains("PostBack " & sId & "A99999", p.Output)
+            p.Post(PAGE, sId & "DaysOfHistory=3&" & sId & "PeriodicStatusMinutes=7")
+            Assert.Contains("DaysOfHistory=""3""", Ini(p))
+            Assert.DoesNotContain("PeriodicStatusMinutes", Ini(p))
         End Using
     End Sub
 End Class
