@@ -82,6 +82,7 @@ Namespace HSCF.Communication.ScsServices.Service
                 End SyncLock
                 If name = "" Then
                     Reply(ctx, 200, "text/html; charset=utf-8", Utf8.GetBytes(HomePage()))
+                ElseIf ServeEvents(ctx, name) Then
                 ElseIf plugin IsNot Nothing AndAlso ctx.Request.HttpMethod = "POST" Then
                     Dim body As String
                     Using r As New StreamReader(ctx.Request.InputStream, Utf8)

@@ -281,12 +281,6 @@ Namespace HSCF.Communication.ScsServices.Service
             Return result.ToArray()
         End Function
 
-        ''' <summary>Logs the fired trigger (running the event's actions is not done yet).</summary>
-        Public Sub TriggerFire(plugInName As String, info As IPlugInAPI.strTrigActInfo) Implements IAppCallbackAPI.TriggerFire
-            WriteLog("Event", "Plug-in '" & plugInName & "' fired trigger " & info.TANumber & "." & info.SubTANumber &
-                     " (UID " & info.UID & ") of event " & info.evRef)
-        End Sub
-
     End Class
 
 End Namespace
