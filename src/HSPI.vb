@@ -1966,6 +1966,7 @@ Public Class HSPI
                         conn = New MyTrigger3MqttConnect
                         With conn
                             .TriggerUID = TrigInfo.UID
+                            .EvRef = TrigInfo.evRef
                             .TrigInfo = TrigInfo
 
                         End With
@@ -2450,6 +2451,9 @@ Public Class HSPI
 
                         Try
                             Add_Update_Trigger(evrec2)
+                            ' A new or changed timeout starts its countdown now, not only at the next start.
+                            If Not MqttTimeoutTimerDictionary.ContainsKey(evrec2.TriggerUID) Then MqttTimeoutTimerDictionary.Add(evrec2.TriggerUID, New MqttTimeoutTimer With {.UID = evrec2.TriggerUID})
+                            If evrec2.Timeout > 0 Then MqttTimeoutTimerDictionary(evrec2.TriggerUID).Start(evrec2.Timeout)
                             ok1 = SerializeTimeoutTrigger(evrec2, stmreturn.DataOut)
                             If Not ok1 Then stmreturn.sResult = "zalreVex Error, Serialization failed. Signal Trigger not added."
                         Catch ex As Exception
