@@ -249,9 +249,9 @@ Public Class HSPI
                     hsWritelogEx("zalreVex", "Move Data Folder ", ex.Message)
                 End Try
 
-                InitHW(port)
                 InitializeTriggers()
                 InitializeActions()
+                InitHW(port)
                 RegisterWebPage(MQTT_PAGE)
                 RegisterWebPage(BLE_PAGE)
                 RegisterWebPage(MQTT_DOC_PAGE)
