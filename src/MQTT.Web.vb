@@ -353,7 +353,6 @@ Partial Class MQTTASP
         'returns HTML of chart from png and a summary of plotted data
         'Display Chart
         sHTML = New StringBuilder
-        gChartModulo = (gChartModulo + 1) Mod 10    'browser may otherwise cache chart png file
         sHTML.Append("<center><p><img src='zalreVex/plot" & gChartModulo.ToString & ".png'></center>")
         'now add the table of values we are charting
         If (Line1info.VSP IsNot Nothing) OrElse (Line2Info.VSP IsNot Nothing) Then

@@ -337,8 +337,7 @@ Partial Class MQTTASP
                 End If
             End If
 
-            If fInternal Then 'invoked by build_page.asp from multi_chart_internal.html
-                fCounter = True
+            If fCounter Then 'a chart saved in the CHART section
                 ' The stored setting has the form "{key:value,...}"; the first and last characters
                 ' are dropped without checking them.
                 Dim ichartelement As String = schart.Substring(1, schart.Length - 2)  'strip leading and trailing "{" "}"
