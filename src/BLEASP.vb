@@ -558,7 +558,7 @@ Class BLEASP
 
             ' Names with "-" at positions 2, 5 and 8 have the address shape, for example
             ' "12-34-56-78-9A-BC". They are not republished as names; every other name is.
-            If sName.Substring(2, 1) = "-" AndAlso sName.Substring(5, 1) = "-" AndAlso sName.Substring(8, 1) = "-" Then
+            If Mid(sName, 3, 1) = "-" AndAlso Mid(sName, 6, 1) = "-" AndAlso Mid(sName, 9, 1) = "-" Then
 
 
             Else
@@ -698,10 +698,10 @@ Class BLEASP
                 PageViewingOptions(sbT)
                 sbT.Append("</td></tr><tr><td>")
 
-                .Append(clsPageBuilder.DivStart("ScannerConfigDiv", ""))
+                sbT.Append(clsPageBuilder.DivStart("ScannerConfigDiv", ""))
                 ConfigButton(sbT, True)
-                .Append(clsPageBuilder.DivEnd)
-                .Append("</td></tr><tr><td>")
+                sbT.Append(clsPageBuilder.DivEnd)
+                sbT.Append("</td></tr><tr><td>")
 
                 sbT.Append("<p><table  align='center' frame='void'><tr>")
                 bC = New clsJQuery.jqButton(MyPageId & "ShowBeaconTable", "Refresh Beacon Locations Table", "BLE", False)
@@ -858,7 +858,7 @@ Class BLEASP
         For iRow = 0 To oBLEdata.Length - 1
             Dim sName As String = oBLEdata(iRow).Name
 
-            If Not bAll AndAlso (Not sName.Substring(2, 1) = "-" OrElse Not sName.Substring(5, 1) = "-" OrElse Not sName.Substring(8, 1) = "-") Then
+            If Not bAll AndAlso (Not Mid(sName, 3, 1) = "-" OrElse Not Mid(sName, 6, 1) = "-" OrElse Not Mid(sName, 9, 1) = "-") Then
             Else
                 For Each sKey In BLEScanList
 
@@ -1842,11 +1842,12 @@ Class BLEASP
 
     ''' <summary>
     ''' Group-wide command. Topic is &lt;group&gt;/cmnd/&lt;name&gt;, QoS 1, not retained. Nothing
-    ''' is sent while the group topic is empty.
+    ''' is sent while the group topic is empty. A setting that is Nothing (Replace gives Nothing for
+    ''' an empty INI value) goes out as an empty payload.
     ''' </summary>
     Private Sub PublishBLE(sTopic As String, sPayload As String)
         If gBeaconGroup <> "" Then
-            oMQTTClient.Publish(gBeaconGroup & "/cmnd/" & sTopic, System.Text.Encoding.UTF8.GetBytes(sPayload), 1, False)
+            oMQTTClient.Publish(gBeaconGroup & "/cmnd/" & sTopic, System.Text.Encoding.UTF8.GetBytes(If(sPayload, "")), 1, False)
         End If
 
 

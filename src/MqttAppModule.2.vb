@@ -509,15 +509,15 @@ Partial Module MqttAppModule
             If sProperty = "LWT" Then
                 arrBLEScannerLWT(iLocationNum) = sValue
                 gScannerRefresh = True
-            ElseIf sProperty <> "UPTIME" AndAlso sProperty <> "STATE" AndAlso sProperty <> "SENSOR" AndAlso sProperty.Length >= 4 AndAlso sProperty.Substring(0, 4) <> "CMND" Then
+            ElseIf sProperty <> "UPTIME" AndAlso sProperty <> "STATE" AndAlso sProperty <> "SENSOR" AndAlso (sProperty.Length < 4 OrElse sProperty.Substring(0, 4) <> "CMND") Then
                 'So, its a device name, so compile the list of available devices of this location.
                 If BLEScanList.Contains(sTopic) = False Then
                     BLEScanList.Add(sTopic)
                 End If
 
-                ' This matches topics ending in "Zone" plus exactly one more character, e.g.
-                ' "…/Zone1". The preceding segments guarantee at least five characters.
-                If gBeaconAutoChartUpdate = True AndAlso sTopic.Substring(sTopic.Length - 5, 4) = "Zone" Then
+                ' This matches keys ending in "Zone", e.g. "…/Phone:Location:Zone". The preceding
+                ' segments guarantee at least four characters.
+                If gBeaconAutoChartUpdate = True AndAlso sTopic.Substring(sTopic.Length - 4, 4) = "Zone" Then
                     If BeaconZoneDictionary.ContainsKey(sTopic) Then
                         sCurrentValue = BeaconZoneDictionary.Item(sTopic)
                         If sValue <> sCurrentValue Then

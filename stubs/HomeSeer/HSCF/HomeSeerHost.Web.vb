@@ -1,7 +1,8 @@
 ' Stand-in for the HomeSeer server (not the real HomeSeer): its web server, on loopback. The port is
 ' WebPort in [Settings] of Config/HomeSeer.ini (default 8088). GET /<page>?<query> of a registered
 ' page gives the plug-in's GetPagePlugin, POST /<page> its PostBackProc; GET / is a plain home page
-' (links and devices); any other path is a file under html/.
+' (links, devices with their controls, forms to set a device's value or string and to add a device;
+' its forms POST to /); any other path is a file under html/.
 
 Imports System.Collections.Generic
 Imports System.IO
@@ -81,7 +82,13 @@ Namespace HSCF.Communication.ScsServices.Service
                     If mPages.TryGetValue(name, owner) Then plugin = FindPlugin(owner)
                 End SyncLock
                 If name = "" Then
-                    Reply(ctx, 200, "text/html; charset=utf-8", Utf8.GetBytes(HomePage()))
+                    Dim done As String = ""
+                    If ctx.Request.HttpMethod = "POST" Then
+                        Using r As New StreamReader(ctx.Request.InputStream, Utf8)
+                            done = HomeForm(System.Web.HttpUtility.ParseQueryString(r.ReadToEnd()))
+                        End Using
+                    End If
+                    Reply(ctx, 200, "text/html; charset=utf-8", Utf8.GetBytes(HomePage(done)))
                 ElseIf plugin IsNot Nothing AndAlso ctx.Request.HttpMethod = "POST" Then
                     Dim body As String
                     Using r As New StreamReader(ctx.Request.InputStream, Utf8)
@@ -137,23 +144,92 @@ Namespace HSCF.Communication.ScsServices.Service
             Return WebUtility.HtmlEncode(If(s, ""))
         End Function
 
-        ''' <summary>The registered links and the devices.</summary>
-        Private Function HomePage() As String
+        ''' <summary>The home page's forms. "control" (an index into CAPIGetControl of "ref", with
+        ''' "value" for a range control) goes to CAPIControlHandler; "setvalue"/"setstring" set the
+        ''' value or string of "ref" (HSEvent to registered plug-ins); "add" makes a device named
+        ''' "name" in "location". Returns what was done, for the page.</summary>
+        Private Function HomeForm(f As Specialized.NameValueCollection) As String
+            Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+            If f("add") IsNot Nothing Then
+                If String.IsNullOrWhiteSpace(f("name")) Then Return "A new device needs a name"
+                Dim newRef As Integer = NewDeviceRef(f("name").Trim())
+                Device(newRef).mLocation = If(f("location"), "").Trim()
+                Return "Device " & newRef & " added"
+            End If
+            Dim ref As Integer
+            If Not Integer.TryParse(f("ref"), ref) OrElse Device(ref) Is Nothing Then Return "No device with ref " & f("ref")
+            Dim value As Double
+            Dim isNumber As Boolean = Double.TryParse(f("value"), Globalization.NumberStyles.Float, inv, value)
+            If f("control") IsNot Nothing Then
+                Dim controls As CAPI.CAPIControl() = CAPIGetControl(ref)
+                Dim i As Integer
+                If Not Integer.TryParse(f("control"), i) OrElse i < 0 OrElse i >= controls.Length Then Return "Device " & ref & " has no control " & f("control")
+                Dim c As CAPI.CAPIControl = controls(i)
+                If c.Range IsNot Nothing AndAlso isNumber Then
+                    c.ControlValue = value
+                    c.Label = DeviceVSP_GetStatus(ref, value, ePairStatusControl.Control)
+                End If
+                CAPIControlHandler(c)
+                Return "Device " & ref & ": control """ & c.Label & """ (" & c.ControlValue.ToString(inv) & ") sent"
+            ElseIf f("setvalue") IsNot Nothing Then
+                If Not isNumber Then Return "Not a number: " & f("value")
+                SetDeviceValueByRef(ref, value, True)
+                Return "Device " & ref & " value set to " & value.ToString(inv)
+            ElseIf f("setstring") IsNot Nothing Then
+                SetDeviceString(ref, f("string"), True)
+                Return "Device " & ref & " string set to """ & f("string") & """"
+            End If
+            Return ""
+        End Function
+
+        ''' <summary>A form posting to the home page: the hidden fields (name, value, name, value, ...)
+        ''' and the given inner HTML.</summary>
+        Private Shared Function HomeFormHtml(hidden As String(), inner As String) As String
+            Dim sb As New StringBuilder("<form method=""post"" action=""/"" style=""display:inline"">")
+            For i As Integer = 0 To hidden.Length - 2 Step 2
+                sb.Append("<input type=""hidden"" name=""").Append(Html(hidden(i))).Append(""" value=""").Append(Html(hidden(i + 1))).Append(""">")
+            Next
+            Return sb.Append(inner).Append("</form> ").ToString
+        End Function
+
+        ''' <summary>The registered links, the devices with a form per control, and the forms to set a
+        ''' device's value or string and to add a device; done is what the posted form did.</summary>
+        Private Function HomePage(Optional done As String = "") As String
+            Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
             Dim sb As New StringBuilder
             sb.Append(GetPageHeader("Home", "HomeSeer stand-in", "", "", False, True, False, False, False))
-            sb.Append("<h1>HomeSeer stand-in</h1><h2>Pages</h2><ul>")
+            sb.Append("<h1>HomeSeer stand-in</h1>")
+            If done <> "" Then sb.Append("<p id=""done""><b>").Append(Html(done)).Append("</b></p>")
+            sb.Append("<h2>Pages</h2><ul>")
             SyncLock mPages
                 For Each l As WebPageDesc In mLinks.Concat(mConfigLinks)
                     sb.Append("<li><a href=""/").Append(Html(Uri.EscapeUriString(l.link))).Append(""">").Append(Html(If(String.IsNullOrEmpty(l.linktext), l.link, l.linktext))).Append("</a></li>")
                 Next
             End SyncLock
-            sb.Append("</ul><h2>Devices</h2><table border=""1"" cellpadding=""3""><tr><th>Ref</th><th>Name</th><th>Location</th><th>Value</th><th>String</th><th>Last change</th></tr>")
+            sb.Append("</ul><h2>Devices</h2><table border=""1"" cellpadding=""3""><tr><th>Ref</th><th>Name</th><th>Location</th><th>Value</th><th>String</th><th>Last change</th><th>Control</th></tr>")
+            Dim options As New StringBuilder
             For Each dv As DeviceClass In AllDevices()
                 sb.Append("<tr><td>").Append(dv.mRef).Append("</td><td>").Append(Html(dv.mName)).Append("</td><td>").Append(Html(Trim(dv.mLocation2 & " " & dv.mLocation))).
-                   Append("</td><td>").Append(Html(dv.mValue.ToString(Globalization.CultureInfo.InvariantCulture))).Append("</td><td>").Append(Html(dv.mString)).
-                   Append("</td><td>").Append(dv.mLastChange.ToString("yyyy-MM-dd HH:mm:ss")).Append("</td></tr>")
+                   Append("</td><td>").Append(Html(dv.mValue.ToString(inv))).Append("</td><td>").Append(Html(dv.mString)).
+                   Append("</td><td>").Append(dv.mLastChange.ToString("yyyy-MM-dd HH:mm:ss")).Append("</td><td>")
+                Dim controls As CAPI.CAPIControl() = CAPIGetControl(dv.mRef)
+                For i As Integer = 0 To controls.Length - 1
+                    Dim c As CAPI.CAPIControl = controls(i)
+                    Dim inner As String = "<button>" & Html(c.Label) & "</button>"
+                    If c.Range IsNot Nothing Then
+                        inner = Html(c.Range.RangeStart.ToString(inv) & ".." & c.Range.RangeEnd.ToString(inv)) &
+                            " <input name=""value"" size=""5"" value=""" & Html(c.ControlValue.ToString(inv)) & """><button>Set</button>"
+                    End If
+                    sb.Append(HomeFormHtml({"ref", dv.mRef.ToString, "control", i.ToString}, inner))
+                Next
+                sb.Append("</td></tr>")
+                options.Append("<option value=""").Append(dv.mRef).Append(""">").Append(dv.mRef).Append(" ").Append(Html(dv.mName)).Append("</option>")
             Next
-            sb.Append("</table>")
+            sb.Append("</table><h2>Set a device's value or string</h2>")
+            sb.Append(HomeFormHtml({}, "<select name=""ref"">" & options.ToString & "</select> value <input name=""value"" size=""8""><button name=""setvalue"" value=""1"">Set value</button>" &
+                " string <input name=""string"" size=""20""><button name=""setstring"" value=""1"">Set string</button>"))
+            sb.Append("<h2>Add a device</h2>")
+            sb.Append(HomeFormHtml({}, "name <input name=""name"" size=""20""> location <input name=""location"" size=""12""><button name=""add"" value=""1"">Add</button>"))
             sb.Append(GetPageFooter(False))
             Return sb.ToString
         End Function
