@@ -12,7 +12,7 @@ Public Class WebFrontTests
     Private ReadOnly sGroup As String = "blegroup" & Guid.NewGuid.ToString("N").Substring(0, 8)
 
     Private Function BleIni(Optional sMore As String = "") As String
-        Return "MQTTCLIENTID=" & sRoot & vbLf & "BeaconTopic=" & sRoot & vbLf & "BeaconGroup=" & sGroup & vbLf & sMore
+        Return "BeaconTopic=" & sRoot & vbLf & "BeaconGroup=" & sGroup & vbLf & sMore
     End Function
 
     ''' <summary>"topic payload" of each message on the topics, from the time of the call.</summary>
@@ -93,7 +93,7 @@ Public Class WebFrontTests
 
     <Fact>
     Public Sub HomePageControlOfAPluginDeviceGoesToSetIOMulti()
-        Using p As New PluginProcess("MQTTCLIENTID=" & sRoot & vbLf & "CreateStatusDevices=1" & vbLf & "DebugLog=1" & vbLf)
+        Using p As New PluginProcess("CreateStatusDevices=1" & vbLf & "DebugLog=1" & vbLf)
             Dim m = Text.RegularExpressions.Regex.Match(p.Get(""), "<td>(\d+)</td><td>MQTT Statistics</td>.*?name=""control"" value=""(\d+)""><button>Suspend<")
             Assert.True(m.Success)
             Dim sRef As String = m.Groups(1).Value
@@ -104,15 +104,16 @@ Public Class WebFrontTests
         End Using
     End Sub
 
-    ''' <summary>The doc page is the setup page with the help form; the next page poll (the BLE page's
-    ''' postBackProc) answers with the script that submits it.</summary>
+    ''' <summary>The doc page is the setup page with the help form; its first poll answers with the
+    ''' script that submits the form.</summary>
     <Fact>
     Public Sub MqttDocPageComesUpAndTheNextPollOpensTheHelp()
-        Using p As New PluginProcess(BleIni())
+        Using p As New PluginProcess
             Dim sDoc As String = p.Get("MQTT%20Doc")
             Assert.Contains("<form id='help' target = '_blank' action='zalreVex/zalreVex.pdf'>", sDoc)
             Assert.Contains("General", sDoc)
-            Dim sAnswer As String = p.Post("BLE", p.PageId("BLE") & "updatecounts=")
+            Dim sId As String = Text.RegularExpressions.Regex.Match(sDoc, "name=""(I\d{9})").Groups(1).Value
+            Dim sAnswer As String = p.Post("MQTT Setup", sId & "updatecounts=")
             Assert.Contains("[""executefunction"",""document.getElementById('help').submit();""]", sAnswer)
             Assert.True(p.Stop())
         End Using

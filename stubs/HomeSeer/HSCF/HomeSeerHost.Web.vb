@@ -89,6 +89,7 @@ Namespace HSCF.Communication.ScsServices.Service
                         End Using
                     End If
                     Reply(ctx, 200, "text/html; charset=utf-8", Utf8.GetBytes(HomePage(done)))
+                ElseIf ServeEvents(ctx, name) Then
                 ElseIf plugin IsNot Nothing AndAlso ctx.Request.HttpMethod = "POST" Then
                     Dim body As String
                     Using r As New StreamReader(ctx.Request.InputStream, Utf8)
@@ -200,7 +201,7 @@ Namespace HSCF.Communication.ScsServices.Service
             sb.Append(GetPageHeader("Home", "HomeSeer stand-in", "", "", False, True, False, False, False))
             sb.Append("<h1>HomeSeer stand-in</h1>")
             If done <> "" Then sb.Append("<p id=""done""><b>").Append(Html(done)).Append("</b></p>")
-            sb.Append("<h2>Pages</h2><ul>")
+            sb.Append("<p><a href=""/Events"">Events</a> | <a href=""/PluginFunction"">PluginFunction</a></p><h2>Pages</h2><ul>")
             SyncLock mPages
                 For Each l As WebPageDesc In mLinks.Concat(mConfigLinks)
                     sb.Append("<li><a href=""/").Append(Html(Uri.EscapeUriString(l.link))).Append(""">").Append(Html(If(String.IsNullOrEmpty(l.linktext), l.link, l.linktext))).Append("</a></li>")
