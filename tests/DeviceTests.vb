@@ -169,4 +169,88 @@ Public Class DeviceTests
             Assert.DoesNotContain("Update Accepted", BrokerTests.DebugLog(p))
         End Using
     End Sub
+    ''' <summary>Refs of the devices with this name and location, from the home page.</summary>
+    Private Shared Function Refs(p As PluginProcess, sName As String, sLocation As String) As List(Of String)
+        Return Regex.Matches(p.Get(""), "<td>(\d+)</td><td>" & Regex.Escape(sName) & "</td><td>" & sLocation & "</td>").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList
+    End Function
+
+    ''' <summary>Controlling a plug-in device publishes its command topic with the payload template.</summary>
+    <Fact>
+    Public Sub ControlOfAPluginDevicePublishesItsCommand()
+        Dim sPrefix As String = BrokerTests.NewPrefix(), sId As String = Nothing
+        Using p As PluginProcess = Ready(sPrefix, sId)
+            Post(p, sId, "ManSource", sPrefix & "/num")
+            Post(p, sId, "SubTopic", sPrefix & "/cmd")
+            Post(p, sId, "SubPayload", "{""set"":$$VALUE:}")
+            Dim q = EventTests.Listen(sPrefix & "/cmd")
+            p.Post("", "control=0&value=55&ref=" & Refs(p, "num", sPrefix)(0))
+            PluginProcess.WaitFor(Function() q.Contains("{""set"":55}"), 10, "the command was not published")
+        End Using
+    End Sub
+
+    ''' <summary>An associated HomeSeer device publishes value, string and log changes under STAT/ with
+    ''' its topic and payload templates; after a restart all three are registered again. The log
+    ''' change comes from controlling a device logged under the same location and name.</summary>
+    <Fact>
+    Public Sub AssociatedDeviceChangesArePublishedAlsoAfterARestart()
+        Dim sPrefix As String = BrokerTests.NewPrefix(), sId As String = Nothing
+        Using p As PluginProcess = Ready(sPrefix, sId, "STAT=1")
+            Dim sRef As String = Regex.Match(p.Post("", "add=1&name=lamp&location=" & sPrefix), "Device (\d+) added").Groups(1).Value
+            Post(p, sId, "ManSource", sPrefix & "/lamp")
+            Post(p, sId, "SubTopic", sPrefix & "/cmd")
+            Post(p, sId, "PubRef", sRef)
+            Post(p, sId, "PubTopic", sPrefix & "/$$NAME:/state")
+            Post(p, sId, "PubTemplate", "$$VALUE:;$$STRING:")
+            Post(p, sId, "PubStringChange", "checked")
+            Post(p, sId, "PubLogChange", "checked")
+            Dim q = EventTests.Listen("STAT/" & sPrefix & "/lamp/state")
+            Threading.Thread.Sleep(11000) ' the connection thread registers the value callback
+            p.Post("", "setvalue=1&value=42&ref=" & sRef)
+            PluginProcess.WaitFor(Function() q.Contains("42;"), 10, "the value change was not published")
+            p.Post("", "setstring=1&string=bright&ref=" & sRef)
+            PluginProcess.WaitFor(Function() q.Contains("42;bright"), 10, "the string change was not published")
+            Assert.True(p.Stop())
+            p.Start()
+            Dim sOther As String = Refs(p, "lamp", sPrefix)(1)
+            PluginProcess.WaitFor(Function()
+                                      p.Post("", "control=0&value=7&ref=" & sOther)
+                                      Threading.Thread.Sleep(300)
+                                      Return q.Count > 2
+                                  End Function, 30, "the log change was not published after the restart")
+            p.Post("", "setvalue=1&value=43&ref=" & sRef)
+            PluginProcess.WaitFor(Function() q.Contains("43;bright"), 10, "the value change was not published after the restart")
+        End Using
+    End Sub
+
+    ''' <summary>Statistics devices are made and count accepted messages; the parent's Suspend stops
+    ''' the updates and Resume starts them.</summary>
+    <Fact>
+    Public Sub StatisticsDevicesUpdateUntilTheParentSuspendsThem()
+        Dim sPrefix As String = BrokerTests.NewPrefix(), sId As String = Nothing
+        Using p As PluginProcess = Ready(sPrefix, sId, "CreateStatusDevices=1")
+            Post(p, sId, "ManSource", sPrefix & "/s")
+            Dim sParent As String = Refs(p, "MQTT Statistics", "MQTT")(0)
+            For Each sStep As String() In {({"1", "a", "a"}), ({"0", "b", "a"}), ({"1", "c", "c"})}
+                p.Post("", "control=" & sStep(0) & "&ref=" & sParent)
+                BrokerTests.Publish(sPrefix & "/s", sStep(1))
+                Threading.Thread.Sleep(1500)
+                Assert.Equal(sStep(2), Device(p, "MQTT/Last Received Accepted Payload")(1))
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>PeriodicStatusMinutes republishes each accepted send entry under INFO/.</summary>
+    <Fact>
+    Public Sub PeriodicStatusRepublishesAcceptedSendEntries()
+        Dim sPrefix As String = BrokerTests.NewPrefix(), sId As String = Nothing
+        Using p As PluginProcess = Ready(sPrefix, sId, "PeriodicStatusMinutes=0.02" & vbLf & "INFO=1")
+            Dim sRef As String = Regex.Match(p.Post("", "add=1&name=pump&location=" & sPrefix), "Device (\d+) added").Groups(1).Value
+            p.Post("", "setvalue=1&value=5&ref=" & sRef)
+            Post(p, sId, "PubRef", sRef)
+            Post(p, sId, "PubTopic", sPrefix & "/pump")
+            Dim q = EventTests.Listen("INFO/" & sPrefix & "/pump")
+            PluginProcess.WaitFor(Function() q.Count >= 2, 10, "the status was not republished")
+            Assert.Equal("5", q.First)
+        End Using
+    End Sub
 End Class
