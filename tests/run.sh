@@ -6,7 +6,7 @@ cd "$(dirname "$0")"
 dotnet build -v q -nologo
 runner=$(find "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48" -name xunit.console.exe)
 status=0
-MONO_IOMAP=all mono "$runner" bin/Debug/net48/GALRIRIA.Tests.dll -noshadow -xml /tmp/zalreVex-tests.xml || status=$?
+MONO_IOMAP=all timeout 3600 mono "$runner" bin/Debug/net48/GALRIRIA.Tests.dll -noshadow -noappdomain -xml /tmp/zalreVex-tests.xml || status=$?
 python3 - <<'PY'
 import xml.etree.ElementTree as E
 a = E.parse("/tmp/zalreVex-tests.xml").getroot().find("assembly")
