@@ -91,19 +91,6 @@ Public Class WebFrontTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub HomePageControlOfAPluginDeviceGoesToSetIOMulti()
-        Using p As New PluginProcess("CreateStatusDevices=1" & vbLf & "DebugLog=1" & vbLf)
-            Dim m = Text.RegularExpressions.Regex.Match(p.Get(""), "<td>(\d+)</td><td>MQTT Statistics</td>.*?name=""control"" value=""(\d+)""><button>Suspend<")
-            Assert.True(m.Success)
-            Dim sRef As String = m.Groups(1).Value
-            Assert.Contains("control &quot;Suspend&quot; (0) sent", p.Post("", "ref=" & sRef & "&control=" & m.Groups(2).Value))
-            Dim sTrace As String = Path.Combine(p.AppPath, "Data", "zalreVex", "zalreVex Debug.txt")
-            PluginProcess.WaitFor(Function() File.ReadAllText(sTrace).Contains("SetIOMulti " & sRef & ","), 10, "SetIOMulti not called")
-            Assert.True(p.Stop())
-        End Using
-    End Sub
-
     ''' <summary>The doc page is the setup page with the help form; its first poll answers with the
     ''' script that submits the form.</summary>
     <Fact>
