@@ -128,8 +128,10 @@ Public Class DeviceTests
             Threading.Thread.Sleep(2000)
             BrokerTests.Publish(sPrefix & "/m", "106")
             WaitValue(p, sPrefix & "/m", "106")
+            ' The plug-in counts whole seconds between its own clock readings, one fewer than the shown times may differ by.
             Dim iSeconds As Integer = CInt((LastChange(p, sPrefix & "/m") - dFirst).TotalSeconds)
-            WaitValue(p, sPrefix & "/m Rate", (6 / iSeconds * 3600).ToString(Globalization.CultureInfo.InvariantCulture))
+            Dim aRates() As String = {(6 / iSeconds * 3600).ToString(Globalization.CultureInfo.InvariantCulture), (6 / (iSeconds - 1) * 3600).ToString(Globalization.CultureInfo.InvariantCulture)}
+            PluginProcess.WaitFor(Function() Array.IndexOf(aRates, Device(p, sPrefix & "/m Rate")(0)) >= 0, 20, "the rate did not become " & aRates(0))
             WaitValue(p, sPrefix & "/m Accum", "206")
         End Using
     End Sub

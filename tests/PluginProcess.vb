@@ -45,6 +45,11 @@ Public Class PluginProcess
         oProcess.BeginOutputReadLine()
         oProcess.BeginErrorReadLine()
         WaitFor(Function() Output.Contains("registered with HomeSeer"), 60, "the plug-in did not start")
+        ' On the test broker, messages are only received once the connection and its subscription are up.
+        If File.ReadAllText(Path.Combine(AppPath, "Config", "zalreVex.ini")).Contains("MQTTBrokerPort=1883") Then
+            WaitFor(Function() Output.Contains("MQTTClient is Connected"), 30, "the plug-in did not connect to the broker")
+            Threading.Thread.Sleep(500)
+        End If
     End Sub
 
     Private Sub SyncLockAppend(s As String)
