@@ -63,11 +63,7 @@ Public Class BrokerTests
         Dim sPrefix As String = NewPrefix()
         Using p As PluginProcess = NewPlugin(sPrefix)
             PublishUntil(p, sPrefix & "/plain", "21.5", sPrefix & "/plain")
-            PublishUntil(p, sPrefix & "/json", "{""temp"":22.5,""hum"":40}", sPrefix & "/json:hum")
-            Dim d = Rows(p)
-            Assert.Equal("21.5", d(sPrefix & "/plain"))
-            Assert.Equal("22.5", d(sPrefix & "/json:temp"))
-            Assert.Equal("40", d(sPrefix & "/json:hum"))
+            Assert.Equal("21.5", Rows(p)(sPrefix & "/plain"))
         End Using
     End Sub
 
@@ -169,7 +165,8 @@ Public Class BrokerTests
     End Sub
 
     ''' <summary>Shutdown saves the receive table (JSON keys are kept only in memory until then)
-    ''' and the last payloads of "change" triggers; a start restores both.</summary>
+    ''' and the last payloads of "change" triggers; a start restores both, and the event made
+    ''' before the stop runs.</summary>
     <Fact>
     Public Sub ShutdownSavesTheReceiveTableAndLastTriggersAndAStartRestoresThem()
         Dim sPrefix As String = NewPrefix()

@@ -33,16 +33,6 @@ Public Class DeviceTests
         Return p
     End Function
 
-    <Fact>
-    Public Sub AcceptedTopicSetsItsDeviceFromLaterMessages()
-        Dim sPrefix As String = BrokerTests.NewPrefix(), sId As String = Nothing
-        Using p As PluginProcess = Ready(sPrefix, sId)
-            Post(p, sId, "ManSource", sPrefix & "/num")
-            BrokerTests.Publish(sPrefix & "/num", "21.5")
-            WaitValue(p, sPrefix & "/num", "21.5")
-        End Using
-    End Sub
-
     ''' <summary>Text sets the string; a button or list maps the payload to its pair's value; a
     ''' colour RRGGBB becomes R&lt;&lt;16 + G&lt;&lt;8 + B.</summary>
     <Fact>

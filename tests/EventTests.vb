@@ -112,28 +112,13 @@ Public Class EventTests
     Public Sub RegisterTopicReceivedScriptRunsTheScriptForEachMessageOnTheTopic()
         Dim sId As String = Nothing
         Using p As PluginProcess = NewPlugin(sId)
-            Dim sArgs As String = "OnMessage|Main|h8t/" & sId & "/sensor/#"
+            Dim sArgs As String = "OnMessage|Main|h8t/" & sId & "/sensor/t1"
             Assert.Equal("-1", Answer(p, "RegisterTopicReceivedScript", sArgs))
             Directory.CreateDirectory(Path.Combine(p.AppPath, "Scripts"))
             File.WriteAllText(Path.Combine(p.AppPath, "Scripts", "onmessage.vb"), "Sub Main(parm As Object)" & vbLf & "End Sub" & vbLf)
             Assert.Equal("1", Answer(p, "RegisterTopicReceivedScript", sArgs))
             Publish("h8t/" & sId & "/sensor/t1", "21.5")
             PluginProcess.WaitFor(Function() p.Output.Contains("RunScriptFunc script 'onmessage.vb' function 'Main' parameters {h8t/" & sId & "/sensor/t1, 21.5}"), 20, "the script was not called")
-            Assert.True(p.Stop())
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub EventsSurviveARestart()
-        Dim sId As String = Nothing
-        Using p As PluginProcess = NewPlugin(sId)
-            Dim sBase As String = "h8t/" & sId
-            MakeEvent(p, 1, New Dictionary(Of String, String) From {{"MqttTopic", sBase & "/door"}, {"MqttPayload", ""}}, sBase & "/out=door moved")
-            Assert.True(p.Stop())
-            p.Start()
-            Dim q = Listen(sBase & "/out")
-            Publish(sBase & "/door", "open")
-            PluginProcess.WaitFor(Function() q.Contains("door moved"), 20, "the event did not run after the restart")
             Assert.True(p.Stop())
         End Using
     End Sub

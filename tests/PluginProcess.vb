@@ -115,6 +115,10 @@ Public Class PluginProcess
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If oProcess IsNot Nothing AndAlso Not oProcess.HasExited Then oProcess.Kill()
+        If oProcess IsNot Nothing AndAlso Not oProcess.HasExited Then
+            oProcess.Kill()
+            oProcess.WaitForExit()
+        End If
+        Directory.Delete(AppPath, True)
     End Sub
 End Class

@@ -3,8 +3,7 @@ Imports System.IO
 Imports System.Text
 Imports Xunit
 
-''' <summary>The pages as a browser uses them: the BLE page (job 14), the stand-in's home page and
-''' the MQTT Doc page (job 18).</summary>
+''' <summary>The pages as a browser uses them: the BLE page (job 14) and the MQTT Doc page (job 18).</summary>
 Public Class WebFrontTests
     Implements IDisposable
     Private ReadOnly oClients As New List(Of uPLibrary.Networking.M2Mqtt.MqttClient)
