@@ -473,7 +473,7 @@ Class BLEASP
                     ElseIf atr = "8" Then
                         Dim sParts() As String = Split(sNewText, ",")
                         If sParts.Length = 2 Then
-                            If IsNumeric(CBool(sParts(0)) AndAlso IsNumeric(sParts(1))) Then
+                            If IsNumeric(sParts(0)) AndAlso IsNumeric(sParts(1)) Then
 
                                 Dim X As Integer = CInt(sParts(0))
                                 Dim Y As Integer = CInt(sParts(1))
@@ -601,7 +601,7 @@ Class BLEASP
             ' Checked before "Chart", so a query holding both words draws the current-location
             ' chart.
             If InStr(sQueryString, "Beacon") > 0 Then
-                Return BeaconUpdate(MqttAppModule.ReturnTypes.HTML)
+                Return BuildBeacon(MqttAppModule.ReturnTypes.HTML)
             End If
             iPos = InStr(sQueryString, "Chart")
             If iPos > 0 Then

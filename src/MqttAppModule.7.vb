@@ -148,6 +148,8 @@ Partial Module MqttAppModule
         gBeaconRejectOverride = (Replace(hs.GetINISetting("General", BEACONDISPLAYOVERRIDE, "0", MQTT_INI_FILE), Chr(34), "") = "1")
         gMasterScanner = Replace(hs.GetINISetting("General", SCANNERMASTER, "0", MQTT_INI_FILE), Chr(34), "")
         gBeaconRetain = Replace(hs.GetINISetting("General", SCANNERRETAIN, "0", MQTT_INI_FILE), Chr(34), "")
+        gBeaconDropout = Replace(hs.GetINISetting("General", BEACONDROPOUT, "", MQTT_INI_FILE), Chr(34), "")
+        gSelectedScanner = Replace(hs.GetINISetting("General", SCANNERMASTERRADIO, "1", MQTT_INI_FILE), Chr(34), "")
 
         Dim s1 As String = Replace(hs.GetINISetting("General", "StatisticsParentRef", "", MQTT_INI_FILE), Chr(34), "")
         If IsNumeric(s1) Then

@@ -68,6 +68,9 @@ Public Class ChartTests
                                       Return CountWhite(PngPath(p, sCurrent), New Rectangle(150, 150, 300, 300)) > 20
                                   End Function, 20, "no beacon in the Current chart " & sCurrent)
             AssertLineDrawn(p, sCurrent, New Rectangle(150, 150, 300, 300))
+            ' The scanner-ID popup draws the scanners as (yellow) squares sized from the beacons.
+            Dim sPopup As String = Regex.Match(p.Get("BLE?Beacon=current"), "plot\d\.png").Value
+            Assert.True(CountWhite(PngPath(p, sPopup), New Rectangle(0, 0, 600, 600), True) > 200, "no scanner squares in " & sPopup)
             ' 24 hours of the beacon's history from the selected scanner.
             Dim s24 As String = p.Get("BLE?Chart=a1b2c3d4e5f6")
             AssertLineDrawn(p, Regex.Match(s24, "plot\d\.png").Value, New Rectangle(100, 100, 400, 400))
@@ -111,13 +114,13 @@ Public Class ChartTests
         Assert.True(CountWhite(PngPath(p, sFile), rPlot) > 20, sFile & " shows no series")
     End Sub
 
-    Private Shared Function CountWhite(sPath As String, r As Rectangle) As Integer
+    Private Shared Function CountWhite(sPath As String, r As Rectangle, Optional bYellow As Boolean = False) As Integer
         Using bmp As New Bitmap(sPath)
             Dim n As Integer = 0
             For x As Integer = r.Left To r.Right - 1
                 For y As Integer = r.Top To r.Bottom - 1
                     Dim c As Color = bmp.GetPixel(x, y)
-                    If c.R > 200 AndAlso c.G > 200 AndAlso c.B > 200 Then n += 1
+                    If c.R > 200 AndAlso c.G > 200 AndAlso (c.B > 200) <> bYellow Then n += 1
                 Next
             Next
             Return n

@@ -71,6 +71,14 @@ Public Class WebFrontTests
             Report("Kitchen", "12:34:56:78:9A:BC", "Hall")
             Report("Kitchen", "12:34:56:78:9A:BC", "Den")
             PluginProcess.WaitFor(Function() p.Post("BLE", sId & "updatecounts=").Contains("BeaconWindowDiv"), 10, "zone change did not redraw the chart")
+            ' A scanner location is published only when both parts are numbers; bad ones are ignored.
+            Dim q = Listen(sRoot & "/1/cmnd/#")
+            For Each sXY As String In {"abc,5", "5,abc", "3,4"}
+                p.Post("BLE", sId & "F81=" & sXY)
+            Next
+            PluginProcess.WaitFor(Function() q.Contains(sRoot & "/1/cmnd/ScannerLocation 1,3,4"), 10, "scanner location not published")
+            Assert.Single(q)
+            Assert.DoesNotContain("PostBack", p.Output)
             Assert.True(p.Stop())
         End Using
     End Sub
@@ -85,8 +93,17 @@ Public Class WebFrontTests
             p.Start()
             Assert.Contains("AA:BB:CC:DD:EE:01", p.Get("BLE"))
             Dim q = Listen(sGroup & "/cmnd/#")
-            p.Post("BLE", p.PageId("BLE") & "ScannerConfigButton=Publish")
+            Dim sId As String = p.PageId("BLE")
+            p.Post("BLE", sId & "ScannerConfigButton=Publish")
             PluginProcess.WaitFor(Function() q.Contains(sGroup & "/cmnd/BeaconName AA:BB:CC:DD:EE:01,T1"), 15, "beacon name not published")
+            ' The dropout and the master scanner set on the page are read again at start.
+            p.Post("BLE", sId & "BeaconDropout=3")
+            p.Post("BLE", sId & "ScannerMasterRadio=0")
+            Assert.True(p.Stop())
+            p.Start()
+            Dim sPage As String = p.Get("BLE")
+            Assert.Matches("BeaconDropout""[^>]*value=""3""", sPage)
+            Assert.Contains("value=""0"" checked", sPage)
             Assert.True(p.Stop())
         End Using
     End Sub
