@@ -2069,7 +2069,7 @@ Class BLEASP
                                                         Try
 
 
-                                                            Dim WData As Byte() = WClient.DownloadData("https://api.macvendors.com/" & oBLEdata(iRow).Address)
+                                                            Dim WData As Byte() = WClient.DownloadData(Replace(hs.GetINISetting("General", BEACONVENDORURL, "https://api.macvendors.com/", MQTT_INI_FILE), Chr(34), "") & oBLEdata(iRow).Address)
                                                             ' Commas become ";" because the vendor is stored as
                                                             ' a comma-separated INI field.
                                                             parts(1) = Replace(System.Text.Encoding.ASCII.GetString(WData), ",", ";")

@@ -402,6 +402,7 @@ Partial Module MqttAppModule
     Public Const BEACONGROUP = "BeaconGroup"
     Public Const BEACONTOPIC = "BeaconTopic"
     Public Const BEACONDROPOUT = "BeaconDropout"
+    Public Const BEACONVENDORURL = "BeaconVendorURL"
     Public Const BEACONDISABLE = "BeaconDisable"
     Public Const BEACONRSSIERROR = "BeaconRssiError"
     Public Const BEACONXYERROR = "BeaconXYError"

@@ -16,7 +16,8 @@ Public Class PluginProcess
     Private oProcess As Process
     Private ReadOnly sbOutput As New StringBuilder
 
-    ''' <summary>sIni: more lines for [General] of zalreVex.ini; each run gets a client id of its own.</summary>
+    ''' <summary>sIni: more lines for [General] of zalreVex.ini; each run gets a client id of its own, and
+    ''' a vendor look-up address on loopback where nothing listens unless sIni names one.</summary>
     Public Sub New(Optional sIni As String = "")
         AppPath = Path.Combine(Path.GetTempPath(), "zalreVex-test-" & Guid.NewGuid.ToString("N"))
         Dim sBuild As String = Path.GetDirectoryName(GetType(GALRIRIA.HSPI).Assembly.Location)
@@ -27,7 +28,8 @@ Public Class PluginProcess
         WebPort = FreePort()
         Directory.CreateDirectory(Path.Combine(AppPath, "Config"))
         File.WriteAllText(Path.Combine(AppPath, "Config", "HomeSeer.ini"), "[Settings]" & vbLf & "WebPort=" & WebPort & vbLf)
-        File.WriteAllText(Path.Combine(AppPath, "Config", "zalreVex.ini"), "[General]" & vbLf & "MQTTBroker=127.0.0.1" & vbLf & "MQTTBrokerPort=1883" & vbLf & sIni & If(sIni.Contains("MQTTCLIENTID"), "", vbLf & "MQTTCLIENTID=test-" & Guid.NewGuid.ToString("N")))
+        File.WriteAllText(Path.Combine(AppPath, "Config", "zalreVex.ini"), "[General]" & vbLf & "MQTTBroker=127.0.0.1" & vbLf & "MQTTBrokerPort=1883" & vbLf & sIni & If(sIni.Contains("MQTTCLIENTID"), "", vbLf & "MQTTCLIENTID=test-" & Guid.NewGuid.ToString("N")) &
+            If(sIni.Contains("BeaconVendorURL"), "", vbLf & "BeaconVendorURL=http://127.0.0.1:" & FreePort() & "/"))
         Start()
     End Sub
 
@@ -105,6 +107,22 @@ Public Class PluginProcess
         Dim iPort As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         Return iPort
+    End Function
+
+    ''' <summary>The vendor look-up stand-in (stubs/MacVendors) on 127.0.0.1:iPort, answering.</summary>
+    Public Shared Function StartMacVendors(iPort As Integer) As Process
+        Dim sExe As String = Path.Combine(Path.GetDirectoryName(GetType(PluginProcess).Assembly.Location), "MacVendors.exe")
+        Dim oVendors As Process = Process.Start(New ProcessStartInfo("mono", sExe & " " & iPort) With {.UseShellExecute = False})
+        WaitFor(Function()
+                    Try
+                        Using New TcpClient("127.0.0.1", iPort)
+                        End Using
+                        Return True
+                    Catch ex As SocketException
+                        Return False
+                    End Try
+                End Function, 20, "the vendor stand-in did not start")
+        Return oVendors
     End Function
 
     ''' <summary>A client of the test's own on the same broker.</summary>

@@ -10,6 +10,7 @@ Public Class WebFrontTests
     Private ReadOnly oClients As New List(Of uPLibrary.Networking.M2Mqtt.MqttClient)
     Private ReadOnly sRoot As String = "bleroot" & Guid.NewGuid.ToString("N").Substring(0, 8)
     Private ReadOnly sGroup As String = "blegroup" & Guid.NewGuid.ToString("N").Substring(0, 8)
+    Private oVendors As Process
 
     Private Function BleIni(Optional sMore As String = "") As String
         Return "BeaconTopic=" & sRoot & vbLf & "BeaconGroup=" & sGroup & vbLf & sMore
@@ -62,10 +63,18 @@ Public Class WebFrontTests
 
     <Fact>
     Public Sub BeaconReportFillsTheTablesAndAZoneChangeRedrawsTheChartOnThePoll()
-        Using p As New PluginProcess(BleIni("BeaconAutoUpdate=1"))
+        Dim iVendors As Integer = PluginProcess.FreePort()
+        oVendors = PluginProcess.StartMacVendors(iVendors)
+        Using p As New PluginProcess(BleIni("BeaconAutoUpdate=1" & vbLf & "BeaconTableVerbosity=1" & vbLf & "BeaconVendorURL=http://127.0.0.1:" & iVendors & "/"))
             ' The scanner's location in the scanner table, then the beacon in the beacon table.
             PublishUntilShown(p, Sub() Publish(sRoot & "/1/CONFIG", "{""Location"":{""X"":10,""Y"":20}}"), "value=""10,20""")
             PublishUntilShown(p, Sub() Report("Kitchen", "12:34:56:78:9A:BC", "Hall"), "12:34:56:78:9A:BC")
+            ' A new address's vendor is looked up: a registered OUI gives its organization, any other "Unknown".
+            PublishUntilShown(p, Sub() Report("Garden", "B8:27:EB:12:34:56", "Hall"), "Raspberry Pi Foun")
+            Assert.Contains("Unknown", p.Get("BLE"))
+            Dim sIni As String = File.ReadAllText(Path.Combine(p.AppPath, "Config", "zalreVex.ini"))
+            Assert.Contains("B8:27:EB:12:34:56=0,Raspberry Pi Foundation,", sIni)
+            Assert.Contains("12:34:56:78:9A:BC=0,Unknown,", sIni)
             Assert.Contains("Kitchen", p.Get("BLE"))
             Dim sId As String = p.PageId("BLE")
             Report("Kitchen", "12:34:56:78:9A:BC", "Hall")
@@ -124,6 +133,7 @@ Public Class WebFrontTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If oVendors IsNot Nothing Then oVendors.Kill()
         For Each c In oClients
             If c.IsConnected Then c.Disconnect()
         Next
