@@ -9,6 +9,7 @@ Public Class WebFrontTests
     Private ReadOnly oClients As New List(Of uPLibrary.Networking.M2Mqtt.MqttClient)
     Private ReadOnly sRoot As String = "bleroot" & Guid.NewGuid.ToString("N").Substring(0, 8)
     Private ReadOnly sGroup As String = "blegroup" & Guid.NewGuid.ToString("N").Substring(0, 8)
+    Private oVendors As Process
 
     Private Function BleIni(Optional sMore As String = "") As String
         Return "BeaconTopic=" & sRoot & vbLf & "BeaconGroup=" & sGroup & vbLf & sMore
@@ -61,15 +62,31 @@ Public Class WebFrontTests
 
     <Fact>
     Public Sub BeaconReportFillsTheTablesAndAZoneChangeRedrawsTheChartOnThePoll()
-        Using p As New PluginProcess(BleIni("BeaconAutoUpdate=1"))
+        Dim iVendors As Integer = PluginProcess.FreePort()
+        oVendors = PluginProcess.StartMacVendors(iVendors)
+        Using p As New PluginProcess(BleIni("BeaconAutoUpdate=1" & vbLf & "BeaconTableVerbosity=1" & vbLf & "BeaconVendorURL=http://127.0.0.1:" & iVendors & "/"))
             ' The scanner's location in the scanner table, then the beacon in the beacon table.
             PublishUntilShown(p, Sub() Publish(sRoot & "/1/CONFIG", "{""Location"":{""X"":10,""Y"":20}}"), "value=""10,20""")
             PublishUntilShown(p, Sub() Report("Kitchen", "12:34:56:78:9A:BC", "Hall"), "12:34:56:78:9A:BC")
+            ' A new address's vendor is looked up: a registered OUI gives its organization, any other "Unknown".
+            PublishUntilShown(p, Sub() Report("Garden", "B8:27:EB:12:34:56", "Hall"), "Raspberry Pi Foun")
+            Assert.Contains("Unknown", p.Get("BLE"))
+            Dim sIni As String = File.ReadAllText(Path.Combine(p.AppPath, "Config", "zalreVex.ini"))
+            Assert.Contains("B8:27:EB:12:34:56=0,Raspberry Pi Foundation,", sIni)
+            Assert.Contains("12:34:56:78:9A:BC=0,Unknown,", sIni)
             Assert.Contains("Kitchen", p.Get("BLE"))
             Dim sId As String = p.PageId("BLE")
             Report("Kitchen", "12:34:56:78:9A:BC", "Hall")
             Report("Kitchen", "12:34:56:78:9A:BC", "Den")
             PluginProcess.WaitFor(Function() p.Post("BLE", sId & "updatecounts=").Contains("BeaconWindowDiv"), 10, "zone change did not redraw the chart")
+            ' A scanner location is published only when both parts are numbers; bad ones are ignored.
+            Dim q = Listen(sRoot & "/1/cmnd/#")
+            For Each sXY As String In {"abc,5", "5,abc", "3,4"}
+                p.Post("BLE", sId & "F81=" & sXY)
+            Next
+            PluginProcess.WaitFor(Function() q.Contains(sRoot & "/1/cmnd/ScannerLocation 1,3,4"), 10, "scanner location not published")
+            Assert.Single(q)
+            Assert.DoesNotContain("PostBack", p.Output)
             Assert.True(p.Stop())
         End Using
     End Sub
@@ -84,8 +101,17 @@ Public Class WebFrontTests
             p.Start()
             Assert.Contains("AA:BB:CC:DD:EE:01", p.Get("BLE"))
             Dim q = Listen(sGroup & "/cmnd/#")
-            p.Post("BLE", p.PageId("BLE") & "ScannerConfigButton=Publish")
+            Dim sId As String = p.PageId("BLE")
+            p.Post("BLE", sId & "ScannerConfigButton=Publish")
             PluginProcess.WaitFor(Function() q.Contains(sGroup & "/cmnd/BeaconName AA:BB:CC:DD:EE:01,T1"), 15, "beacon name not published")
+            ' The dropout and the master scanner set on the page are read again at start.
+            p.Post("BLE", sId & "BeaconDropout=3")
+            p.Post("BLE", sId & "ScannerMasterRadio=0")
+            Assert.True(p.Stop())
+            p.Start()
+            Dim sPage As String = p.Get("BLE")
+            Assert.Matches("BeaconDropout""[^>]*value=""3""", sPage)
+            Assert.Contains("value=""0"" checked", sPage)
             Assert.True(p.Stop())
         End Using
     End Sub
@@ -106,6 +132,7 @@ Public Class WebFrontTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If oVendors IsNot Nothing Then oVendors.Kill()
         For Each c In oClients
             If c.IsConnected Then c.Disconnect()
         Next
