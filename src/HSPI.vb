@@ -553,9 +553,8 @@ Public Class HSPI
         hsWritelog("zalreVex Debug", "Shutdown IO")
         Try
             Try
-                ' The client is disconnected and cleared first, so a command arriving during
-                ' shutdown returns early in CommandControllableDevice, and SendMqttMessage returns -1.
-                If oMQTTClient IsNot Nothing AndAlso oMQTTClient.IsConnected Then oMQTTClient.Disconnect()
+                ' The client is cleared first, so a command arriving during shutdown returns early
+                ' in CommandControllableDevice, and SendMqttMessage returns -1.
                 oMQTTClient = Nothing
                 Dim sb As New StringBuilder
                 ' Saved as "key=value|key=value" with no escaping. An empty table is saved as two

@@ -88,10 +88,10 @@ Public Class BrokerTests
         End Using
     End Sub
 
-    ''' <summary>After the broker restarts the plug-in connects again and receives; killed, it
-    ''' leaves its will "Offline" on the LWT topic.</summary>
+    ''' <summary>After the broker restarts the plug-in connects again and receives; stopped as
+    ''' HomeSeer stops it, it leaves its will "Offline" on the LWT topic.</summary>
     <Fact>
-    Public Sub BrokerRestartReconnectsAndAKilledPluginLeavesItsWill()
+    Public Sub BrokerRestartReconnectsAndAStoppedPluginLeavesItsWill()
         Dim sPrefix As String = NewPrefix()
         Dim iPort As Integer = PluginProcess.FreePort()
         Dim sConf As String = Path.Combine(Path.GetTempPath(), sPrefix & ".conf")
@@ -117,7 +117,8 @@ Public Class BrokerTests
                                           Threading.Thread.Sleep(500)
                                           Return Rows(p).ContainsKey(sPrefix & "/back")
                                       End Function, 40, "no message after the broker restart")
-            End Using ' Dispose kills the process (SIGKILL)
+                Assert.True(p.Stop())
+            End Using
             PluginProcess.WaitFor(Function() sWill = "Offline", 20, "no will")
         Finally
             oBroker.Kill()

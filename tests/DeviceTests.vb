@@ -176,7 +176,8 @@ Public Class DeviceTests
         Return Regex.Matches(p.Get(""), "<td>(\d+)</td><td>" & Regex.Escape(sName) & "</td><td>" & sLocation & "</td>").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToList
     End Function
 
-    ''' <summary>Controlling a plug-in device publishes its command topic with the payload template.</summary>
+    ''' <summary>Controlling a plug-in device publishes its command topic with the payload template;
+    ''' a text device's control sends the typed text.</summary>
     <Fact>
     Public Sub ControlOfAPluginDevicePublishesItsCommand()
         Dim sPrefix As String = BrokerTests.NewPrefix(), sId As String = Nothing
@@ -184,9 +185,14 @@ Public Class DeviceTests
             Post(p, sId, "ManSource", sPrefix & "/num")
             Post(p, sId, "SubTopic", sPrefix & "/cmd")
             Post(p, sId, "SubPayload", "{""set"":$$VALUE:}")
+            Post(p, sId, "ManSource", sPrefix & "/txt")
+            Post(p, sId, "SubTopic", sPrefix & "/cmd")
+            Post(p, sId, "SubType", "3")
             Dim q = EventTests.Listen(sPrefix & "/cmd")
             p.Post("", "control=0&value=55&ref=" & Refs(p, "num", sPrefix)(0))
             PluginProcess.WaitFor(Function() q.Contains("{""set"":55}"), 10, "the command was not published")
+            p.Post("", "control=0&string=hello&ref=" & Refs(p, "txt", sPrefix)(0))
+            PluginProcess.WaitFor(Function() q.Contains("hello"), 10, "the text command was not published")
         End Using
     End Sub
 

@@ -146,9 +146,10 @@ Namespace HSCF.Communication.ScsServices.Service
         End Function
 
         ''' <summary>The home page's forms. "control" (an index into CAPIGetControl of "ref", with
-        ''' "value" for a range control) goes to CAPIControlHandler; "setvalue"/"setstring" set the
-        ''' value or string of "ref" (HSEvent to registered plug-ins); "add" makes a device named
-        ''' "name" in "location". Returns what was done, for the page.</summary>
+        ''' "value" for a range control and "string", its ControlString, for a text or colour
+        ''' control) goes to CAPIControlHandler; "setvalue"/"setstring" set the value or string of
+        ''' "ref" (HSEvent to registered plug-ins); "add" makes a device named "name" in
+        ''' "location". Returns what was done, for the page.</summary>
         Private Function HomeForm(f As Specialized.NameValueCollection) As String
             Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
             If f("add") IsNot Nothing Then
@@ -170,6 +171,7 @@ Namespace HSCF.Communication.ScsServices.Service
                     c.ControlValue = value
                     c.Label = DeviceVSP_GetStatus(ref, value, ePairStatusControl.Control)
                 End If
+                If f("string") IsNot Nothing Then c.ControlString = f("string")
                 CAPIControlHandler(c)
                 Return "Device " & ref & ": control """ & c.Label & """ (" & c.ControlValue.ToString(inv) & ") sent"
             ElseIf f("setvalue") IsNot Nothing Then
@@ -217,7 +219,9 @@ Namespace HSCF.Communication.ScsServices.Service
                 For i As Integer = 0 To controls.Length - 1
                     Dim c As CAPI.CAPIControl = controls(i)
                     Dim inner As String = "<button>" & Html(c.Label) & "</button>"
-                    If c.Range IsNot Nothing Then
+                    If c.ControlType = Enums.CAPIControlType.TextBox_String OrElse c.ControlType = Enums.CAPIControlType.Color_Picker Then
+                        inner = "<input name=""string"" size=""12""><button>Send</button>"
+                    ElseIf c.Range IsNot Nothing Then
                         inner = Html(c.Range.RangeStart.ToString(inv) & ".." & c.Range.RangeEnd.ToString(inv)) &
                             " <input name=""value"" size=""5"" value=""" & Html(c.ControlValue.ToString(inv)) & """><button>Set</button>"
                     End If
