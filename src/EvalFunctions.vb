@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The functions a transform expression may call, handed to the evaluator by
-''' AddEnvironmentFunctions. Expressions use the evaluator's own operators; no function is added.
+''' AddEnvironmentFunctions. Expressions use the evaluator's own operators and math
+''' functions; no function is added.
 ''' </summary>
 Public Class EvalFunctions
 End Class

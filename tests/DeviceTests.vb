@@ -84,14 +84,15 @@ Public Class DeviceTests
         End Using
     End Sub
 
+    ''' <summary>An expression computes the value with operators and math functions.</summary>
     <Fact>
     Public Sub ExpressionComputesTheValueFromThePayload()
         Dim sPrefix As String = BrokerTests.NewPrefix(), sId As String = Nothing
         Using p As PluginProcess = Ready(sPrefix, sId)
             Post(p, sId, "ManSource", sPrefix & "/f")
-            Post(p, sId, "Expression", "$$PAYLOAD: * 1.8 + 32")
-            BrokerTests.Publish(sPrefix & "/f", "20")
-            WaitValue(p, sPrefix & "/f", "68")
+            Post(p, sId, "Expression", "Round($$PAYLOAD: * 1.8 + 32, 1)")
+            BrokerTests.Publish(sPrefix & "/f", "20.13")
+            WaitValue(p, sPrefix & "/f", "68.2")
         End Using
     End Sub
 

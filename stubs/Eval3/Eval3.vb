@@ -13,8 +13,9 @@ Namespace Eval3
     ''' <summary>
     ''' Parses expression text into an opCode. Numbers are read as Double (so "3/2" is 1.5 as
     ''' in Visual Basic), names are matched without regard to case unless asked, "&amp;" joins
-    ''' text and Mod gives the remainder, and the public methods of the object given to
-    ''' AddEnvironmentFunctions may be called by name.
+    ''' text and Mod gives the remainder, and System.Math's functions (Round, Abs, Sqrt, Min, Max
+    ''' and the like) and the public methods of the object given to AddEnvironmentFunctions may
+    ''' be called by name.
     ''' </summary>
     Public Class Evaluator
         Private ReadOnly mCaseSensitive As Boolean
@@ -40,6 +41,8 @@ Namespace Eval3
             Else
                 context = New ExpressionContext(mEnvironment)
             End If
+            context.Imports.AddType(GetType(Math))
+            context.Imports.AddType(GetType(MathDigits))
             context.Options.CaseSensitive = mCaseSensitive
             context.Options.IntegersAsDoubles = True
             context.Options.ParseCulture = Globalization.CultureInfo.InvariantCulture
@@ -84,6 +87,13 @@ Namespace Eval3
                 i += 1
             End While
             Return sb.ToString
+        End Function
+    End Class
+
+    ''' <summary>Round(value, digits) for digits read as a Double, as every number is here.</summary>
+    Public NotInheritable Class MathDigits
+        Public Shared Function Round(value As Double, digits As Double) As Double
+            Return Math.Round(value, CInt(digits))
         End Function
     End Class
 
