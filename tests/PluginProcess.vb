@@ -21,8 +21,10 @@ Public Class PluginProcess
         AppPath = Path.Combine(Path.GetTempPath(), "zalreVex-test-" & Guid.NewGuid.ToString("N"))
         Dim sBuild As String = Path.GetDirectoryName(GetType(GALRIRIA.HSPI).Assembly.Location)
         Directory.CreateDirectory(AppPath)
-        For Each sFile As String In Directory.GetFiles(sBuild)
-            File.Copy(sFile, Path.Combine(AppPath, Path.GetFileName(sFile)))
+        For Each sFile As String In Directory.GetFiles(sBuild, "*", SearchOption.AllDirectories)
+            Dim sTarget As String = Path.Combine(AppPath, sFile.Substring(sBuild.Length + 1))
+            Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
+            File.Copy(sFile, sTarget)
         Next
         WebPort = FreePort()
         Directory.CreateDirectory(Path.Combine(AppPath, "Config"))

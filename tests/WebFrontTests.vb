@@ -92,7 +92,7 @@ Public Class WebFrontTests
     End Sub
 
     ''' <summary>The doc page is the setup page with the help form; its first poll answers with the
-    ''' script that submits the form.</summary>
+    ''' script that submits the form, and the form's PDF is served.</summary>
     <Fact>
     Public Sub MqttDocPageComesUpAndTheNextPollOpensTheHelp()
         Using p As New PluginProcess
@@ -102,6 +102,7 @@ Public Class WebFrontTests
             Dim sId As String = Text.RegularExpressions.Regex.Match(sDoc, "name=""(I\d{9})").Groups(1).Value
             Dim sAnswer As String = p.Post("MQTT Setup", sId & "updatecounts=")
             Assert.Contains("[""executefunction"",""document.getElementById('help').submit();""]", sAnswer)
+            Assert.StartsWith("%PDF", p.Get("zalreVex/zalreVex.pdf"))
             Assert.True(p.Stop())
         End Using
     End Sub

@@ -137,6 +137,7 @@ Namespace HSCF.Communication.ScsServices.Service
                 Case ".css" : Return "text/css; charset=utf-8"
                 Case ".js" : Return "application/javascript; charset=utf-8"
                 Case ".txt" : Return "text/plain; charset=utf-8"
+                Case ".pdf" : Return "application/pdf"
                 Case Else : Return "application/octet-stream"
             End Select
         End Function
