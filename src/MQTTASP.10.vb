@@ -252,7 +252,7 @@ Partial Class MQTTASP
                                     If FillSortRecord(MqttRep) AndAlso FillDeviceRecord(MqttRep) Then
                                         'Add it to local dictionary
                                         iAssocTableSize += 1
-                                        If MqttRep.Source Is Nothing Then
+                                        If MqttRep.Source = "" Then
                                             Dim x As String = iAssocTableSize.ToString
                                             SortedAssociationDictionary.Add(x, MqttRep)
 

@@ -251,7 +251,7 @@ Partial Friend Class MQTTASP
                                 If FillSortRecord(myRecord) AndAlso FillDeviceRecord(myRecord) Then
                                     iAssocTableSize += 1
                                     Dim key As String
-                                    If myRecord.Source Is Nothing Then
+                                    If myRecord.Source = "" Then
                                         key = iAssocTableSize.ToString
                                     Else
                                         key = myRecord.Source

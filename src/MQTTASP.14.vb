@@ -140,9 +140,9 @@ Partial Friend Class MQTTASP
     Private Function TopicEntry(ByVal oMQTT As MqttReport, ByVal sIndex As String) As String
         Try
             With oMQTT
-                ' Plug-in owned rows show only the HTML-encoded topic and offer no editable
+                ' Parent rows show only the HTML-encoded topic and offer no editable
                 ' fields.
-                If .PluginDevice = RecordType.Child Then
+                If .PluginDevice = RecordType.Parent Then
                     TopicEntry = HttpUtility.HtmlEncode(.Source)
                     Exit Function
                 End If

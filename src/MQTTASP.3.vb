@@ -270,6 +270,7 @@ Partial Friend Class MQTTASP
         ' With no Line1 data this returns before Line2Info is fetched, so Line2Info keeps the
         ' value from an earlier call.
         If Line1info.Count = 0 Then
+            ResetChart()
             Return "<center>No Data to Plot</center>"
         End If
         Line2Info = GetSelectedData(Y2Info, "Line2")

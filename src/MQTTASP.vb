@@ -375,6 +375,14 @@ Partial Friend Class MQTTASP
                     Case "ShowAssociations"
                         AssocTableUpdate()
                     Case "Prev", "Next", "PageNum"
+                        ' Rows changed since the table was built are shown as a page load shows
+                        ' them, from the same row on.
+                        If gSegmentRebuildNeeded OrElse gSendRebuildNeeded Then
+                            Dim iKeep As Integer = iDisplayRow
+                            CheckFilterRebuild()
+                            BuildAssociationTable()
+                            iDisplayRow = iKeep
+                        End If
                         If value = "Prev" Then
                             iDisplayRow -= iRowPerPage
                         ElseIf value = "Next" Then
@@ -393,10 +401,20 @@ Partial Friend Class MQTTASP
                         AssocTableUpdate()
 
                     ' Edit/Add tab and edit popup: sEditTopic and iEditRef name the entry edited.
-                    Case "ManRef", "PubRef"
-                        sEditTopic = EditRefEntry(sNewText)
-                    Case "ManSource"
-                        PopulatePluginTable(sNewText)
+                    ' The tab is then drawn again for the chosen entry, as the popup draws it.
+                    Case "ManRef", "PubRef", "ManSource"
+                        If value = "ManSource" Then PopulatePluginTable(sNewText) Else sEditTopic = EditRefEntry(sNewText)
+                        If Not bEditPopup Then
+                            Dim oEdit As MqttReport = Nothing
+                            If MQTTSendDictionary.ContainsKey(iEditRef) Then
+                                oEdit = MQTTSendDictionary(iEditRef)
+                            ElseIf MQTTReceiveDictionary.ContainsKey(sEditTopic) Then
+                                oEdit = MQTTReceiveDictionary(sEditTopic)
+                            End If
+                            Dim sbEdit As New System.Text.StringBuilder
+                            AddEditEntry(sbEdit, oEdit)
+                            divToUpdate.Add(EDITPAGE, sbEdit.ToString)
+                        End If
                     Case "ManDelete"
                         If MQTTReceiveDictionary.ContainsKey(sEditTopic) Then
                             Dim oRec As MqttReport = MQTTReceiveDictionary(sEditTopic)
@@ -591,10 +609,10 @@ Partial Friend Class MQTTASP
                         End If
                     Case "ChartSaveName"
                         gChartSelect = sNewText
-                    ' Saved in the form LoadSelectedChart reads, the two dates joined by "-".
+                    ' Saved as LoadSelectedChart reads it: the dates written with "/", joined by "-".
                     Case "ChartSave"
                         If gChartSelect <> "" Then
-                            hs.SaveINISetting("CHART", gChartSelect, "{ChartDates:" & Replace(gChartDates, ",", "-") & ",ChartStartTime:" & gChartStartTime &
+                            hs.SaveINISetting("CHART", gChartSelect, "{ChartDates:" & Replace(Replace(gChartDates, "-", "/"), ",", "-") & ",ChartStartTime:" & gChartStartTime &
                                 ",ChartEndTime:" & gChartEndTime & ",Duration:" & gChartDuration & ",ChartTopic1:" & gChartTopic1 & ",ChartTopic2:" & gChartTopic2 &
                                 ",ChartMin1:" & sChartMin1 & ",ChartMax1:" & sChartMax1 & ",ChartMin2:" & sChartMin2 & ",ChartMax2:" & sChartMax2 & "}", "zalreVex.ini")
                             divToUpdate.Add("ChartSelectDiv", ChartSelect("ChartSelected", gChartSelect))
@@ -736,6 +754,7 @@ Partial Friend Class MQTTASP
                         End Select
                         If "LRHY".Contains(S1) Then
                             If bSend Then SaveSend(oRec) Else SaveReceive(oRec)
+                            gSendRebuildNeeded = True
                         End If
                     End If
                 End If
