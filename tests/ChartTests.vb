@@ -44,6 +44,18 @@ Public Class ChartTests
             ' No chart name: Y1 names the topic (the query parameters of BuildChart).
             sFile = p.Get("MQTT%20Setup?Chart=&Y1=" & Uri.EscapeDataString(sTopic))
             AssertLineDrawn(p, sFile, New Rectangle(100, 40, 500, 310))
+            ' On the Chart tab a chart after an empty one draws; a chart saved for a past day
+            ' reloads that day, which has no data.
+            Dim sId As String = p.PageId("MQTT Setup")
+            Dim Post = Function(sSuffix As String, sValue As String) p.Post("MQTT Setup", sId & sSuffix & "=" & Uri.EscapeDataString(sValue))
+            Post("ChartTopic1", sTopic & "/none")
+            Assert.Contains("No Data to Plot", Post("ShowChart", "x"))
+            Post("ChartTopic1", sTopic)
+            Assert.Matches("plot\d\.png", Post("ShowChart", "x"))
+            Post("ChartDates", "2020-01-01")
+            Post("ChartSaveName", "old")
+            Post("ChartSave", "x")
+            Assert.Contains("No Data to Plot", p.Get("MQTT%20Setup?Chart=old"))
             Assert.True(p.Stop())
         End Using
     End Sub

@@ -70,11 +70,13 @@ Public Class SetupPageTests
             Dim sHtml As String = ""
             Dim sRow As String = RowOf(p, sId, sTopic, sHtml)
             Assert.Contains("id=\""A" & sRow & "\"" checked", Post(p, sId, "A" & sRow, "checked"))
+            Post(p, sId, "H" & sRow, "checked")
+            Assert.Contains("id=\""H" & sRow & "\"" checked", Post(p, sId, "Next", "x"))
+            Post(p, sId, "S" & sRow, sTopic & "/set")
             Dim sDevice As String = "<td>temp</td><td>" & sTopic.Split("/"c)(0) & "</td><td>"
             Assert.Contains(sDevice, p.Get(""))
             Publish(sTopic, "23.25")
             PluginProcess.WaitFor(Function() p.Get("").Contains(sDevice & "23.25<"), 20, "the device did not take the payload")
-            Post(p, sId, "H" & sRow, "checked")
 
             p.Stop()
             p.Start()
@@ -82,6 +84,21 @@ Public Class SetupPageTests
             sRow = RowOf(p, sId, sTopic, sHtml)
             Assert.Contains("id=\""H" & sRow & "\"" checked", sHtml)
             Assert.Contains("id=\""A" & sRow & "\"" checked", sHtml)
+            Assert.Matches("S" & sRow & "\\""[^>]*value=\\""" & Regex.Escape(sTopic & "/set"), sHtml)
+        End Using
+    End Sub
+
+    ''' <summary>Devices without a subscribe topic are all listed in the topic sort, both ways.</summary>
+    <Fact>
+    Public Sub EveryEnumeratedDeviceHasItsRowInTheTopicSort()
+        Using p As PluginProcess = NewPlugin("ShowMQTTSourced=0")
+            Dim sId As String = p.PageId(PAGE)
+            p.Post("", "add=1&name=d1&location=h12")
+            p.Post("", "add=1&name=d2&location=h12")
+            Post(p, sId, "PopulateMQTT", "checked")
+            Assert.EndsWith("of 2", DivOf(Post(p, sId, "ShowHomeseerSourced", "checked"), "PageNumDiv"))
+            Post(p, sId, "SortTopic", "x")
+            Assert.EndsWith("of 2", DivOf(Post(p, sId, "SortTopic", "x"), "PageNumDiv"))
         End Using
     End Sub
 
@@ -100,13 +117,14 @@ Public Class SetupPageTests
     End Sub
 
     <Fact>
-    Public Sub EditPopupChangesAreSavedAndShownAfterRestart()
+    Public Sub EditTabAndPopupChangesAreSavedAndShownAfterRestart()
         Dim sTopic As String = NewTopic("level")
         Using p As PluginProcess = NewPlugin()
-            Post(p, Open(p), "ManSource", sTopic)
+            Dim sTab As String = Open(p)
+            Assert.Contains("SubPayload", DivOf(Post(p, sTab, "ManSource", sTopic), "EditPage"))
+            Post(p, sTab, "SubPayload", "{""v"":$$VALUE:}")
             Dim sEdit As String = "?Edit=" & Uri.EscapeDataString(sTopic)
             Dim sId As String = Open(p, sEdit)
-            Post(p, sId, "SubPayload", "{""v"":$$VALUE:}")
             Post(p, sId, "SubType", "2")
             Post(p, sId, "SubRetain", "1")
             Post(p, sId, "SubExtract", "1")
