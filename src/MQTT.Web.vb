@@ -65,10 +65,10 @@ Partial Class MQTTASP
                 i1start = iL1Count - 1
             End If
 
-            If CYName = "" Then MakeChart = "<center>No Topic selected for charting</center>" : ResetChart() : Exit Function
+            If CYName = "" Then MakeChart = "<center>No Topic selected for charting</center>" : Exit Function
             ' A count of one or fewer is rejected, since no line can be drawn between samples.
-            If ((bOneAxisChart = False) AndAlso (iL1Count <= 1)) Then MakeChart = "<center>Insufficient data collected for " & HttpUtility.HtmlEncode(sL1Name) & "</center>" : ResetChart() : Exit Function
-            If (bOneAxisChart AndAlso (iL2Count <= 1)) Then MakeChart = "<center>Insufficient data collected for " & HttpUtility.HtmlEncode(sL2Name) & "</center>" : ResetChart() : Exit Function
+            If ((bOneAxisChart = False) AndAlso (iL1Count <= 1)) Then MakeChart = "<center>Insufficient data collected for " & HttpUtility.HtmlEncode(sL1Name) & "</center>" : Exit Function
+            If (bOneAxisChart AndAlso (iL2Count <= 1)) Then MakeChart = "<center>Insufficient data collected for " & HttpUtility.HtmlEncode(sL2Name) & "</center>" : Exit Function
             If ((bOneAxisChart = False) AndAlso (iL2Count > 1)) Then
                 i1start = iL2Count - 1
             Else

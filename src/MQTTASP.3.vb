@@ -266,11 +266,13 @@ Partial Friend Class MQTTASP
         ' Cycles 0 to 9 on every call, including calls that find no data.
         gChartModulo = (gChartModulo + 1) Mod 10
         If gDebugLog Then hsWritelog("zalreVex Debug", "ChartUpdate Y1=" & Y1Info.Name & ", Title=" & Y1Info.Title)
+        ' The series are added before any data is found, and the early returns here and in
+        ' MakeChart leave them behind, so each chart starts from an empty one.
+        ResetChart()
         Line1info = GetSelectedData(Y1Info, "Line1")
         ' With no Line1 data this returns before Line2Info is fetched, so Line2Info keeps the
         ' value from an earlier call.
         If Line1info.Count = 0 Then
-            ResetChart()
             Return "<center>No Data to Plot</center>"
         End If
         Line2Info = GetSelectedData(Y2Info, "Line2")
