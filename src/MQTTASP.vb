@@ -700,9 +700,15 @@ Partial Friend Class MQTTASP
                                 If bChecked Then
                                     If bSend Then sEditTopic = EditRefEntry(a(1)) Else PopulatePluginTable(a(0))
                                 ElseIf bSend Then
+                                    ' The device also loses its subscribe topic, as with ManDelete,
+                                    ' so a later A starts from EditRefEntry's defaults.
+                                    If MQTTReceiveDictionary.ContainsKey(oRec.Source) Then
+                                        UpdateExpress(oRec.Source, "", oRec)
+                                        MQTTReceiveDictionary.Remove(oRec.Source)
+                                        oRec.Source = ""
+                                    End If
                                     oRec.Accept = False
                                     SaveSend(oRec)
-                                    gSendRebuildNeeded = True
                                     divToUpdate.Add("K" & S2, HSTopicEntry(oRec, S2))
                                 ElseIf MQTTSendDictionary.ContainsKey(oRec.Ref) Then
                                     UpdateSubRef(oRec, "")
@@ -754,8 +760,9 @@ Partial Friend Class MQTTASP
                         End Select
                         If "LRHY".Contains(S1) Then
                             If bSend Then SaveSend(oRec) Else SaveReceive(oRec)
-                            gSendRebuildNeeded = True
                         End If
+                        ' A changed row is shown as changed after Prev/Next/PageNum.
+                        If S1 <> "M" Then gSendRebuildNeeded = True
                     End If
                 End If
 

@@ -70,6 +70,10 @@ Public Class SetupPageTests
             Dim sHtml As String = ""
             Dim sRow As String = RowOf(p, sId, sTopic, sHtml)
             Assert.Contains("id=\""A" & sRow & "\"" checked", Post(p, sId, "A" & sRow, "checked"))
+            Post(p, sId, "Next", "x")
+            Dim sPage As String = Post(p, sId, "Prev", "x")
+            Assert.Contains("id=\""A" & sRow & "\"" checked", sPage)
+            Assert.Matches("S" & sRow & "\\""[^>]*value=", sPage)
             Post(p, sId, "H" & sRow, "checked")
             Assert.Contains("id=\""H" & sRow & "\"" checked", Post(p, sId, "Next", "x"))
             Post(p, sId, "S" & sRow, sTopic & "/set")
@@ -88,7 +92,8 @@ Public Class SetupPageTests
         End Using
     End Sub
 
-    ''' <summary>Devices without a subscribe topic are all listed in the topic sort, both ways.</summary>
+    ''' <summary>Devices without a subscribe topic are all listed in the topic sort, both ways,
+    ''' also after one had a subscribe topic and was unticked.</summary>
     <Fact>
     Public Sub EveryEnumeratedDeviceHasItsRowInTheTopicSort()
         Using p As PluginProcess = NewPlugin("ShowMQTTSourced=0")
@@ -99,6 +104,13 @@ Public Class SetupPageTests
             Assert.EndsWith("of 2", DivOf(Post(p, sId, "ShowHomeseerSourced", "checked"), "PageNumDiv"))
             Post(p, sId, "SortTopic", "x")
             Assert.EndsWith("of 2", DivOf(Post(p, sId, "SortTopic", "x"), "PageNumDiv"))
+            ' A device unticked after it had a subscribe topic is one accepted row again when ticked.
+            Post(p, sId, "A0", "checked")
+            Post(p, sId, "C0", "h12/cmd")
+            Dim sRow As String = Regex.Match(Post(p, sId, "ShowAssociations", "x"), "C(\d+)\\""[^>]*value=\\""h12/cmd").Groups(1).Value
+            Post(p, sId, "A" & sRow, "unchecked")
+            Post(p, sId, "A" & sRow, "checked")
+            Assert.EndsWith("of 1", DivOf(Post(p, sId, "ShowOnlyAccepted", "checked"), "PageNumDiv"))
         End Using
     End Sub
 
