@@ -341,7 +341,7 @@ Public Class HSPI
         Dim R, G, B, Leftover As Integer
 
 
-        R = Math.DivRem(iColor, 256, Leftover)
+        R = Math.DivRem(iColor, 65536, Leftover)
         G = Math.DivRem(Leftover, 256, Leftover)
         B = Leftover
 
@@ -351,7 +351,7 @@ Public Class HSPI
         G1 = Math.DivRem(G, 16, G2)
         R1 = Math.DivRem(R, 16, R2)
 
-        Return (Letter(B2) & Letter(B1) & Letter(G2) & Letter(G1) & Letter(R2) & Letter(R1))
+        Return (Letter(R1) & Letter(R2) & Letter(G1) & Letter(G2) & Letter(B1) & Letter(B2))
 
     End Function
 
@@ -655,7 +655,7 @@ Public Class HSPI
                     ' index 6 = "Off"
                     ' Build a key from index 1/2/3
                     ' Look it up in LogDeviceDictionary to get device
-                    If saDevice.Length > 2 Then
+                    If saDevice.Length > 6 Then
                         Dim sLogDevice As String = saDevice(1) & saDevice(2) & saDevice(3)
                         If LogDeviceDictionary.ContainsKey(sLogDevice) Then
                             iRefApplies = LogDeviceDictionary(sLogDevice)
@@ -731,8 +731,8 @@ Public Class HSPI
                 ASP.PageId = PageId
                 ' This method only adds to WebPageDictionary; nothing here removes entries.
                 WebPageDictionary.Add(PageId, ASP)
-                Return ASP.GetPagePlugin(pageName, user, userRights, queryString)
             End If
+            Return ASP.GetPagePlugin(pageName, user, userRights, queryString)
 
         Else
             Dim ASP As MQTTASP
@@ -846,10 +846,10 @@ Public Class HSPI
     Friend Function ActionFromInfo(ByVal ActionInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As strAction
         Dim LookUp As String = ""
 
-        ' The key is "K" followed by the UID and the event ref with nothing between them; for
-        ' example, UID 12 and evRef 7 give "K127". Add_Update_Action, TriggerFromInfo and
+        ' The key is "K" followed by the UID, "_" and the event ref; for example, UID 12 and
+        ' evRef 7 give "K12_7". Add_Update_Action, TriggerFromInfo and
         ' Add_Update_Trigger build keys the same way.
-        LookUp = "K" & ActionInfo.UID.ToString & ActionInfo.evRef.ToString
+        LookUp = "K" & ActionInfo.UID.ToString & "_" & ActionInfo.evRef.ToString
 
         If colActs IsNot Nothing Then
             If colActs.ContainsKey(LookUp) Then
@@ -1377,7 +1377,7 @@ Public Class HSPI
 
             ' Actions with an ActionUID below 1 are never stored.
             If eovms.ActionUID < 1 Then Exit Sub
-            LookUp = "K" & eovms.ActionUID.ToString & eovms.ActionInfo.evRef.ToString
+            LookUp = "K" & eovms.ActionUID.ToString & "_" & eovms.ActionInfo.evRef.ToString
             If colActs.ContainsKey(LookUp) Then
                 SyncLock colActs.SyncRoot
                     colActs.Remove(LookUp)
@@ -1414,7 +1414,7 @@ Public Class HSPI
     Friend Function TriggerFromInfo(ByVal TrigInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As strTrigger
         Dim LookUp As String = ""
 
-        LookUp = "K" & TrigInfo.UID.ToString & TrigInfo.evRef.ToString
+        LookUp = "K" & TrigInfo.UID.ToString & "_" & TrigInfo.evRef.ToString
         If colTrigs IsNot Nothing Then
             If colTrigs.ContainsKey(LookUp) Then
                 ' Check for the nothing type to prevent Error when key value has been removed without threading protection
@@ -1704,7 +1704,7 @@ Public Class HSPI
 
 
     ''' <summary>
-    ''' Stores a trigger under "K" &amp; TriggerUID &amp; evRef, replacing any entry with that key.
+    ''' Stores a trigger under "K" &amp; TriggerUID &amp; "_" &amp; evRef, replacing any entry with that key.
     ''' Objects with a TriggerUID below 1 are ignored. Adding a receive or timeout trigger rebuilds
     ''' the trigger list through BuildTriggerList; adding a connect trigger does not.
     ''' </summary>
@@ -1734,7 +1734,7 @@ Public Class HSPI
                 If Not eiTrig3 Is Nothing Then
 
                     If eiTrig3.TriggerUID < 1 Then Exit Sub
-                    LookUp = "K" & eiTrig3.TriggerUID.ToString & eiTrig3.EvRef.ToString
+                    LookUp = "K" & eiTrig3.TriggerUID.ToString & "_" & eiTrig3.EvRef.ToString
                     If colTrigs.ContainsKey(LookUp) Then
                         ' SortedList.Add throws ArgumentException on an existing key, so the old
                         ' entry has to be removed before the Add below.
@@ -1761,7 +1761,7 @@ Public Class HSPI
                     If eiTrig2.TriggerUID < 1 Then Exit Sub
                     ' Timeout triggers take evRef from their TrigInfo; the other two kinds take it
                     ' from their EvRef property.
-                    LookUp = "K" & eiTrig2.TriggerUID.ToString & eiTrig2.TrigInfo.evRef.ToString
+                    LookUp = "K" & eiTrig2.TriggerUID.ToString & "_" & eiTrig2.TrigInfo.evRef.ToString
                     If colTrigs.ContainsKey(LookUp) Then
                         SyncLock colTrigs.SyncRoot
                             colTrigs.Remove(LookUp)
@@ -1783,7 +1783,7 @@ Public Class HSPI
                 If Not eiTrig3 Is Nothing Then
 
                     If eiTrig3.TriggerUID < 1 Then Exit Sub
-                    LookUp = "K" & eiTrig3.TriggerUID.ToString & eiTrig3.EvRef.ToString
+                    LookUp = "K" & eiTrig3.TriggerUID.ToString & "_" & eiTrig3.EvRef.ToString
                     If colTrigs.ContainsKey(LookUp) Then
                         SyncLock colTrigs.SyncRoot
                             colTrigs.Remove(LookUp)
@@ -1924,7 +1924,7 @@ Public Class HSPI
         If Not bAddTrigger Or eTriggerResult = eTriggerType.Unknown Then
             If ValidTrigInfo(TrigInfo) Then
                 Dim sDesignator As String = ""
-                sDesignator = "K" & TrigInfo.UID.ToString & TrigInfo.evRef.ToString
+                sDesignator = "K" & TrigInfo.UID.ToString & "_" & TrigInfo.evRef.ToString
                 Select Case TrigInfo.TANumber
                     Case 1
                         et = New MyTrigger1MqttReceive
@@ -2293,7 +2293,7 @@ Public Class HSPI
             End If
 
         Else
-            Return False
+            Return ""
         End If
 
 
@@ -2609,7 +2609,7 @@ Public Class HSPI
         If Path.GetExtension(ReceivedScript.Name) = "" Then ReceivedScript.Name = ReceivedScript.Name & ".vb"
 
         ' check that the script is in the scripts directory
-        sScriptsPath = hs.GetAppPath() & "\Scripts\"
+        sScriptsPath = hs.GetAppPath() & slash & "Scripts" & slash
         Dim strScriptfiles as string
         Dim astrScriptfiles as string()
 

@@ -245,20 +245,13 @@ Namespace HSCF.Communication.ScsServices.Service
             Return Nothing
         End Function
 
-        ''' <summary>Every file under the folder, each as the given folder path followed by its path
-        ''' below it (using the folder path's last separator), comma separated; "" for no folder.</summary>
+        ''' <summary>Every file under the folder, each as its full path on this host (with this host's
+        ''' separator), comma separated; "" for no folder.</summary>
         Public Function RecurseFiles(folder As String) As String Implements IHSApplication.RecurseFiles
             If String.IsNullOrEmpty(folder) Then Return ""
-            Dim last As Integer = folder.TrimEnd("/"c, "\"c).LastIndexOfAny({"/"c, "\"c})
-            If folder.EndsWith("/") OrElse folder.EndsWith("\") Then last = folder.Length - 1
-            Dim sep As Char = If(last >= 0, folder(last), Path.DirectorySeparatorChar)
             Dim real As String = folder.Replace("\"c, Path.DirectorySeparatorChar).Replace("/"c, Path.DirectorySeparatorChar).TrimEnd(Path.DirectorySeparatorChar)
             If Not Directory.Exists(real) Then Return ""
-            Dim prefix As String = If(folder.EndsWith("\") OrElse folder.EndsWith("/"), folder, folder & sep)
-            Dim files As New List(Of String)
-            For Each f As String In Directory.GetFiles(real, "*", SearchOption.AllDirectories)
-                files.Add(prefix & f.Substring(real.Length + 1).Replace(Path.DirectorySeparatorChar, sep))
-            Next
+            Dim files As New List(Of String)(Directory.GetFiles(real, "*", SearchOption.AllDirectories))
             files.Sort(StringComparer.Ordinal)
             Return String.Join(",", files)
         End Function
