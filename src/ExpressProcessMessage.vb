@@ -42,7 +42,7 @@ Public Class ExpressProcessMessage
             For Each ScriptItem As ReceivedScriptsClass In ReceivedScripts
                 If IsMatch(sTopic, ScriptItem.Topic) Then
                     If gDebugLog Then
-                        hsCommon.hsWritelog("zalreVex Debug", "Running callback script " & ScriptItem.Name & "(" & ScriptItem.Name & ")")
+                        hsCommon.hsWritelog("zalreVex Debug", "Running callback script " & ScriptItem.Name & "(" & ScriptItem.Func & ")")
                     End If
                     hs.RunScriptFunc(ScriptItem.Name, ScriptItem.Func, New String() {sTopic, sValue}, False, True)
                 End If
@@ -183,7 +183,7 @@ Public Class ExpressProcessMessage
                             sJSONArray = "{""" & sJSONArray & """:" & sValue.Substring([iF], iEndBracket - [iF] - 1) & "}"
                             ' Scanning resumes after the array's closing "]".
                             iNext = iEndBracket
-                            iCnt += 1
+                            iCnt = 1
                             ParseExpressJSON(arrTopic, sJSONArray)
                         End If
                         iEndBracket = 0

@@ -143,7 +143,7 @@ Partial Module MqttAppModule
     End Function
     ''' <summary>
     ''' Removes every received source matched by sTopic, along with its database rows and its
-    ''' device.
+    ''' device when no other source uses that device.
     ''' </summary>
     Public Sub RemoveObsolete(ByVal sTopic As String)
         Try
@@ -164,12 +164,14 @@ Partial Module MqttAppModule
                 Dim rptRemove As MqttReport = MQTTReceiveDictionary.Item(sMatchingSource)
                 ' A Ref of -1 means the report has no device.
                 If rptRemove.Ref <> -1 Then
-                    If hs.DeviceExistsRef(rptRemove.Ref) Then
-                        DeleteDeviceAndParentLink(rptRemove.Ref)
-                    End If
-                    ' The device is deleted before the ref entry is moved to another source.
+                    ' The device stays while another source holds its ref entry, or takes it over
+                    ' from the removed source; otherwise it is deleted.
+                    Dim bKeep As Boolean = False
                     If MQTTReceiveRefDictionary.ContainsKey(rptRemove.Ref) Then
-                        UpdateRefDictionary(rptRemove.Ref)
+                        bKeep = Not String.Equals(MQTTReceiveRefDictionary(rptRemove.Ref), sMatchingSource, StringComparison.CurrentCultureIgnoreCase) OrElse UpdateRefDictionary(rptRemove.Ref)
+                    End If
+                    If Not bKeep AndAlso hs.DeviceExistsRef(rptRemove.Ref) Then
+                        DeleteDeviceAndParentLink(rptRemove.Ref)
                     End If
                 End If
                 MQTTReceiveDictionary.Remove(sMatchingSource)

@@ -180,8 +180,9 @@ Partial Module MqttAppModule
                         ' Nothing for an enum is its zero value.
                         Dim tSecurity As MqttSslProtocols = Nothing
 
-                        ' If either certificate fails to load, bSSL stays False and the client
-                        ' below is created without TLS. arg records which step failed for the log.
+                        ' If either certificate fails to load, bSSL stays False and no client is
+                        ' created, so this pass does not connect. arg records which step failed
+                        ' for the log.
                         If gMQTTBrokerSSL <> 0 Then
                             Dim arg As String = "CaCert"
                             Try
@@ -223,7 +224,7 @@ Partial Module MqttAppModule
 
                         hsCommon.hsWritelog(PLUGIN_DEBUG, "Calling MQTTclient")
                         Try
-                            oMQTTClient = New MqttClient(gMQTTBroker, gMQTTBrokerPort, bSSL, cACert, cClientCert, tSecurity, AddressOf ValidateBrokerCertificate)
+                            If bSSL OrElse gMQTTBrokerSSL = 0 Then oMQTTClient = New MqttClient(gMQTTBroker, gMQTTBrokerPort, bSSL, cACert, cClientCert, tSecurity, AddressOf ValidateBrokerCertificate) Else oMQTTClient = Nothing
                         Catch ex As Exception
                             Dim sClientInner As String = ""
                             If ex.InnerException IsNot Nothing Then sClientInner = ex.InnerException.Message

@@ -520,10 +520,12 @@ Partial Module MqttAppModule
                                     iQCount = oHSEventCollection.Count
                                 End SyncLock
                             Catch ex As Exception
-                                ' Any error while handling one entry, including a ref missing from
-                                ' MQTTSendDictionary, discards every pending entry.
-                                oHSEventCollection.Clear()
-                                iQCount = 0
+                                ' An error while handling one entry, such as a ref missing from
+                                ' MQTTSendDictionary, is logged and drops that entry alone.
+                                hsWritelogEx(PLUGIN_NAME, "DoHSEvent entry", ex.Message)
+                                SyncLock oHSEventCollection.SyncRoot
+                                    iQCount = oHSEventCollection.Count
+                                End SyncLock
                             End Try
                         Loop
                         ' The drain ends once the queue is seen empty. Both catches below leave

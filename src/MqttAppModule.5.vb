@@ -314,6 +314,7 @@ Partial Module MqttAppModule
                                 hsCommon.hsWritelog(PLUGIN_DEBUG, "Expression " & oTransform.Expression & " does not evaluate with input " & expanded)
                             Else
                                 sValue = oResult.ToString
+                                nValue = hsCommon.InternationalDecimal(sValue)
                             End If
 
                         End If

@@ -75,16 +75,13 @@ Partial Module MqttAppModule
                     If oTrigger IsNot Nothing Then
                         If TypeOf (oTrigger) Is classes.MyTrigger1MqttReceive Then
                             With DirectCast(oTrigger, classes.MyTrigger1MqttReceive)
-                                ' The key is built by joining the UID text and the event ref text,
-                                ' then converting with CInt. For example, UID 3 and EvRef 125 give
-                                ' 3125. A key outside the Integer range, or one that is already
-                                ' present, throws. The catch then ends the rebuild, so later
-                                ' triggers are left out.
-                                oMessageTrigger1Dictionary.Add(CInt(.TriggerUID & (.EvRef).ToString), DirectCast(oTrigger, classes.MyTrigger1MqttReceive))
+                                ' The key is the entry's position, so each trigger gets one of its
+                                ' own; the lookup is only read through its values.
+                                oMessageTrigger1Dictionary.Add(oMessageTrigger1Dictionary.Count, DirectCast(oTrigger, classes.MyTrigger1MqttReceive))
                             End With
                         ElseIf TypeOf (oTrigger) Is classes.MyTrigger2MqttTimeout Then
                             With DirectCast(oTrigger, classes.MyTrigger2MqttTimeout)
-                                oMessageTrigger2Dictionary.Add(CInt(.TriggerUID & (.TrigInfo.evRef).ToString), DirectCast(oTrigger, classes.MyTrigger2MqttTimeout))
+                                oMessageTrigger2Dictionary.Add(oMessageTrigger2Dictionary.Count, DirectCast(oTrigger, classes.MyTrigger2MqttTimeout))
                             End With
                         End If
                     End If
@@ -142,9 +139,12 @@ Partial Module MqttAppModule
                 If iPos > 0 Then
                     Dim sTest As String = strComponent.Substring(0, iPos - 1).ToUpper
                     Dim strRemainder As String = strComponent.Substring(iPos)
-                    ' Suffixes are checked only on tokens longer than 11 characters. _URI_ENCODE
-                    ' is stripped before _UNDERSCORE, so "NAME_UNDERSCORE_URI_ENCODE" gets both
-                    ' effects. The reverse order leaves "NAME_URI_ENCODE", which expands to "".
+                    ' Suffixes are checked only on tokens longer than 11 characters; a shorter
+                    ' token has neither. _URI_ENCODE is stripped before _UNDERSCORE, so
+                    ' "NAME_UNDERSCORE_URI_ENCODE" gets both effects. The reverse order leaves
+                    ' "NAME_URI_ENCODE", which expands to "".
+                    bEncodeHTMLSpace = False
+                    bExUnderscore = False
                     If sTest.Length > 11 Then
                         If sTest.Substring(sTest.Length - 11, 11) = "_URI_ENCODE" Then
                             bEncodeHTMLSpace = True
@@ -331,9 +331,6 @@ GETOUT1:
                                 ChartList.Add(oEn2.Current.Value.Topic)
                             End If
                         End If
-' The non-accepted jump lands before End With, so only the topic step is skipped. The device ref
-' below is still charted for non-accepted send entries.
-GETOUT2:
                     End With
                     If gDeviceHistoryAll OrElse oEn2.Current.Value.Chart Then
                         Dim iRef As Integer = oEn2.Current.Value.Ref
@@ -341,6 +338,8 @@ GETOUT2:
                             ChartRefList.Add(iRef)
                         End If
                     End If
+' A non-accepted entry, when those are excluded, skips both the topic and the device ref steps.
+GETOUT2:
                 End While
 
             Catch ex As Exception
@@ -395,7 +394,7 @@ GETOUT2:
                     ' A single known state word becomes a two-state button. The first word from
                     ' GetPairs gets value 0 and the second gets value 1.
                     Case "ON", "OFF", "OPEN", "CLOSED", "ONLINE", "OFFLINE", "DISARMED", "ARMED",
-                     "TRUE", "FALSE", "ACTIVE", "INACIVE"
+                     "TRUE", "FALSE", "ACTIVE", "INACTIVE"
                         Dim iPair As String() = GetPairs(sStatus)
                         Dim oPairs As New Dictionary(Of String, Integer)
                         oPairs.Add(iPair(0), 0)

@@ -115,7 +115,8 @@ Partial Module MqttAppModule
             ' Lays buttons out on one row by value. Value 0 goes in column 1 and value 1 in column
             ' 2.
             oPair.Render_Location.Column = iVal + 1
-            oPair.ControlUse = ControlUse
+            ' Value 0 is the Off control and value 1 the On control, as in the graphic loop below.
+            oPair.ControlUse = If(iVal = 0, HomeSeerAPI.ePairControlUse._Off, If(iVal = 1, HomeSeerAPI.ePairControlUse._On, HomeSeerAPI.ePairControlUse.Not_Specified))
             hs.DeviceVSP_AddPair(iRef, oPair)
 
         Next
@@ -124,9 +125,8 @@ Partial Module MqttAppModule
 
             For Each pair1 As KeyValuePair(Of String, Integer) In oMQTT.GetVGP
                 Dim iVal = pair1.Value
-                ' GetGraphic compares upper case only, so any other key gets the off.gif/on.gif
-                ' pair.
-                graphicPairs = GetGraphic(pair1.Key)
+                ' GetGraphic compares upper case only, so the key is upper-cased first.
+                graphicPairs = GetGraphic(pair1.Key.ToUpper)
                 Dim file2 As String
                 If iVal = 0 Then
                     file2 = graphicPairs(0)
@@ -364,6 +364,8 @@ Partial Module MqttAppModule
         Dim sTriggerTopic As String
         Dim strTrigActInfo As IPlugInAPI.strTrigActInfo
         If (gDebugLog) Then hsCommon.hsWritelog(PLUGIN_DEBUG, "ActoOnMessageForTrigger Topic " & sTopic & ",Payload=" & sPayload)
+        Dim sLastPayload As String = Nothing
+        Dim bLastKnown As Boolean = LastTriggerStringDictionary.TryGetValue(sTopic, sLastPayload)
         If (oMessageTrigger1Dictionary.Count > 0) Then
             For Each oTrigger1 In oMessageTrigger1Dictionary.Values
                 sTriggerTopic = oTrigger1.SourceAddress
@@ -383,11 +385,11 @@ Partial Module MqttAppModule
                         ' The first message on a topic only records the payload and does not fire.
                         ' Later messages fire only if the payload differs from the one recorded.
                         If LastTriggerStringDictionary.ContainsKey(sTopic) Then
-                            bTopicMatchTrigger1 = sPayload <> LastTriggerStringDictionary(sTopic)
+                            ' Every "change" trigger on the topic compares against the payload
+                            ' recorded before this message, not the one a trigger before it
+                            ' just stored.
+                            bTopicMatchTrigger1 = bLastKnown AndAlso sPayload <> sLastPayload
                             ' Remove before Add because Dictionary.Add throws on an existing key.
-                            ' The record is kept per topic alone, so a second "change" trigger on
-                            ' the same topic in this pass compares against the payload just
-                            ' stored.
                             LastTriggerStringDictionary.Remove(sTopic)
                         End If
                         LastTriggerStringDictionary.Add(sTopic, sPayload)

@@ -264,7 +264,7 @@ Public Class ProcessMessage
                             ' the second element then takes "02" through the keyless "{" branch.
                             sNewValue = "{""" & sArrayNum & """:" & sValueWork.Substring(iStartOfValue, iEndOfArrayValue - iStartOfValue - 1) & "}"
                             iNextPointer = iEndOfArrayValue
-                            iArrayNum += 1
+                            iArrayNum = 1
                             iSubscribeParentRef = ParseJSON(arrTopic, sNewValue)
                         End If
                         iEndOfArrayValue = 0

@@ -3,6 +3,7 @@ Imports System.IO
 Module WritelogFile
 
     Private oStream As FileStream
+    Private oListener As TextWriterTraceListener
     Private oStopwatch As New System.Diagnostics.Stopwatch
     Private bEnableTrace As Boolean
 
@@ -18,8 +19,8 @@ Module WritelogFile
         If oStream Is Nothing Then
             ' OpenOrCreate does not truncate, so new lines overwrite an older file from its start.
             oStream = New FileStream(App_Path() & "Data" & slash & "zalreVex" & slash & "zalreVex Debug.txt", FileMode.OpenOrCreate)
-            Dim oTextTimer As New TextWriterTraceListener(oStream)
-            Trace.Listeners.Add(oTextTimer)
+            oListener = New TextWriterTraceListener(oStream)
+            Trace.Listeners.Add(oListener)
             oStopwatch.Start()
         End If
     End Sub
@@ -27,10 +28,11 @@ Module WritelogFile
     Public Sub StopTrace()
         If oStream Is Nothing Then Exit Sub
         Trace.Flush()
+        Trace.Listeners.Remove(oListener)
         oStream.Close()
         oStream = Nothing
-        oStopwatch.Stop()
-        oStopwatch = Nothing
+        ' Reset stops the stopwatch and zeroes it, so a later StartTrace counts from 0 again.
+        oStopwatch.Reset()
     End Sub
 
     Public Sub WriteTrace(ByVal sData As String)

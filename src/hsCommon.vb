@@ -194,8 +194,9 @@ Module hsCommon
                     sSource = sTopic.Substring(0, index - 1)
                     If Not MQTTReceiveDictionary.ContainsKey(sSource) Then
                         ' New parents go into a separate list because adding to
-                        ' MQTTReceiveDictionary while enumerating its Keys would throw.
-                        If Not Parentlist.Contains(sSource) Then Parentlist.Add(sSource)
+                        ' MQTTReceiveDictionary while enumerating its Keys would throw. The list
+                        ' compares without case, as the dictionary does.
+                        If Not Parentlist.Exists(Function(s) String.Equals(s, sSource, StringComparison.CurrentCultureIgnoreCase)) Then Parentlist.Add(sSource)
                     Else
                         With MQTTReceiveDictionary(sSource)
                             .PluginDevice = RecordType.Parent
