@@ -52,9 +52,9 @@ Public Class BrokerTests
         End Using
     End Function
 
-    Private Shared Sub SetBrokerPort(p As PluginProcess, iPort As Integer)
+    Private Shared Sub SetBrokerPort(p As PluginProcess, iPort As Integer, Optional sMore As String = "")
         Dim sIni As String = Path.Combine(p.AppPath, "Config", "zalreVex.ini")
-        File.WriteAllText(sIni, File.ReadAllText(sIni).Replace("MQTTBrokerPort=1883", "MQTTBrokerPort=" & iPort))
+        File.WriteAllText(sIni, File.ReadAllText(sIni).Replace("MQTTBrokerPort=1883", "MQTTBrokerPort=" & iPort & sMore))
         File.Delete(Path.Combine(p.AppPath, "Data", "zalreVex", "zalreVex Debug.txt"))
     End Sub
 
@@ -73,12 +73,14 @@ Public Class BrokerTests
     Public Sub JsonPayloadsAreFlattenedToTopicKeys()
         Dim sPrefix As String = NewPrefix()
         Using p As PluginProcess = NewPlugin(sPrefix)
-            PublishUntil(p, sPrefix & "/j", "{""a"":{""b"":1,""c"":""x, y""},""arr"":[{""v"":1},{""v"":2}],""d"":21,5,""e"":true}", sPrefix & "/j:e")
+            PublishUntil(p, sPrefix & "/j", "{""a"":{""b"":1,""c"":""x, y""},""arr"":[{""v"":1},{""v"":2}],""arr2"":[{""v"":3},{""v"":4}],""d"":21,5,""e"":true}", sPrefix & "/j:e")
             Dim d = Rows(p)
             Assert.Equal("1", d(sPrefix & "/j:a:b"))
             Assert.Equal("x, y", d(sPrefix & "/j:a:c"))
             Assert.Equal("1", d(sPrefix & "/j:arr:01:v"))
             Assert.Equal("2", d(sPrefix & "/j:arr:02:v"))
+            Assert.Equal("3", d(sPrefix & "/j:arr2:01:v"))
+            Assert.Equal("4", d(sPrefix & "/j:arr2:02:v"))
             Assert.Equal("21,5", d(sPrefix & "/j:d"))
             Assert.Equal("true", d(sPrefix & "/j:e"))
         End Using
@@ -147,6 +149,22 @@ Public Class BrokerTests
         End Using
         oListener.Stop()
     End Sub
+    ''' <summary>With TLS set and its CA file missing, the plug-in does not connect in clear.</summary>
+    <Fact>
+    Public Sub TlsWithAMissingCertificateDoesNotConnectInClear()
+        Dim oListener As New TcpListener(IPAddress.Loopback, 0)
+        oListener.Start()
+        Using p As PluginProcess = NewPlugin(NewPrefix())
+            p.Stop()
+            SetBrokerPort(p, CType(oListener.LocalEndpoint, IPEndPoint).Port, vbLf & "MQTTBrokerSSL=4" & vbLf & "MQTTBrokerCACert=" & Path.Combine(p.AppPath, "none.crt"))
+            p.Start()
+            PluginProcess.WaitFor(Function() DebugLog(p).Contains("Calling MQTT Connect"), 30, "no connect attempt")
+            Threading.Thread.Sleep(1000)
+            Assert.False(oListener.Pending(), "the plug-in connected without TLS")
+        End Using
+        oListener.Stop()
+    End Sub
+
     ''' <summary>Received-script topics match as MQTT filters: "+" is one level, "#" the rest and
     ''' the level above it.</summary>
     <Fact>

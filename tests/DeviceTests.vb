@@ -155,10 +155,12 @@ Public Class DeviceTests
             Post(p, sId, "ManSource", sPrefix & "/x")
             Post(p, sId, "Expression", "$$PAYLOAD: * 2")
             Post(p, sId, "ManSource", sPrefix & "/j:t")
+            Post(p, sId, "ManSource", sPrefix & "/j:b:01:v")
             BrokerTests.Publish(sPrefix & "/x", "7")
-            BrokerTests.Publish(sPrefix & "/j", "{""t"":4.5}")
+            BrokerTests.Publish(sPrefix & "/j", "{""t"":4.5,""a"":[{""v"":1}],""b"":[{""v"":3},{""v"":4}]}")
             WaitValue(p, sPrefix & "/x", "14")
             WaitValue(p, sPrefix & "/j:t", "4.5")
+            WaitValue(p, sPrefix & "/j:b:01:v", "3")
             Assert.DoesNotContain("Update Accepted", BrokerTests.DebugLog(p))
         End Using
     End Sub

@@ -64,9 +64,15 @@ Public Class EventTests
             Dim sBase As String = "h8t/" & sId
             Dim q = Listen(sBase & "/out")
             Dim iEvent As Integer = MakeEvent(p, 1, New Dictionary(Of String, String) From {{"MqttTopic", sBase & "/+/state"}, {"MqttPayload", "ON"}}, sBase & "/out=lamp at $$TIME")
+            ' Two "change" triggers on one topic both run on the second payload.
+            Dim qChange = Listen(sBase & "/chg")
+            For Each s As String In {"1", "2"}
+                MakeEvent(p, 1, New Dictionary(Of String, String) From {{"MqttTopic", sBase & "/lamp/state"}, {"MqttPayload", "change"}}, sBase & "/chg=" & s)
+            Next
             Publish(sBase & "/lamp/state", "OFF")
             Publish(sBase & "/lamp/state", "turned ON")
             PluginProcess.WaitFor(Function() q.Count > 0, 20, "the action's message did not arrive")
+            PluginProcess.WaitFor(Function() qChange.Contains("1") AndAlso qChange.Contains("2"), 20, "not every change trigger ran")
             Threading.Thread.Sleep(1500)
             Assert.Equal(1, q.Count)
             Dim sPayload As String = Nothing

@@ -92,6 +92,20 @@ Public Class SetupPageTests
         End Using
     End Sub
 
+    ''' <summary>Removing one of two topics that share a device keeps the device for the other.</summary>
+    <Fact>
+    Public Sub ObsoleteRemovalKeepsADeviceAnotherTopicUses()
+        Dim sTopic As String = NewTopic("x1"), sHtml As String = ""
+        Using p As PluginProcess = NewPlugin()
+            Dim sId As String = p.PageId(PAGE)
+            Post(p, sId, "ManSource", sTopic)
+            Dim sDevice As String = Regex.Match(p.Get(""), "<td>\d+</td><td>x1</td>").Value
+            Post(p, sId, "N" & RowOf(p, sId, sTopic & "b", sHtml), Regex.Match(sDevice, "\d+").Value)
+            Post(p, sId, "ObsoleteTopic", sTopic)
+            Assert.Contains(sDevice, p.Get(""))
+        End Using
+    End Sub
+
     ''' <summary>Devices without a subscribe topic are all listed in the topic sort, both ways,
     ''' also after one had a subscribe topic and was unticked.</summary>
     <Fact>
