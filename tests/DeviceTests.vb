@@ -190,7 +190,8 @@ Public Class DeviceTests
     End Sub
 
     ''' <summary>An associated HomeSeer device publishes value, string and log changes under STAT/ with
-    ''' its topic and payload templates; after a restart all three are registered again. The log
+    ''' its topic and payload templates (a token's _UNDERSCORE suffix holds for that token alone);
+    ''' after a restart all three are registered again. The log
     ''' change comes from controlling a device logged under the same location and name.</summary>
     <Fact>
     Public Sub AssociatedDeviceChangesArePublishedAlsoAfterARestart()
@@ -201,15 +202,15 @@ Public Class DeviceTests
             Post(p, sId, "SubTopic", sPrefix & "/cmd")
             Post(p, sId, "PubRef", sRef)
             Post(p, sId, "PubTopic", sPrefix & "/$$NAME:/state")
-            Post(p, sId, "PubTemplate", "$$VALUE:;$$STRING:")
+            Post(p, sId, "PubTemplate", "$$VALUE_UNDERSCORE:;$$STRING:")
             Post(p, sId, "PubStringChange", "checked")
             Post(p, sId, "PubLogChange", "checked")
             Dim q = EventTests.Listen("STAT/" & sPrefix & "/lamp/state")
             Threading.Thread.Sleep(11000) ' the connection thread registers the value callback
             p.Post("", "setvalue=1&value=42&ref=" & sRef)
             PluginProcess.WaitFor(Function() q.Contains("42;"), 10, "the value change was not published")
-            p.Post("", "setstring=1&string=bright&ref=" & sRef)
-            PluginProcess.WaitFor(Function() q.Contains("42;bright"), 10, "the string change was not published")
+            p.Post("", "setstring=1&string=bright%20day&ref=" & sRef)
+            PluginProcess.WaitFor(Function() q.Contains("42;bright day"), 10, "the string change was not published")
             Assert.True(p.Stop())
             p.Start()
             Dim sOther As String = Refs(p, "lamp", sPrefix)(1)
@@ -219,7 +220,7 @@ Public Class DeviceTests
                                       Return q.Count > 2
                                   End Function, 30, "the log change was not published after the restart")
             p.Post("", "setvalue=1&value=43&ref=" & sRef)
-            PluginProcess.WaitFor(Function() q.Contains("43;bright"), 10, "the value change was not published after the restart")
+            PluginProcess.WaitFor(Function() q.Contains("43;bright day"), 10, "the value change was not published after the restart")
         End Using
     End Sub
 
