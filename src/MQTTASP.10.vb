@@ -120,12 +120,10 @@ Partial Class MQTTASP
                                     If Not NonPluginSubscriptionList.Contains(MqttRep.Ref) Then
                                         Try
                                             iAssocTableSize += 1
-                                            ' A payload of Nothing makes ToString throw. The inner
-                                            ' Try drops just that row instead of failing the pass
-                                            ' and forcing a retry. The counter has already
-                                            ' advanced, which is harmless because it only makes
-                                            ' keys unique.
-                                            SortedAssociationDictionary.Add(MqttRep.Payload.ToString & iAssocTableSize.ToString, MqttRep)
+                                            ' The space keeps payload and counter apart, so payload 2
+                                            ' with counter 13 and payload 21 with counter 3 give
+                                            ' distinct keys; a payload of Nothing counts as "".
+                                            SortedAssociationDictionary.Add(MqttRep.Payload & " " & iAssocTableSize.ToString, MqttRep)
                                         Catch
                                         End Try
                                     End If
@@ -151,16 +149,16 @@ Partial Class MQTTASP
                                     'Add it to local dictionary
                                     If Not NonPluginSubscriptionList.Contains(MqttRep.Ref) Then
                                         iAssocTableSize += 1
-                                        ' In the default sort the Source itself is the key, so
-                                        ' each Source must be unique across both passes, or Add
-                                        ' throws and the attempt counts as failed. Rows without a
-                                        ' Source fall back to the counter as their key.
+                                        ' In the default sort the Source itself is the key; a
+                                        ' Source already taken gets the counter appended, so Add
+                                        ' does not throw. Rows without a Source fall back to the
+                                        ' counter as their key.
                                         If MqttRep.Source Is Nothing Then
                                             Dim x As String = iAssocTableSize.ToString
                                             SortedAssociationDictionary.Add(x, MqttRep)
 
                                         Else
-                                            SortedAssociationDictionary.Add(MqttRep.Source, MqttRep)
+                                            SortedAssociationDictionary.Add(If(SortedAssociationDictionary.ContainsKey(MqttRep.Source), MqttRep.Source & " " & iAssocTableSize.ToString, MqttRep.Source), MqttRep)
                                         End If
                                     End If
                                 End If
@@ -185,8 +183,6 @@ Partial Class MQTTASP
                         'MQTT Device by Subscription Reference, HS sent to MQTT Broker
                         MQTTSendDictionary_Busy += 1
                         Try
-                            ' This pass has no Chart case, so a Chart sort orders send rows by
-                            ' Source through the Else branch.
                             If sSort = "Accept" Then
                                 For Each MqttRep In MQTTSendDictionary.Values
                                     If FillSortRecord(MqttRep) AndAlso FillDeviceRecord(MqttRep) Then
@@ -201,6 +197,13 @@ Partial Class MQTTASP
                                         'Add it to local dictionary
                                         iAssocTableSize += 1
                                         SortedAssociationDictionary.Add(MqttRep.History.ToString & iAssocTableSize.ToString, MqttRep)
+                                    End If
+                                Next
+                            ElseIf sSort = "Chart" Then
+                                For Each MqttRep In MQTTSendDictionary.Values
+                                    If FillSortRecord(MqttRep) AndAlso FillDeviceRecord(MqttRep) Then
+                                        iAssocTableSize += 1
+                                        SortedAssociationDictionary.Add(MqttRep.Chart.ToString & iAssocTableSize.ToString, MqttRep)
                                     End If
                                 Next
                             ElseIf sSort = "Reject" Then
@@ -233,7 +236,7 @@ Partial Class MQTTASP
                                         'Add it to local dictionary
                                         Try
                                             iAssocTableSize += 1
-                                            SortedAssociationDictionary.Add(MqttRep.Payload.ToString & iAssocTableSize.ToString, MqttRep)
+                                            SortedAssociationDictionary.Add(MqttRep.Payload & " " & iAssocTableSize.ToString, MqttRep)
                                         Catch
                                         End Try
 
@@ -257,7 +260,7 @@ Partial Class MQTTASP
                                             SortedAssociationDictionary.Add(x, MqttRep)
 
                                         Else
-                                            SortedAssociationDictionary.Add(MqttRep.Source, MqttRep)
+                                            SortedAssociationDictionary.Add(If(SortedAssociationDictionary.ContainsKey(MqttRep.Source), MqttRep.Source & " " & iAssocTableSize.ToString, MqttRep.Source), MqttRep)
                                         End If
                                     End If
                                 Next
@@ -316,7 +319,7 @@ Partial Class MQTTASP
                             sBackColor = arrHistoryStyle(iRow Mod 2)
                         Else
                             If fPlugIn = False Then
-                                sBackColor = arrPluginStyle(i)
+                                sBackColor = arrPluginStyle(If(InStr(.Source, ":", CompareMethod.Binary) = 0, 0, 1))
                             Else
                                 sBackColor = arrNonPluginStyle(iRow Mod 2)
                             End If
@@ -353,9 +356,9 @@ Partial Class MQTTASP
 
                         sbRow.Append(hsCommon.formatCell(ExpressColumn(sRow, MqttRep), sBackColor, "1", "Center"))
                         If fPlugIn = False Then
-                            ' Add throws on a repeated Source. The outer Catch then ends the build
-                            ' with only the rows made so far.
-                            ReceiveRowDictionary.Add(.Source, sRow)
+                            ' A Source of Nothing has no row key, and a repeated Source keeps its
+                            ' first row, so the build goes on with the rows after it.
+                            If .Source IsNot Nothing AndAlso Not ReceiveRowDictionary.ContainsKey(.Source) Then ReceiveRowDictionary.Add(.Source, sRow)
                             sbRow.Append(hsCommon.formatCell(AcceptColumn(sRow, MqttRep, "Check to associate new HS Device with MQTT Topic.  If Topic is to be associated with existing HS Device then use the Ref box to the right to enter the non-plugin Device Reference."), sBackColor, "1", "Center"))
                             sbRow.Append(hsCommon.formatCell(RefColumn(sRow, MqttRep), sBackColor, "1", "Center"))
                             If MqttRep.PluginDevice = 2 Then

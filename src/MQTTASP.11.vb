@@ -113,12 +113,11 @@ Partial Friend Class MQTTASP
                             For Each myRecord In MQTTReceiveDictionary.Values
                                 If FillSortRecord(myRecord) AndAlso FillDeviceRecord(myRecord) Then
                                     If Not NonPluginSubscriptionList.Contains(myRecord.Ref) Then
-                                        ' A record whose Payload is Nothing, or whose key fails to
-                                        ' add, is skipped silently here instead of forcing another
-                                        ' pass.
+                                        ' The space keeps payload and counter apart, so keys stay
+                                        ' distinct; a Payload of Nothing counts as "".
                                         Try
                                             iAssocTableSize += 1
-                                            sList.Add(myRecord.Payload.ToString + iAssocTableSize.ToString, myRecord)
+                                            sList.Add(myRecord.Payload & " " & iAssocTableSize.ToString, myRecord)
                                         Catch
                                         End Try
                                     End If
@@ -150,11 +149,11 @@ Partial Friend Class MQTTASP
                                         Else
                                             key = myRecord.Source
                                         End If
-                                        ' Default ordering keys on Source alone, with no counter
-                                        ' suffix. A Source already in sList makes Add throw, and
-                                        ' the Catch below turns that into another pass. The
-                                        ' counter stands in only when Source is Nothing, since a
-                                        ' Nothing key also throws.
+                                        ' Default ordering keys on Source alone; a Source already
+                                        ' in sList gets the counter appended, so Add does not
+                                        ' throw. The counter stands in when Source is Nothing,
+                                        ' since a Nothing key also throws.
+                                        If sList.ContainsKey(key) Then key &= " " & iAssocTableSize.ToString
                                         sList.Add(key, myRecord)
                                     End If
                                 End If
@@ -202,6 +201,14 @@ Partial Friend Class MQTTASP
                                 End If
 
                             Next
+                        ElseIf sSort = "Chart" Then
+                            For Each myRecord In MQTTSendDictionary.Values
+                                If FillSortRecord(myRecord) AndAlso FillDeviceRecord(myRecord) Then
+                                    iAssocTableSize += 1
+                                    sList.Add(myRecord.Chart.ToString & iAssocTableSize.ToString, myRecord)
+                                End If
+
+                            Next
                         ElseIf sSort = "Reject" Then
                             For Each myRecord In MQTTSendDictionary.Values
                                 If FillSortRecord(myRecord) AndAlso FillDeviceRecord(myRecord) Then
@@ -232,7 +239,7 @@ Partial Friend Class MQTTASP
                                 If FillSortRecord(myRecord) AndAlso FillDeviceRecord(myRecord) Then
                                     Try
                                         iAssocTableSize += 1
-                                        sList.Add(myRecord.Payload.ToString + iAssocTableSize.ToString, myRecord)
+                                        sList.Add(myRecord.Payload & " " & iAssocTableSize.ToString, myRecord)
                                     Catch
                                     End Try
                                 End If
@@ -256,6 +263,7 @@ Partial Friend Class MQTTASP
                                     Else
                                         key = myRecord.Source
                                     End If
+                                    If sList.ContainsKey(key) Then key &= " " & iAssocTableSize.ToString
                                     sList.Add(key, myRecord)
                                 End If
 
@@ -337,15 +345,14 @@ Partial Friend Class MQTTASP
                         'COLUMN: EXPRESS ····················
                         sRow.Append(FormatCell(ExpressColumn(nr, myRecord), rowStyle))
                         If Not myPlugin Then
-                            ' Add throws on a repeated or Nothing Source. The outer Catch then
-                            ' stops rendering and keeps the rows already stored.
-                            ReceiveRowDictionary.Add(.Source, nr)
+                            ' A Source of Nothing has no row key, and a repeated Source keeps its
+                            ' first row, so rendering goes on with the rows after it.
+                            If .Source IsNot Nothing AndAlso Not ReceiveRowDictionary.ContainsKey(.Source) Then ReceiveRowDictionary.Add(.Source, nr)
                             'COLUMN: ACCEPT CHECK BOX ····················
                             sRow.Append(FormatCell(AcceptColumn(nr, myRecord, "Check to associate new HS Device with MQTT Topic.  If Topic is to be associated with existing HS Device then use the Ref box to the right to enter the non-plugin Device Reference."), rowStyle))
                             'COLUMN: REF DROPDOWN ····················
                             sRow.Append(FormatCell(RefColumn(nr, myRecord), rowStyle))
                             If .PluginDevice = 2 Then
-                                arrIndex(curr_row - 1) &= "Parent"
                                 Dim mycolspan As Integer
                                 If MqttAppModule.gHandDcheckboxes Then
                                     ' The single source cell of a parent row stands in for Topic,

@@ -30,7 +30,8 @@ Partial Class MQTTASP
             i -= 1
             sKey = sSource.Substring(0, i)
             For Each de As KeyValuePair(Of String, MqttReport) In MQTTReceiveDictionary
-                If de.Key.Length >= i AndAlso de.Key.Substring(0, i) = sKey Then
+                ' Only a key whose own prefix is sKey matches: "sensor10:x" is no duplicate of "sensor1:x".
+                If de.Key.Length >= i AndAlso de.Key.Substring(0, i) = sKey AndAlso (de.Key.Length = i OrElse de.Key(i) = ":"c) Then
                     ' The report being edited is excluded by Ref, so it never matches itself.
                     If de.Value.Ref <> oMQTT.Ref AndAlso de.Value.Accept AndAlso de.Value.Express Then
                         Return de.Key
@@ -61,7 +62,8 @@ Partial Class MQTTASP
                 Try
                     For Each mq As MqttReport In MQTTReceiveDictionary.Values
                         sSource = mq.Source
-                        If sSource.Length >= j AndAlso sSource.Substring(0, j) = sKey AndAlso mq.Express AndAlso mq.Accept Then
+                        ' The source's own prefix must be sKey, so "sensor10" does not take over "sensor1".
+                        If sSource.Length >= j AndAlso sSource.Substring(0, j) = sKey AndAlso (sSource.Length = j OrElse sSource(j) = ":"c) AndAlso mq.Express AndAlso mq.Accept Then
                             ' The key was removed just above, so this Add cannot find it already
                             ' present. Exit For stops a second Add, which would throw on the
                             ' duplicate key.

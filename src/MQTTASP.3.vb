@@ -494,7 +494,8 @@ Partial Friend Class MQTTASP
                 Else
 
                     ' Single entries: "=x" removes the entry named by the whole string, "name=2"
-                    ' or "2=name" assigns 2 to name, and text without "=" removes that name.
+                    ' or "2=name" assigns 2 to name, and "name=", "name=text" or text without "="
+                    ' removes that name.
                     If InStr(sValue, "=") > 0 Then
                         If sValue.Substring(0, 1) = "=" Then
                             .RemoveVGP(sValue)
@@ -513,26 +514,30 @@ Partial Friend Class MQTTASP
                             End If
 
                             .RemoveVGP(arrValues(0))
-                            Dim newValue As Integer = CInt(arrValues(1))
-                            'does someother string have this value?
-                            ColorConstant = .GetVGP
-                            ' One value belongs to one name: the name already holding newValue is
-                            ' removed and, after the new pair is added, added back through
-                            ' AddVGPNew. sKey stays "" when no other name held the value.
-                            If ColorConstant.ContainsValue(newValue) Then
-                                For Each sKey In ColorConstant.Keys
-                                    If ColorConstant(sKey) = newValue Then
-                                        .RemoveVGP(sKey)
-                                        Exit For
-                                    End If
-                                Next
-                            End If
-                            Dim nextSet As New VGPItem
-                            nextSet.Topic = arrValues(0)
-                            nextSet.Value = newValue
-                            .AddVGP(nextSet)
-                            If sKey <> "" Then
-                                .AddVGPNew(sKey)
+                            ' With no number on either side only the name is left: the entry is
+                            ' removed and nothing is assigned.
+                            If arrValues.Length > 1 Then
+                                Dim newValue As Integer = CInt(arrValues(1))
+                                'does someother string have this value?
+                                ColorConstant = .GetVGP
+                                ' One value belongs to one name: the name already holding newValue is
+                                ' removed and, after the new pair is added, added back through
+                                ' AddVGPNew. sKey stays "" when no other name held the value.
+                                If ColorConstant.ContainsValue(newValue) Then
+                                    For Each sKey In ColorConstant.Keys
+                                        If ColorConstant(sKey) = newValue Then
+                                            .RemoveVGP(sKey)
+                                            Exit For
+                                        End If
+                                    Next
+                                End If
+                                Dim nextSet As New VGPItem
+                                nextSet.Topic = arrValues(0)
+                                nextSet.Value = newValue
+                                .AddVGP(nextSet)
+                                If sKey <> "" Then
+                                    .AddVGPNew(sKey)
+                                End If
                             End If
                         End If
                     Else

@@ -220,7 +220,7 @@ Partial Friend Class MQTTASP
             .Append("function SubmitSort(){document.sort.submit();}")
             .Append("function SubmitCommand(){document.control.submit();}")
             .Append("function SubmitForm() {")
-            .Append("  SubmitCommand;")
+            .Append("  SubmitCommand();")
             .Append("  setTimeout(""SubmitSort()"",5000);}")
             .Append("function ClearSubmit(button) {")
             .Append("  document.control.clientvalue.value = button.value;")

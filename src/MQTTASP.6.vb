@@ -113,7 +113,7 @@ Partial Class MQTTASP
             ' SortedSet gives the dropdown an ordered list of names without duplicates.
             Dim publistAry As New SortedSet(Of String)
             For Each oFI In oFiles
-                publistAry.Add(Replace(oFI.Name, ".pub", ""))
+                publistAry.Add(System.IO.Path.GetFileNameWithoutExtension(oFI.Name))
             Next
             oDirPath = Nothing
 

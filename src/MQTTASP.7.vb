@@ -112,8 +112,8 @@ Partial Friend Class MQTTASP
                     s.Append(DivStart("ChartSaveDiv", ""))
                     s.Append(ChartSaveEntry())
                     s.Append(DivEnd)
-                    ' The save row spans both columns, matching the header cell.
-                    fsg.Append(FormatCell(.ToString, "tablecell", "2", "Left"))
+                    ' The save entry takes the second column, as in the rows above.
+                    fsg.Append(FormatCell(.ToString, "tablecell", "1", "Left"))
                 End With
                 fsg.Append("</tr></table>")
                 fsg.Append("</td></tr><tr><td>")
@@ -311,7 +311,7 @@ Partial Friend Class MQTTASP
             Else
                 StartDate = Line2Info.FirstDate
             End If
-            If Line2Name = "" OrElse Line1info.LastDate < Line2Info.LastDate Then
+            If Line2Name = "" OrElse Line1info.LastDate > Line2Info.LastDate Then
                 EndDate = Line1info.LastDate
             Else
                 EndDate = Line2Info.LastDate

@@ -294,11 +294,11 @@ Partial Friend Class MQTTASP
             sEndAll = ""
             If (Not arrHistoryTable Is Nothing) Then
                 Dim iEndAll As Integer
-                ' A start past the end jumps to the last page, which then holds iRowPerPage+1
-                ' rows. With 25 rows, 10 per page and a start of 30, rows 14 to 24 are shown.
+                ' A start past the end jumps to the last page of iRowPerPage rows. With 25 rows,
+                ' 10 per page and a start of 30, rows 15 to 24 are shown.
                 If (iHistDisplayRow > arrHistoryTable.Length - 1) Then
                     iEndAll = arrHistoryTable.Length - 1
-                    iHistDisplayRow = iEndAll - iRowPerPage
+                    iHistDisplayRow = iEndAll - iRowPerPage + 1
                     If (iHistDisplayRow < 0) Then
                         iHistDisplayRow = 0
                     End If
@@ -309,10 +309,10 @@ Partial Friend Class MQTTASP
                     End If
                     iEndAll = iHistDisplayRow + iRowPerPage - 1
                     ' A page that would run past the end is shifted back the same way. With 25
-                    ' rows and a start of 20, rows 14 to 24 are shown.
+                    ' rows and a start of 20, rows 15 to 24 are shown.
                     If (iEndAll > arrHistoryTable.Length - 1) Then
                         iEndAll = arrHistoryTable.Length - 1
-                        iHistDisplayRow = iEndAll - iRowPerPage
+                        iHistDisplayRow = iEndAll - iRowPerPage + 1
                         If (iHistDisplayRow < 0) Then
                             iHistDisplayRow = 0
                         End If
@@ -527,7 +527,8 @@ Partial Friend Class MQTTASP
     End Function
 
     ''' <summary>
-    ''' Same paging rules as HistoryRows, applied to arrAssociationTable and iDisplayRow. On any
+    ''' Same paging rules as HistoryRows, applied to arrAssociationTable and iDisplayRow; that array
+    ''' has an empty slot past its last row, so iEndAll - iRowPerPage starts a full last page. On any
     ''' exception the result is an empty string.
     ''' </summary>
     Private Function AssociationRows() As String
