@@ -114,6 +114,28 @@ Public Class SetupPageTests
         End Using
     End Sub
 
+    ''' <summary>In JSON express mode, unticking express on sensor1 gives its messages back to its
+    ''' own device, not to the express entry of sensor10.</summary>
+    <Fact>
+    Public Sub UntickedExpressTopicIsNotTakenOverByATopicItPrefixes()
+        Dim sTopic As String = NewTopic("sensor1")
+        Using p As PluginProcess = NewPlugin()
+            Dim sId As String = p.PageId(PAGE)
+            Dim sHtml As String = ""
+            RowOf(p, sId, sTopic & "0", sHtml)
+            Dim sRow1 As String = RowOf(p, sId, sTopic, sHtml)
+            Dim sRow10 As String = Regex.Match(sHtml, "Edit=" & Regex.Escape(sTopic & "0") & "'\); return false;\\""\\u003e(\d+)").Groups(1).Value
+            For Each sRow As String In {sRow1, sRow10}
+                Post(p, sId, "A" & sRow, "checked")
+                Post(p, sId, "L" & sRow, "checked")
+            Next
+            Post(p, sId, "L" & sRow1, "unchecked")
+            Publish(sTopic, "77")
+            Dim sDevice As String = "<td>sensor1</td><td>" & sTopic.Split("/"c)(0) & "</td><td>77<"
+            PluginProcess.WaitFor(Function() p.Get("").Contains(sDevice), 20, "sensor1 did not take its payload")
+        End Using
+    End Sub
+
     <Fact>
     Public Sub BrokerPortIsSavedAndANonNumericPortIsRefused()
         Using p As PluginProcess = NewPlugin("DebugLog=1")
@@ -147,6 +169,10 @@ Public Class SetupPageTests
             For Each sChecked As String In {"SubType_2", "SubRetain_1", "SubExtract_1"}
                 Assert.Matches(sChecked & """ value=""\d"" checked", sPage)
             Next
+            ' A single value entry without a number only removes the name.
+            sId = Open(p, sEdit)
+            Post(p, sId, "SubVGP", "off,on")
+            Assert.Contains("0\u0026nbsp;off\u003cbr\u003e\u003cinput", DivOf(Post(p, sId, "SubVGP", "on="), "SubVGPEntry"))
         End Using
     End Sub
 
