@@ -353,6 +353,7 @@ Partial Friend Class MQTTASP
                             'COLUMN: REF DROPDOWN ····················
                             sRow.Append(FormatCell(RefColumn(nr, myRecord), rowStyle))
                             If .PluginDevice = 2 Then
+                                arrIndex(curr_row - 1) &= "Parent"
                                 Dim mycolspan As Integer
                                 If MqttAppModule.gHandDcheckboxes Then
                                     ' The single source cell of a parent row stands in for Topic,
