@@ -256,7 +256,7 @@ Class BLEASP
                         ' For example, duration 30 gives interval 60 and the payload "60,30".
                         If gScanInterval = "" Then
                             gScanInterval = 2 * iPeriod
-                            hs.SaveINISetting("General", value, """" & gScanInterval & """", "zalreVex.ini")
+                            hs.SaveINISetting("General", "ScannerInterval", """" & gScanInterval & """", "zalreVex.ini")
                         End If
                         gScanDuration = sNewText
                         hs.SaveINISetting("General", value, """" & gScanDuration & """", "zalreVex.ini")
@@ -552,9 +552,12 @@ Class BLEASP
         ' the thread runs for about 21 seconds before the scanner locations go out.
         Thread.Sleep(1000)
 
-        For iRow = 0 To oBLEdata.Length - 1
-            sName = oBLEdata(iRow).Name
-            sAddress = oBLEdata(iRow).Address
+        ' The poll may replace oBLEdata with a shorter array meanwhile, so the loop keeps the
+        ' rows it started with.
+        Dim oRows() As MqttAppModule.BLEdata = oBLEdata
+        For iRow = 0 To oRows.Length - 1
+            sName = oRows(iRow).Name
+            sAddress = oRows(iRow).Address
 
             ' Names with "-" at positions 2, 5 and 8 have the address shape, for example
             ' "12-34-56-78-9A-BC". They are not republished as names; every other name is.
@@ -562,11 +565,11 @@ Class BLEASP
 
 
             Else
-                PublishBLE("BeaconName", sAddress & "," & oBLEdata(iRow).Name)
+                PublishBLE("BeaconName", sAddress & "," & oRows(iRow).Name)
             End If
-            PublishBLE("Beacon1power", sAddress & "," & oBLEdata(iRow).Power1)
-            PublishBLE("Beacon10power", sAddress & "," & oBLEdata(iRow).Power10)
-            PublishBLE("BeaconBlacklist", sAddress & "," & oBLEdata(iRow).Blacklist)
+            PublishBLE("Beacon1power", sAddress & "," & oRows(iRow).Power1)
+            PublishBLE("Beacon10power", sAddress & "," & oRows(iRow).Power10)
+            PublishBLE("BeaconBlacklist", sAddress & "," & oRows(iRow).Blacklist)
             Thread.Sleep(1000)
         Next
 
@@ -1152,7 +1155,7 @@ Class BLEASP
             gChartModulo = (gChartModulo + 1) Mod 10
 
             ' Series names must be unique within Chart1, so each build relies on the ResetChart
-            ' calls in MakeBeacon to empty it again.
+            ' calls in MakeBeacon and in the Catch below to empty it again.
             Dim s1 As Series = Chart1.Series.Add("Beacon")
 
             s1.YAxisType = AxisType.Primary
@@ -1242,6 +1245,7 @@ Class BLEASP
 
         Catch ex As Exception
             hsWritelogEx("zalreVex Debug", "BeaconUpdate", ex.Message)
+            ResetChart()
             Return ""
         End Try
 
@@ -2362,7 +2366,7 @@ Class BLEASP
         sb.Append(clsPageBuilder.DivStart("RemoveHeader", ""))
 
         If S1 = True Then
-            aB = New clsJQuery.jqButton(MyPageId & "RemoveButton", "Publish<br>Remove<br>Marked", "MQTT Setup", False)
+            aB = New clsJQuery.jqButton(MyPageId & "RemoveButton", "Publish<br>Remove<br>Marked", "BLE", False)
             aB.toolTip = "Click to publish message to scanners to remove all rows marked for removal"
             sb.Append(aB.Build)
             aB = Nothing
@@ -2385,7 +2389,7 @@ Class BLEASP
         sb.Append(clsPageBuilder.DivStart("BlacklistHeader", ""))
 
         If S1 = True Then
-            aB = New clsJQuery.jqButton(MyPageId & "BlacklistButton", "Publish<br>Blacklist<br>Marked", "MQTT Setup", False)
+            aB = New clsJQuery.jqButton(MyPageId & "BlacklistButton", "Publish<br>Blacklist<br>Marked", "BLE", False)
             aB.toolTip = "Click to publish message to scanners to blacklist all rows marked"
             sb.Append(aB.Build)
             aB = Nothing
@@ -2407,7 +2411,7 @@ Class BLEASP
         sb.Append(clsPageBuilder.DivStart("UnBlacklistHeader", ""))
 
         If S1 = True Then
-            aB = New clsJQuery.jqButton(MyPageId & "UnBlacklistButton", "Publish<br>UnBlacklist<br>Marked", "MQTT Setup", False)
+            aB = New clsJQuery.jqButton(MyPageId & "UnBlacklistButton", "Publish<br>UnBlacklist<br>Marked", "BLE", False)
             aB.toolTip = "Click to publish message to scanners to unblacklist all rows marked"
             sb.Append(aB.Build)
             aB = Nothing
@@ -2689,6 +2693,7 @@ Class BLEASP
 
         Catch ex As Exception
             hsWritelogEx("zalreVex Debug", "ScatterUpdate", ex.Message)
+            ResetChart()
             Return ""
         End Try
 

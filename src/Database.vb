@@ -892,9 +892,11 @@ Module Database
                 If iTableID = Database.TableID.History Then
                     SchemaListHistory.Add(sTable)
                 ElseIf iTableID = Database.TableID.Ref Then
-                    SchemaListHistory.Add(sTable)
+                    SchemaListRef.Add(sTable)
                 ElseIf iTableID = Database.TableID.Message Then
                     SchemaList.Add(sTable)
+                ElseIf iTableID = Database.TableID.Transform Then
+                    SchemaListTransform.Add(sTable)
                 Else
                     SchemaListVGP.Add(sTable)
                 End If

@@ -86,6 +86,13 @@ Public Class ChartTests
             ' 24 hours of the beacon's history from the selected scanner.
             Dim s24 As String = p.Get("BLE?Chart=a1b2c3d4e5f6")
             AssertLineDrawn(p, Regex.Match(s24, "plot\d\.png").Value, New Rectangle(100, 100, 400, 400))
+            ' A non-numeric scanner location fails the chart drawn then; the page's next chart draws again.
+            For Each sPosts As String() In {({"ShowBeacon=1", "BeaconSelected=a1b2c3d4e5f6"}), ({"BeaconSelected=a1b2c3d4e5f6", "ShowBeacon=1"})}
+                Publish(sRoot & "/2/CONFIG", {"{""Location"":{""X"":""abc"",""Y"":30}}"})
+                Assert.DoesNotMatch("plot\d", p.Post("BLE", sId & sPosts(0)))
+                Publish(sRoot & "/2/CONFIG", {"{""Location"":{""X"":40,""Y"":30}}"})
+                Assert.Matches("plot\d", p.Post("BLE", sId & sPosts(1)))
+            Next
             Assert.True(p.Stop())
         End Using
     End Sub

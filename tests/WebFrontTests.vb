@@ -116,6 +116,23 @@ Public Class WebFrontTests
         End Using
     End Sub
 
+    ''' <summary>"Publish all" goes on over the rows it started with while another scanner is picked.</summary>
+    <Fact>
+    Public Sub PublishAllFinishesWhenTheBeaconTableShrinksMeanwhile()
+        Using p As New PluginProcess(BleIni())
+            PublishUntilShown(p, Sub() Report("T1", "AA:BB:CC:DD:EE:01", "Hall"), "AA:BB:CC:DD:EE:01")
+            PublishUntilShown(p, Sub() Report("T2", "AA:BB:CC:DD:EE:02", "Hall"), "AA:BB:CC:DD:EE:02")
+            Dim q = Listen(sGroup & "/cmnd/#")
+            Dim sId As String = p.PageId("BLE")
+            p.Post("BLE", sId & "ScannerConfigButton=Publish")
+            PluginProcess.WaitFor(Function() q.Any(Function(s) s.Contains("/cmnd/BeaconName ")), 10, "no beacon name published")
+            p.Post("BLE", sId & "ScannerMasterRadio=0")
+            PluginProcess.WaitFor(Function() p.Post("BLE", sId & "updatecounts=").Contains("ScannerConfigDiv"), 15, "publish all did not finish")
+            Assert.Equal(2, q.Where(Function(s) s.Contains("/cmnd/BeaconName ")).Count)
+            Assert.True(p.Stop())
+        End Using
+    End Sub
+
     ''' <summary>The doc page is the setup page with the help form; its first poll answers with the
     ''' script that submits the form, and the form's PDF is served.</summary>
     <Fact>
