@@ -312,7 +312,7 @@ Partial Class MQTTASP
                 Return "plot" & gChartModulo & ".png"
             End If
         Catch ex As Exception
-            hsCommon.hsWritelogEx("zalreVex Debug", "MakeChart " & sL1Name & " " & sL1Name, ex.Message)
+            hsCommon.hsWritelogEx("zalreVex Debug", "MakeChart " & sL1Name & " " & sL2Name, ex.Message)
             ' The chart is also reset on failure, so a half-built area or title does not carry
             ' into the next call.
             ResetChart()
@@ -368,7 +368,7 @@ Partial Class MQTTASP
                     sHTML.Append("</tr><tr>")
                     ' Each row shows the count, a non-breaking space, then the encoded payload
                     ' value.
-                    sHTML.Append(FormatCell(CountPair.Key.ToString & "&nbsp;" & HttpUtility.HtmlEncode(CountPair.Value), "1", "tablecell", "Left"))
+                    sHTML.Append(FormatCell(CountPair.Key.ToString & "&nbsp;" & HttpUtility.HtmlEncode(CountPair.Value), "tablecell", "1", "Left"))
                 Next
                 sHTML.Append("</tr>")
             End If
@@ -382,7 +382,7 @@ Partial Class MQTTASP
                 sHTML.Append(FormatCell(HttpUtility.HtmlEncode(Line2Info.Topic), "tableheader", "1", "Left"))
                 For Each CountPair As KeyValuePair(Of Integer, String) In SortedValueList
                     sHTML.Append("</tr><tr>")
-                    sHTML.Append(FormatCell(CountPair.Key.ToString & "&nbsp;" & HttpUtility.HtmlEncode(CountPair.Value), "1", "tablecell", "Left"))
+                    sHTML.Append(FormatCell(CountPair.Key.ToString & "&nbsp;" & HttpUtility.HtmlEncode(CountPair.Value), "tablecell", "1", "Left"))
                 Next
                 sHTML.Append("</tr>")
             End If

@@ -212,9 +212,10 @@ Partial Friend Class MQTTASP
                         gValueCallback = True
                         gSendRebuildNeeded = True
                     End If
-                Else
+                ElseIf oOtherSub IsNot Nothing Then
                     ' The other subscription's settings are copied into a clone under this source,
-                    ' and its transform and VGP are saved under the new source key.
+                    ' and its transform and VGP are saved under the new source key. Without one,
+                    ' the subscription itself keeps the Ref.
                     ESub = oOtherSub.Clone
                     ESub.Source = sSource
                     Dim tXForm As Transform = ESub.Transform

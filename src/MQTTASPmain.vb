@@ -237,9 +237,9 @@ Partial Friend Class MQTTASP
                 End If
 
                 ' Source is tested before Topic, and the first candidate that passes returns True
-                ' at once. An empty candidate is skipped and leaves bAny untouched.
-                bAny = True
+                ' at once. An empty candidate is skipped; each other one starts from bAny True.
                 For iSource As Integer = 0 To 1
+                    bAny = True
                     If iSource = 0 Then
                         sNdx = .Source
                     Else
@@ -278,7 +278,7 @@ Partial Friend Class MQTTASP
                             If iFound > 0 Then
                                 ' The remainder after the colon is split on further colons, one
                                 ' element per JSON key level.
-                                sNdx = Mid(oMqttReport.Source, iFound + 1)
+                                sNdx = Mid(If(iSource = 0, .Source, .Topic), iFound + 1)
                             Else
                                 sNdx = ""
                             End If

@@ -151,7 +151,7 @@ Partial Friend Class MQTTASP
                     For Each vgp As KeyValuePair(Of Integer, String) In vgpList
                         stb.Append(vgp.Key.ToString)
                         stb.Append("&nbsp;")
-                        stb.Append(vgp.Value)
+                        stb.Append(System.Web.HttpUtility.HtmlEncode(vgp.Value))
                         stb.Append("<br>")
                     Next
                     vgpList = Nothing
@@ -408,10 +408,9 @@ Partial Friend Class MQTTASP
             MQTTReceiveDictionary_Busy += 1
             Try
                 For Each sTest As String In MQTTReceiveDictionary.Keys
-                    ' Children are matched on a character prefix, not on topic levels. With parent
-                    ' "home/a", both "home/a/x" and "home/ab" count. The equal-length topic is the
-                    ' parent itself and is skipped.
-                    If sTest.Length > l AndAlso sParentTopic = sTest.Substring(0, l) Then
+                    ' Children are the parent topic followed by ":" and a JSON key. With parent
+                    ' "home/a", "home/a:x" counts, while "home/ab:x" and "home/a/x" do not.
+                    If sTest.Length > l AndAlso sTest.Substring(0, l + 1) = sParentTopic & ":" Then
                         Dim m As MqttReport = MQTTReceiveDictionary.Item(sTest)
                         status = m.StatusType
                         Dim sRef As String = CStr(m.Ref)
@@ -473,7 +472,7 @@ Partial Friend Class MQTTASP
                 ' Every child is forced to the parent's Express flag. Only children whose flag
                 ' changed are saved, and only rows now on the page are re-rendered.
                 For Each sTest As String In MQTTReceiveDictionary.Keys
-                    If sTest.Length > l AndAlso sParentTopic = sTest.Substring(0, l) Then
+                    If sTest.Length > l AndAlso sTest.Substring(0, l + 1) = sParentTopic & ":" Then
                         Dim m As MqttReport = MQTTReceiveDictionary.Item(sTest)
                         If m.Express <> bExpress Then
                             m.Express = bExpress

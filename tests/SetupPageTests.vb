@@ -114,6 +114,65 @@ Public Class SetupPageTests
         End Using
     End Sub
 
+    ''' <summary>A row whose topic fails the filters passes on its subscribe topic (S box), JSON
+    ''' key included; a Ref no publish entry or other row uses links to the row.</summary>
+    <Fact>
+    Public Sub FiltersPassOnTheSubscribeTopicAndAFreeRefLinks()
+        Dim sTopic As String = NewTopic("temp"), sCmd As String = NewTopic("set")
+        Using p As PluginProcess = NewPlugin()
+            Dim sId As String = p.PageId(PAGE)
+            p.Post("", "add=1&name=h7free&location=h7")
+            Dim sRef As String = Regex.Match(p.Get(""), "<td>(\d+)</td><td>h7free</td>").Groups(1).Value
+            Dim sHtml As String = ""
+            Dim sRow As String = RowOf(p, sId, sTopic, sHtml)
+            Assert.Contains("data-value=\""" & sRef & "\""", DivOf(Post(p, sId, "N" & sRow, sRef), "I" & sRow))
+            Post(p, sId, "S" & sRow, sCmd & ":k")
+            Post(p, sId, "SegmentFilter1", sCmd.Split("/"c)(0))
+            Assert.Contains("Edit=" & sTopic & "'", Post(p, sId, "ShowAssociations", "x"))
+            Post(p, sId, "SegmentFilter7", "k")
+            Assert.Contains("Edit=" & sTopic & "'", Post(p, sId, "ShowAssociations", "x"))
+        End Using
+    End Sub
+
+    ''' <summary>Ticking A on a JSON key row makes the key's own parent device, also when another
+    ''' topic starting with the same characters already has one.</summary>
+    <Fact>
+    Public Sub AJsonKeyGetsItsOwnParentBesideALongerTopic()
+        Dim sTopic As String = NewTopic("a")
+        Using p As PluginProcess = NewPlugin("NoJSON=2")
+            Dim sId As String = p.PageId(PAGE)
+            Post(p, sId, "SegmentFilter1", sTopic.Split("/"c)(0))
+            Dim Row = Function(sAnswer As String, s As String) Regex.Match(sAnswer, "Edit=" & Regex.Escape(s) & "'\); return false;\\""\\u003e(\d+)").Groups(1).Value
+            Dim sTable As String = ""
+            PluginProcess.WaitFor(Function()
+                                      Publish(sTopic & "b", "{""t"":1}")
+                                      Publish(sTopic, "{""t"":2}")
+                                      Threading.Thread.Sleep(500)
+                                      sTable = Post(p, sId, "ShowAssociations", "x")
+                                      Return Row(sTable, sTopic & ":t") <> "" AndAlso Row(sTable, sTopic & "b:t") <> ""
+                                  End Function, 60, "the keys did not reach the association table")
+            Post(p, sId, "A" & Row(sTable, sTopic & "b:t"), "checked")
+            Post(p, sId, "A" & Row(sTable, sTopic & ":t"), "checked")
+            Assert.Contains("<td>a</td><td>" & sTopic.Split("/"c)(0) & "</td>", p.Get(""))
+        End Using
+    End Sub
+
+    ''' <summary>Status texts taken from payloads show as text in the edit popup.</summary>
+    <Fact>
+    Public Sub StatusTextsFromPayloadsAreShownAsText()
+        Dim sTopic As String = NewTopic("mode")
+        Using p As PluginProcess = NewPlugin()
+            Post(p, Open(p), "ManSource", sTopic)
+            Dim sEdit As String = "?Edit=" & Uri.EscapeDataString(sTopic)
+            Post(p, Open(p, sEdit), "SubType", "4")
+            PluginProcess.WaitFor(Function()
+                                      Publish(sTopic, "<b>on</b>")
+                                      Threading.Thread.Sleep(500)
+                                      Return p.Get("MQTT%20Setup" & sEdit).Contains("0&nbsp;&lt;b&gt;on&lt;/b&gt;<br>")
+                                  End Function, 20, "the status text was not shown as text")
+        End Using
+    End Sub
+
     <Fact>
     Public Sub BrokerPortIsSavedAndANonNumericPortIsRefused()
         Using p As PluginProcess = NewPlugin("DebugLog=1")
@@ -139,12 +198,13 @@ Public Class SetupPageTests
             Dim sId As String = Open(p, sEdit)
             Post(p, sId, "SubType", "2")
             Post(p, sId, "SubRetain", "1")
+            Post(p, sId, "SubQOS", "2")
             Post(p, sId, "SubExtract", "1")
             p.Stop()
             p.Start()
             Dim sPage As String = p.Get("MQTT%20Setup" & sEdit)
             Assert.Matches("SubPayload""[^>]*value=""\{&quot;v&quot;:\$\$VALUE:\}""", sPage)
-            For Each sChecked As String In {"SubType_2", "SubRetain_1", "SubExtract_1"}
+            For Each sChecked As String In {"SubType_2", "SubRetain_1", "SubQOS_2", "SubExtract_1"}
                 Assert.Matches(sChecked & """ value=""\d"" checked", sPage)
             Next
         End Using
