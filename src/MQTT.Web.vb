@@ -344,8 +344,8 @@ Partial Class MQTTASP
     End Sub
 
     ''' <summary>
-    ''' Returns the chart image tag followed by a table of how often each payload value was seen for
-    ''' each topic.
+    ''' Returns the chart image tag followed by a table of each topic's text payload values and the
+    ''' numbers they are plotted at.
     ''' </summary>
     Private Function DisplayChart() As String
         Dim SortedValueList As New SortedDictionary(Of Integer, String)
@@ -360,14 +360,18 @@ Partial Class MQTTASP
             If Line1info.VSP IsNot Nothing AndAlso Line1info.VSP.Count > 0 Then
                 sHTML.Append(FormatCell(HttpUtility.HtmlEncode(Line1info.Topic), "tableheader", "1", "Left"))
                 For Each CountPair As KeyValuePair(Of String, Integer) In Line1info.VSP
-                    ' The count becomes the key, so the rows are listed in ascending order of
-                    ' count.
-                    SortedValueList.Add(CountPair.Value, CountPair.Key)
+                    ' The plotted number becomes the key, so the rows are listed in ascending
+                    ' order of it. Texts that share a number are listed on its one row.
+                    If SortedValueList.ContainsKey(CountPair.Value) Then
+                        SortedValueList(CountPair.Value) &= ", " & CountPair.Key
+                    Else
+                        SortedValueList.Add(CountPair.Value, CountPair.Key)
+                    End If
                 Next
                 For Each CountPair As KeyValuePair(Of Integer, String) In SortedValueList
                     sHTML.Append("</tr><tr>")
-                    ' Each row shows the count, a non-breaking space, then the encoded payload
-                    ' value.
+                    ' Each row shows the plotted number, a non-breaking space, then the encoded
+                    ' payload texts.
                     sHTML.Append(FormatCell(CountPair.Key.ToString & "&nbsp;" & HttpUtility.HtmlEncode(CountPair.Value), "tablecell", "1", "Left"))
                 Next
                 sHTML.Append("</tr>")
@@ -377,7 +381,11 @@ Partial Class MQTTASP
                 ' second topic is filled in.
                 SortedValueList.Clear()
                 For Each CountPair As KeyValuePair(Of String, Integer) In Line2Info.VSP
-                    SortedValueList.Add(CountPair.Value, CountPair.Key)
+                    If SortedValueList.ContainsKey(CountPair.Value) Then
+                        SortedValueList(CountPair.Value) &= ", " & CountPair.Key
+                    Else
+                        SortedValueList.Add(CountPair.Value, CountPair.Key)
+                    End If
                 Next
                 sHTML.Append(FormatCell(HttpUtility.HtmlEncode(Line2Info.Topic), "tableheader", "1", "Left"))
                 For Each CountPair As KeyValuePair(Of Integer, String) In SortedValueList

@@ -60,6 +60,25 @@ Public Class ChartTests
         End Using
     End Sub
 
+    ''' <summary>Two status texts of a topic that share a number, as swapping one's number gives,
+    ''' are listed on that number's row under the chart.</summary>
+    <Fact>
+    Public Sub TextsSharingANumberShareTheirRowUnderTheChart()
+        Dim sTopic As String = "charttest/" & Guid.NewGuid.ToString("N").Substring(0, 8) & "/mode"
+        Using p As New PluginProcess(HISTORY)
+            WaitSubscribed(p)
+            Publish(sTopic, {"on", "off"})
+            Dim sId As String = Regex.Match(p.Get("MQTT%20Setup?Edit=" & Uri.EscapeDataString(sTopic)), "name=""(I\d{9})").Groups(1).Value
+            p.Post("MQTT Setup", sId & "SubVGP=on%3D1")
+            Dim sPage As String = ""
+            PluginProcess.WaitFor(Function()
+                                      sPage = p.Get("MQTT%20Setup?Payload=" & Uri.EscapeDataString(sTopic))
+                                      Return Not sPage.Contains("No Data")
+                                  End Function, 20, "no chart")
+            Assert.Matches("1&nbsp;(on, off|off, on)<", sPage)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub BleChartsAreDrawnFromBeaconAndScannerMessages()
         Dim sRoot As String = "bletest" & Guid.NewGuid.ToString("N").Substring(0, 8)
