@@ -351,11 +351,15 @@ Friend Class MqttReport
         End If
     End Sub
     ''' <summary>
-    ''' The new value is the current count, so with two entries the new one gets 2. Dictionary.Add
-    ''' throws if sItem is already present.
+    ''' The new value is the current count, so with two entries the new one gets 2, or the next
+    ''' number above it that no entry holds. Dictionary.Add throws if sItem is already present.
     ''' </summary>
     Public Sub AddVGPNew(sItem As String)
-        VGPList.Add(sItem, VGPList.Count)
+        Dim iValue As Integer = VGPList.Count
+        While VGPList.ContainsValue(iValue)
+            iValue += 1
+        End While
+        VGPList.Add(sItem, iValue)
         bVGPIsDirty = True
     End Sub
 

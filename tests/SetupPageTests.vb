@@ -247,6 +247,9 @@ Public Class SetupPageTests
             sId = Open(p, sEdit)
             Post(p, sId, "SubVGP", "off,on")
             Assert.Contains("0\u0026nbsp;off\u003cbr\u003e\u003cinput", DivOf(Post(p, sId, "SubVGP", "on="), "SubVGPEntry"))
+            ' A name given another name's number moves that name to a number no name holds.
+            Post(p, sId, "SubVGP", "off,on")
+            Assert.Contains("2\u0026nbsp;on\u003cbr\u003e", DivOf(Post(p, sId, "SubVGP", "off=1"), "SubVGPEntry"))
         End Using
     End Sub
 
