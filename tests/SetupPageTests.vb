@@ -46,11 +46,16 @@ Public Class SetupPageTests
                                   Publish(sTopic, "21.5")
                                   Threading.Thread.Sleep(500)
                                   sAnswer = Post(p, sId, "ShowAssociations", "x")
-                                  sRow = Regex.Match(sAnswer, "Edit=" & Regex.Escape(sTopic) & "'\); return false;\\""\\u003e(\d+)").Groups(1).Value
+                                  sRow = RowIn(sAnswer, sTopic)
                                   Return sRow <> ""
                               End Function, 60, "the topic did not reach the association table")
         sRowHtml = sAnswer
         Return sRow
+    End Function
+
+    ''' <summary>The row number the association table gives the topic, or "".</summary>
+    Private Shared Function RowIn(sAnswer As String, sTopic As String) As String
+        Return Regex.Match(sAnswer, "Edit=" & Regex.Escape(sTopic) & "'\); return false;\\""\\u003e(\d+)").Groups(1).Value
     End Function
 
     Private Shared Function Ini(p As PluginProcess) As String
@@ -138,7 +143,7 @@ Public Class SetupPageTests
             Dim sHtml As String = ""
             RowOf(p, sId, sTopic & "0", sHtml)
             Dim sRow1 As String = RowOf(p, sId, sTopic, sHtml)
-            Dim sRow10 As String = Regex.Match(sHtml, "Edit=" & Regex.Escape(sTopic & "0") & "'\); return false;\\""\\u003e(\d+)").Groups(1).Value
+            Dim sRow10 As String = RowIn(sHtml, sTopic & "0")
             For Each sRow As String In {sRow1, sRow10}
                 Post(p, sId, "A" & sRow, "checked")
                 Post(p, sId, "L" & sRow, "checked")
@@ -178,17 +183,16 @@ Public Class SetupPageTests
         Using p As PluginProcess = NewPlugin("NoJSON=2")
             Dim sId As String = p.PageId(PAGE)
             Post(p, sId, "SegmentFilter1", sTopic.Split("/"c)(0))
-            Dim Row = Function(sAnswer As String, s As String) Regex.Match(sAnswer, "Edit=" & Regex.Escape(s) & "'\); return false;\\""\\u003e(\d+)").Groups(1).Value
             Dim sTable As String = ""
             PluginProcess.WaitFor(Function()
                                       Publish(sTopic & "b", "{""t"":1}")
                                       Publish(sTopic, "{""t"":2}")
                                       Threading.Thread.Sleep(500)
                                       sTable = Post(p, sId, "ShowAssociations", "x")
-                                      Return Row(sTable, sTopic & ":t") <> "" AndAlso Row(sTable, sTopic & "b:t") <> ""
+                                      Return RowIn(sTable, sTopic & ":t") <> "" AndAlso RowIn(sTable, sTopic & "b:t") <> ""
                                   End Function, 60, "the keys did not reach the association table")
-            Post(p, sId, "A" & Row(sTable, sTopic & "b:t"), "checked")
-            Post(p, sId, "A" & Row(sTable, sTopic & ":t"), "checked")
+            Post(p, sId, "A" & RowIn(sTable, sTopic & "b:t"), "checked")
+            Post(p, sId, "A" & RowIn(sTable, sTopic & ":t"), "checked")
             Assert.Contains("<td>a</td><td>" & sTopic.Split("/"c)(0) & "</td>", p.Get(""))
         End Using
     End Sub
