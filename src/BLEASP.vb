@@ -207,9 +207,9 @@ Class BLEASP
                     ' Only modes 0 to 3 are stored and published; any other number is ignored with
                     ' no message.
                     If IsNumeric(sNewText) Then
-                        Dim Modulo As Integer = CInt(sNewText)
-                        If Modulo >= 0 AndAlso Modulo <= 3 Then
-                            gBeaconReportingMode = Modulo
+                        Dim iMode As Integer = CInt(sNewText)
+                        If iMode >= 0 AndAlso iMode <= 3 Then
+                            gBeaconReportingMode = iMode
                             PublishBLE("BeaconReportingMode", sNewText)
                             hs.SaveINISetting("General", value, """" & sNewText & """", "zalreVex.ini")
                         End If
@@ -321,7 +321,6 @@ Class BLEASP
                         PublishBLE("BeaconRemove", sBeacon)
                         Dim sNameDel As String = BeaconName(sBeacon)
                         If sNameDel <> "" Then
-                            sNameDel = sNameDel
                             For Each sKey In BLEScanList
                                 If InStr(sKey, "/" & sNameDel & ":") Then
                                     ' The key is recorded once, so RemoveObsolete runs once per
