@@ -943,11 +943,11 @@ Class BLEASP
         Dim sBeaconPath, sScannerPath As String
         Dim iBeaconLen, iScannerLen, iSblen, iNblen As Integer
         Dim sFullSource As String
-        Dim X, Y As MqttReport
+        Dim oReport As MqttReport
 
-        Dim sType, sSource, sTest, sPayload, sScanner As String
+        Dim sType, sSource, sTest, sPayload, sName As String
         Dim iLen, iBegin, iPath, iColon As Integer
-        Dim sAddress As String
+        Dim sScannerId As String
         Try
             sBeaconPath = ":Location:Beacon"
             iBeaconLen = sBeaconPath.Length
@@ -961,31 +961,31 @@ Class BLEASP
             For Each sFullSource In BLEScanList
 
                 If MQTTReceiveDictionary.ContainsKey(sFullSource) Then
-                    X = MQTTReceiveDictionary(sFullSource)
-                    sSource = X.Source
+                    oReport = MQTTReceiveDictionary(sFullSource)
+                    sSource = oReport.Source
 
 
-                    sScanner = ""
+                    sName = ""
                     sType = ""
                     iPath = 0
 
                     If sSource.Length > iSblen AndAlso sSource.Substring(0, iSblen) = sRoot Then
-                        sAddress = ""
+                        sScannerId = ""
                         ' Worked example with root "BLEScan" and source
                         ' "BLEScan/2/CONFIG:Location:X": iBegin 8 and iNblen 10 (1-based InStr),
-                        ' sAddress "2", iPath 1, iColon 17, sScanner "CONFIG" and sType
+                        ' sScannerId "2", iPath 1, iColon 17, sName "CONFIG" and sType
                         ' "Location:X".
                         iBegin = InStr(iSblen, sSource, "/")
                         If iBegin > 0 Then
                             iNblen = InStr(iBegin + 1, sSource, "/")
                             If iNblen > 0 Then
-                                sAddress = sSource.Substring(iBegin, iNblen - iBegin - 1)
-                                If IsNumeric(sAddress) Then
-                                    iPath = CInt(sAddress) - 1
+                                sScannerId = sSource.Substring(iBegin, iNblen - iBegin - 1)
+                                If IsNumeric(sScannerId) Then
+                                    iPath = CInt(sScannerId) - 1
                                     iColon = InStr(iNblen + 1, sSource, ":")
 
                                     If iColon > 0 Then
-                                        sScanner = sSource.Substring(iNblen, iColon - iNblen - 1)
+                                        sName = sSource.Substring(iNblen, iColon - iNblen - 1)
                                         sType = sSource.Substring(iColon)
 
 
@@ -999,10 +999,10 @@ Class BLEASP
                         ' Scanner number n is kept at index n-1. Numbers outside
                         ' 1..arrScannerX.Length are dropped.
                         If iPath >= 0 And iPath < arrScannerX.Length Then
-                            sPayload = X.Payload
+                            sPayload = oReport.Payload
 
 
-                            If sScanner = "CONFIG" Then
+                            If sName = "CONFIG" Then
                                 If sType = "Location:X" Then
                                     arrScannerX(iPath) = sPayload
                                 ElseIf sType = "Location:Y" Then
@@ -1010,11 +1010,11 @@ Class BLEASP
                                 ElseIf sType = "Management:SelectedScanner" Then
                                     ' Master and gain are stored only for scanners 1 to 10, the
                                     ' same range the radio lists loop over.
-                                    If iPath >= 0 AndAlso iPath < 10 Then
+                                    If iPath >= 0 AndAlso iPath < MAX_SCANNERS Then
                                         arrBLEMaster(iPath) = sPayload
                                     End If
                                 ElseIf sType = "Management:ReceiverGain" Then
-                                    If iPath >= 0 AndAlso iPath < 10 Then
+                                    If iPath >= 0 AndAlso iPath < MAX_SCANNERS Then
                                         arrScannerGain(iPath) = sPayload
                                     End If
 
@@ -1023,7 +1023,7 @@ Class BLEASP
                                 ' Filter and management values come only from the scanner chosen
                                 ' on the page. Other scanners may hold different values without it
                                 ' showing.
-                                If gSelectedScanner = sAddress Then
+                                If gSelectedScanner = sScannerId Then
                                 Select sType
 
                                     Case "Filter:Dropout"
@@ -1089,23 +1089,23 @@ Class BLEASP
                                 ' Beacon types look like "Location:BeaconX". The length test
                                 ' guarantees a character at index 15, which is read below as the
                                 ' tag.
-                                If sAddress = gSelectedScanner AndAlso sType.Length > 15 AndAlso sType.Substring(0, 15) = "Location:Beacon" Then
-                                    If Not BeaconList.ContainsKey(sScanner) Then
+                                If sScannerId = gSelectedScanner AndAlso sType.Length > 15 AndAlso sType.Substring(0, 15) = "Location:Beacon" Then
+                                    If Not BeaconList.ContainsKey(sName) Then
                                         Dim bM As New BeaconLocation
-                                        bM.Label = sScanner
-                                        BeaconList.Add(sScanner, bM)
+                                        bM.Label = sName
+                                        BeaconList.Add(sName, bM)
 
                                     End If
-                                    Dim bX As BeaconLocation = BeaconList(sScanner)
+                                    Dim bX As BeaconLocation = BeaconList(sName)
 
                                     ' Readings older than 24 hours leave the stored X, Y, distance
                                     ' or FOM unchanged.
-                                    If DateDiff(DateInterval.Hour, X.LastDate, Now()) < 24 Then
+                                    If DateDiff(DateInterval.Hour, oReport.LastDate, Now()) < 24 Then
                                         ' The tag is the first letter after "Location:Beacon": X,
                                         ' Y, D(istance) or F(OM). For example "Location:BeaconFOM"
                                         ' gives "F".
                                         Dim sTag As String = sType.Substring(15, 1)
-                                        Dim sValue As String = X.Payload
+                                        Dim sValue As String = oReport.Payload
 
                                         If IsNumeric(sValue) Then
                                             Dim iValue As Integer = CInt(sValue)
