@@ -1091,12 +1091,12 @@ Class BLEASP
                                 ' tag.
                                 If sScannerId = gSelectedScanner AndAlso sType.Length > 15 AndAlso sType.Substring(0, 15) = "Location:Beacon" Then
                                     If Not BeaconList.ContainsKey(sName) Then
-                                        Dim bM As New BeaconLocation
-                                        bM.Label = sName
-                                        BeaconList.Add(sName, bM)
+                                        Dim oNewLocation As New BeaconLocation
+                                        oNewLocation.Label = sName
+                                        BeaconList.Add(sName, oNewLocation)
 
                                     End If
-                                    Dim bX As BeaconLocation = BeaconList(sName)
+                                    Dim oLocation As BeaconLocation = BeaconList(sName)
 
                                     ' Readings older than 24 hours leave the stored X, Y, distance
                                     ' or FOM unchanged.
@@ -1111,13 +1111,13 @@ Class BLEASP
                                             Dim iValue As Integer = CInt(sValue)
 
                                             If sTag = "X" Then
-                                                bX.X = iValue
+                                                oLocation.X = iValue
                                             ElseIf sTag = "Y" Then
-                                                bX.Y = iValue
+                                                oLocation.Y = iValue
                                             ElseIf sTag = "D" Then
-                                                bX.Distance = iValue
+                                                oLocation.Distance = iValue
                                             ElseIf sTag = "F" Then
-                                                bX.FOM = iValue
+                                                oLocation.FOM = iValue
                                                 ' maxFOM is the largest FOM seen this pass;
                                                 ' BeaconUpdate sizes the scanner squares from it.
                                                 If iValue > maxFOM Then maxFOM = iValue
@@ -1175,24 +1175,23 @@ Class BLEASP
             s1.SmartLabelStyle.AllowOutsidePlotArea = LabelOutsidePlotAreaStyle.No
             s1.MarkerStyle = MarkerStyle.Circle
 
-            Dim X, Y, Z As Double
+            Dim dSize, dX, dY As Double
             Dim iRow As Integer = 0
 
-            For Each bM As BeaconLocation In BeaconList.Values
-                If bM.Include Then
-                    ' Bubble size is FOM Mod 10, for example FOM 23 gives size 3. The variables
-                    ' are shifted: X holds the size, Y the beacon X and Z the beacon Y.
-                    X = CDbl(bM.FOM Mod 10)
-                    Y = CDbl(bM.X)
-                    Z = CDbl(bM.Y)
-                    s1.Points.AddXY(Y, Z, X)
+            For Each oLocation As BeaconLocation In BeaconList.Values
+                If oLocation.Include Then
+                    ' Bubble size is FOM Mod 10, for example FOM 23 gives size 3.
+                    dSize = CDbl(oLocation.FOM Mod 10)
+                    dX = CDbl(oLocation.X)
+                    dY = CDbl(oLocation.Y)
+                    s1.Points.AddXY(dX, dY, dSize)
 
                     ' Points(iRow) must be the point just added. iRow counts only beacons that
                     ' pass Include, not every entry in BeaconList.
                     s1.Points(iRow).LabelForeColor = Color.WhiteSmoke
                     s1.Points(iRow).Font = New Font("Verdana", 8, FontStyle.Regular)
                     s1.Points(iRow).IsValueShownAsLabel = False
-                    s1.Points(iRow).Label = bM.Label
+                    s1.Points(iRow).Label = oLocation.Label
                     iRow += 1
 
 
@@ -1220,7 +1219,7 @@ Class BLEASP
             s3.MarkerStyle = MarkerStyle.Square
 
             ' Scanner squares are half the largest FOM, for example maxFOM 8 gives size 4.
-            Dim M As Double = maxFOM * 0.5
+            Dim dScannerSize As Double = maxFOM * 0.5
             iRow = 0
             Dim dXscan, dYscan As Double
 
@@ -1228,7 +1227,7 @@ Class BLEASP
                 If Not arrScannerX(iSt) = "" Then
                     dXscan = CDbl(arrScannerX(iSt))
                     dYscan = CDbl(arrScannerY(iSt))
-                    s3.Points.AddXY(dXscan, dYscan, M)
+                    s3.Points.AddXY(dXscan, dYscan, dScannerSize)
                     s3.Points(iRow).LabelForeColor = Color.Yellow
                     s3.Points(iRow).Font = New Font("Verdana", 8, FontStyle.Regular)
                     s3.Points(iRow).IsValueShownAsLabel = False
@@ -2607,7 +2606,7 @@ Class BLEASP
     Private Function ScatterUpdate(iReturn As MqttAppModule.ReturnTypes, sBeaconAddress As String) As String
 
         Dim sReturn, sFile, sBeaconTopic, sBeaconName As String
-        Dim sPlotxxx As String
+        Dim sPlotFile As String
         Dim parts() As String
         If gBeaconTopic = "" Then Return ""
 
@@ -2622,7 +2621,7 @@ Class BLEASP
         Try
             gChartModulo = (gChartModulo + 1) Mod 10
 
-            sPlotxxx = "plot" & gChartModulo.ToString & ".png"
+            sPlotFile = "plot" & gChartModulo.ToString & ".png"
             Dim s1 As Series = Chart1.Series.Add("Beacon")
 
             s1.YAxisType = AxisType.Primary
@@ -2669,7 +2668,7 @@ Class BLEASP
 
             ' History charts use a fixed scanner size of 0.5, not one derived from maxFOM as in
             ' the current chart.
-            Dim M As Double = 0.5
+            Dim dScannerSize As Double = 0.5
             Dim iRow As Integer = 0
             Dim dXscan, dYscan As Double
 
@@ -2677,7 +2676,7 @@ Class BLEASP
                 If Not arrScannerX(iSt) = "" Then
                     dXscan = CDbl(arrScannerX(iSt))
                     dYscan = CDbl(arrScannerY(iSt))
-                    s3.Points.AddXY(dXscan, dYscan, M)
+                    s3.Points.AddXY(dXscan, dYscan, dScannerSize)
                     s3.Points(iRow).LabelForeColor = Color.Yellow
                     s3.Points(iRow).Font = New Font("Verdana", 8, FontStyle.Regular)
                     s3.Points(iRow).IsValueShownAsLabel = False
