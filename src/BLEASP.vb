@@ -1924,7 +1924,7 @@ Class BLEASP
         Dim iRow As Integer
 
         Dim sNew As String
-        Dim bKnownVendor As Boolean = False
+        Dim bKnownAddress As Boolean = False
         Dim bRateLimitExceeded As Boolean = False
         Dim iIndex As Integer
         Dim cellList(), pluginList() As String
@@ -1938,7 +1938,7 @@ Class BLEASP
         ' Leaves a single empty row that the first beacon found reuses, so an empty result still
         ' has Length 1.
         ReDim oBLEdata(0)
-        Dim X As MqttReport
+        Dim oReport As MqttReport
         For iSc = arrScannerX.Length - 1 To 0 Step -1
             If Not arrScannerX(iSc) = "" Then
                 iMaxScanner = iSc
@@ -2003,22 +2003,22 @@ Class BLEASP
                                         oBLEdata(iRow).Present = ""
 
                                     End If
-                                    X = (MQTTReceiveDictionary(sLine))
+                                    oReport = MQTTReceiveDictionary(sLine)
 
 
                                     If pluginList(2) = "Address" AndAlso Not pluginList(1) = "Characteristics" Then
-                                        sNew = X.Payload
-                                        bKnownVendor = False
+                                        sNew = oReport.Payload
+                                        bKnownAddress = False
                                         ' An address already held by another row means both rows
                                         ' are the same beacon under two names.
                                         For iIndex = 0 To oBLEdata.Length - 1
                                             If iIndex <> iRow AndAlso oBLEdata(iIndex).Address = sNew Then
-                                                bKnownVendor = True
+                                                bKnownAddress = True
                                                 Exit For
                                             End If
                                         Next
 
-                                        If bKnownVendor Then
+                                        If bKnownAddress Then
                                             ' A 17-character name with "-" at index 2 is the
                                             ' address-shaped placeholder. The older row takes the
                                             ' newer row's name in that case.
@@ -2103,27 +2103,27 @@ Class BLEASP
                                     ' Only reports from the last 24 hours fill in values. Present
                                     ' is set from any such report, and that is what enables the
                                     ' Remove checkbox.
-                                    If DateDiff(DateInterval.Hour, X.LastDate, Now()) < 24 Then
+                                    If DateDiff(DateInterval.Hour, oReport.LastDate, Now()) < 24 Then
                                         oBLEdata(iRow).Present = "1"
 
                                         If pluginList(2) = "BeaconFOM" Then
-                                            oBLEdata(iRow).FOM = X.Payload
+                                            oBLEdata(iRow).FOM = oReport.Payload
                                         ElseIf pluginList(2) = "BeaconX" Then
-                                            oBLEdata(iRow).X = X.Payload
+                                            oBLEdata(iRow).X = oReport.Payload
                                         ElseIf pluginList(2) = "BeaconY" Then
-                                            oBLEdata(iRow).Y = X.Payload
+                                            oBLEdata(iRow).Y = oReport.Payload
                                         ElseIf pluginList(2) = "TxPower_1" Then
-                                            oBLEdata(iRow).Power1 = X.Payload
+                                            oBLEdata(iRow).Power1 = oReport.Payload
                                         ElseIf pluginList(2) = "TxPower_10" Then
-                                            oBLEdata(iRow).Power10 = X.Payload
+                                            oBLEdata(iRow).Power10 = oReport.Payload
                                         ElseIf pluginList(2) = "Blacklist" Then
-                                            oBLEdata(iRow).Blacklist = X.Payload
+                                            oBLEdata(iRow).Blacklist = oReport.Payload
                                         ElseIf pluginList(2) = "RawRSSI" Then
-                                            oBLEdata(iRow).RawRssi = X.Payload
+                                            oBLEdata(iRow).RawRssi = oReport.Payload
                                         ElseIf pluginList(2) = "FilteredRSSI" Then
-                                            oBLEdata(iRow).FilteredRssi = X.Payload
+                                            oBLEdata(iRow).FilteredRssi = oReport.Payload
                                         ElseIf pluginList(2) = "Zone" Then
-                                            oBLEdata(iRow).Zone = X.Payload
+                                            oBLEdata(iRow).Zone = oReport.Payload
                                         ElseIf pluginList(2) = "BeaconDistance" Then
                                             ' Builds one "|"-terminated field per scanner index,
                                             ' for example "4.2|6.0||" for three scanners. Scanners
@@ -2135,7 +2135,7 @@ Class BLEASP
                                                 If Not arrBLEMaster(iq) = "" Then
 
                                                     If iq = iSelect Then
-                                                        sb0.Append(X.Payload)
+                                                        sb0.Append(oReport.Payload)
                                                     Else
                                                         ' Other scanners' distances are read by swapping the
                                                         ' scanner number in the same key, for example
