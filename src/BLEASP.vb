@@ -31,8 +31,8 @@ Class BLEASP
     Private Chart1 As New Chart
     Private maxFOM As Integer = 0
     Private arrSelect() As Integer
-    Private Const DARK As Integer = 0
-    Private Const LIGHT As Integer = 1
+    Private Const VERBOSITY_STATUS As Integer = 0
+    Private Const VERBOSITY_PARAMETERS As Integer = 1
     ''' <summary>
     ''' Addresses marked in the table, kept across post-backs until the matching header button
     ''' publishes and clears them.
@@ -2185,7 +2185,7 @@ Class BLEASP
     ''' </summary>
     Private Sub AddBeaconTable(fs As StringBuilder)
         Dim sNew, sStyle, sFOM As String
-        Dim iNscanner, iBeacon, iRow, iColumn, iCel As Integer
+        Dim iFixedColumns, iBeacon, iRow, iColumn, iCel As Integer
         Dim b As New BLEdata
         Dim sAll() As String
 
@@ -2207,19 +2207,19 @@ Class BLEASP
 
                 With fs
                     .Append("<p><table  align='center' frame='void'><tr>")
-                    If gBeaconTableVerbosity = DARK Then
-                        iNscanner = 6
+                    If gBeaconTableVerbosity = VERBOSITY_STATUS Then
+                        iFixedColumns = 6
                         .Append(FormatCell("Hide &nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;Beacon Locations with Last 24 Hour Data", "tableheader", "4", "Center"))
 
                     Else
-                        If gBeaconTableVerbosity = LIGHT Then
-                            iNscanner = 12
+                        If gBeaconTableVerbosity = VERBOSITY_PARAMETERS Then
+                            iFixedColumns = 12
                         Else
-                            iNscanner = 15
+                            iFixedColumns = 15
                         End If
-                        ' The left header spans iNscanner-2 columns: 4, 10 or 13 for verbosity 0,
+                        ' The left header spans iFixedColumns-2 columns: 4, 10 or 13 for verbosity 0,
                         ' 1 or 2.
-                        .Append(FormatCell("Hide | Remove | Blacklist | UnBlacklist &nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;Beacon Locations with Last 24 Hour Data", "tableheader", (iNscanner - 2).ToString, "Center"))
+                        .Append(FormatCell("Hide | Remove | Blacklist | UnBlacklist &nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;Beacon Locations with Last 24 Hour Data", "tableheader", (iFixedColumns - 2).ToString, "Center"))
                     End If
                     ' The distance header spans one column per scanner (iMaxScanner+1) plus the X
                     ' and Y columns, hence iMaxScanner+3.
@@ -2334,8 +2334,8 @@ Class BLEASP
             End If
             If gBeaconTableVerbosity > 0 Then
                 fs.Append("<tr>")
-                ' The footnote spans both header groups: (iNscanner-2)+(iMaxScanner+3).
-                fs.Append(FormatCell("Note that any change in Beacon Locations table except H column will be published to ALL BLE scanners", "tablecell", (iNscanner + iMaxScanner + 1).ToString, "Left"))
+                ' The footnote spans both header groups: (iFixedColumns-2)+(iMaxScanner+3).
+                fs.Append(FormatCell("Note that any change in Beacon Locations table except H column will be published to ALL BLE scanners", "tablecell", (iFixedColumns + iMaxScanner + 1).ToString, "Left"))
                 fs.Append("</tr>")
             End If
 
@@ -2451,7 +2451,7 @@ Class BLEASP
 
         ' At the lowest verbosity the name is plain text; otherwise it is an F5 text box whose
         ' change is published.
-        If gBeaconTableVerbosity = DARK Then
+        If gBeaconTableVerbosity = VERBOSITY_STATUS Then
             BeaconNameColumn = HttpUtility.HtmlEncode(sName)
         Else
 
