@@ -1593,7 +1593,7 @@ Class BLEASP
         ' "0" stops updates: no topic has scanner "0", so no beacon data matches.
         oRadio.values.Add("Stop Updates&nbsp;&nbsp;", "0")
         ' Only scanners 1 to 10 are listed, so arrScannerX must hold at least ten entries.
-        For iSc = 0 To 9
+        For iSc = 0 To MAX_SCANNERS - 1
             If Not arrScannerX(iSc) = "" Then
                 oRadio.values.Add((iSc + 1).ToString & "&nbsp;&nbsp;", (iSc + 1).ToString)
 
@@ -1788,7 +1788,7 @@ Class BLEASP
 
         ' "0" lets the scanners choose their own master.
         oRadio.values.Add("Auto-Select&nbsp;&nbsp;", "0")
-        For iSc = 0 To 9
+        For iSc = 0 To MAX_SCANNERS - 1
             If Not arrScannerX(iSc) = "" Then
                 oRadio.values.Add((iSc + 1).ToString & "&nbsp;&nbsp;", (iSc + 1).ToString)
 
@@ -1871,15 +1871,15 @@ Class BLEASP
                 .Append(FormatCell("Receiver Gain %", "tableheader", "1", "Center"))
                 .Append(FormatCell("Selected for Master Scanner", "tableheader", "1", "Center"))
                 .Append("</tr>")
-                Dim sStyle, masterBeacon As String
+                Dim sStyle, sMasterScanner As String
                 iLine = 0
                 ' Rows appear only for scanners with an X location, labelled with the 1-based
                 ' number.
-                For iBeacon = 0 To arrScannerX.Length - 1
-                    If arrScannerX(iBeacon) <> "" Then
+                For iScanner = 0 To arrScannerX.Length - 1
+                    If arrScannerX(iScanner) <> "" Then
 
                         ' Offline scanners (per their LWT) use the non-plugin style.
-                        If arrBLEScannerLWT(iBeacon) = "Offline" Then
+                        If arrBLEScannerLWT(iScanner) = "Offline" Then
                             sStyle = arrNonPluginStyle(iLine Mod 2)
                         Else
                             sStyle = arrHistoryStyle(iLine Mod 2)
@@ -1887,16 +1887,16 @@ Class BLEASP
 
                         iLine = iLine + 1
                         .Append("<tr>")
-                        .Append(FormatCell(ScannerIdEntry((iBeacon + 1).ToString), sStyle, "1", "Center"))
-                        .Append(FormatCell(arrBLEScannerLWT(iBeacon), sStyle, "1", "Center"))
-                        .Append(FormatCell(ScannerLocationColumn((iBeacon + 1).ToString, arrScannerX(iBeacon) & "," & arrScannerY(iBeacon)), sStyle, "1", "Left"))
-                        .Append(FormatCell(ScannerGainEntry((iBeacon + 1).ToString, arrScannerGain(iBeacon)), sStyle, "1", "Left"))
-                            masterBeacon = arrBLEMaster(iBeacon)
-                        If masterBeacon <> "" Then
-                            masterBeacon = "Scanner " & masterBeacon
+                        .Append(FormatCell(ScannerIdEntry((iScanner + 1).ToString), sStyle, "1", "Center"))
+                        .Append(FormatCell(arrBLEScannerLWT(iScanner), sStyle, "1", "Center"))
+                        .Append(FormatCell(ScannerLocationColumn((iScanner + 1).ToString, arrScannerX(iScanner) & "," & arrScannerY(iScanner)), sStyle, "1", "Left"))
+                        .Append(FormatCell(ScannerGainEntry((iScanner + 1).ToString, arrScannerGain(iScanner)), sStyle, "1", "Left"))
+                            sMasterScanner = arrBLEMaster(iScanner)
+                        If sMasterScanner <> "" Then
+                            sMasterScanner = "Scanner " & sMasterScanner
                         End If
 
-                        .Append(FormatCell(masterBeacon, sStyle, "1", "Left"))
+                        .Append(FormatCell(sMasterScanner, sStyle, "1", "Left"))
 
                         .Append("</tr>")
 
