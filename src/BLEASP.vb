@@ -2352,7 +2352,7 @@ Class BLEASP
     ''' id lets postBackProc replace it after each checkbox change.
     ''' </summary>
     Private Function RemoveHeader() As String
-        Dim S1 As Boolean = RemoveList.Count > 0
+        Dim bPending As Boolean = RemoveList.Count > 0
         Dim sH As StringBuilder
 
         Dim aB As clsJQuery.jqButton
@@ -2363,7 +2363,7 @@ Class BLEASP
 
         sb.Append(clsPageBuilder.DivStart("RemoveHeader", ""))
 
-        If S1 = True Then
+        If bPending = True Then
             aB = New clsJQuery.jqButton(MyPageId & "RemoveButton", "Publish<br>Remove<br>Marked", "BLE", False)
             aB.toolTip = "Click to publish message to scanners to remove all rows marked for removal"
             sb.Append(aB.Build)
@@ -2376,7 +2376,7 @@ Class BLEASP
         Return sInternal
     End Function
     Private Function BlacklistHeader() As String
-        Dim S1 As Boolean = BlackList.Count > 0
+        Dim bPending As Boolean = BlackList.Count > 0
         Dim sH As StringBuilder
 
         Dim aB As clsJQuery.jqButton
@@ -2386,7 +2386,7 @@ Class BLEASP
 
         sb.Append(clsPageBuilder.DivStart("BlacklistHeader", ""))
 
-        If S1 = True Then
+        If bPending = True Then
             aB = New clsJQuery.jqButton(MyPageId & "BlacklistButton", "Publish<br>Blacklist<br>Marked", "BLE", False)
             aB.toolTip = "Click to publish message to scanners to blacklist all rows marked"
             sb.Append(aB.Build)
@@ -2398,7 +2398,7 @@ Class BLEASP
         sb = Nothing
     End Function
     Private Function UnBlacklistHeader() As String
-        Dim S1 As Boolean = UnBlackList.Count > 0
+        Dim bPending As Boolean = UnBlackList.Count > 0
         Dim sH As StringBuilder
 
         Dim aB As clsJQuery.jqButton
@@ -2408,7 +2408,7 @@ Class BLEASP
 
         sb.Append(clsPageBuilder.DivStart("UnBlacklistHeader", ""))
 
-        If S1 = True Then
+        If bPending = True Then
             aB = New clsJQuery.jqButton(MyPageId & "UnBlacklistButton", "Publish<br>UnBlacklist<br>Marked", "BLE", False)
             aB.toolTip = "Click to publish message to scanners to unblacklist all rows marked"
             sb.Append(aB.Build)
@@ -2423,15 +2423,15 @@ Class BLEASP
     Private Function BeaconRejectColumn(sAddress As String, sRejected As String) As String
 
         ' This id starts with "F1", the hide column that postBackProc saves to INI field 0.
-        Dim aB As New clsJQuery.jqCheckBox(MyPageId & "F1" & sAddress, "", "BLE", True, False)
-        aB.checked = (sRejected = "1")
-        aB.enabled = True
-        aB.id = "F1" & sAddress
+        Dim ochk As New clsJQuery.jqCheckBox(MyPageId & "F1" & sAddress, "", "BLE", True, False)
+        ochk.checked = (sRejected = "1")
+        ochk.enabled = True
+        ochk.id = "F1" & sAddress
 
 
-        aB.toolTip = "Check to hide beacon row from page unless overridden by show all beacons checkbox"
-        BeaconRejectColumn = aB.Build
-        aB = Nothing
+        ochk.toolTip = "Check to hide beacon row from page unless overridden by show all beacons checkbox"
+        BeaconRejectColumn = ochk.Build
+        ochk = Nothing
 
     End Function
     Private Function BeaconButtonColumn(ByVal sAddress As String, ByVal sButton As String, bEnable As Boolean, sColumn As String) As String
