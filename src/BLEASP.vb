@@ -770,7 +770,7 @@ Class BLEASP
 
     End Sub
     Public Function ScatterPopup() As String
-        Dim s, s1 As String
+        Dim s1 As String
         Try
             Dim fsg As New StringBuilder
             fsg.Append("<SCRIPT LANGUAGE=""JavaScript"">" & vbCrLf)
@@ -780,9 +780,8 @@ Class BLEASP
             ' ones.
             fsg.Append("  MyNewWindow=window.open(url,""24 Hours"",settings);}" & vbCrLf)
             fsg.Append("</Script>")
-            s = fsg.ToString
+            s1 = fsg.ToString
             fsg = Nothing
-            s1 = s
 
         Catch ex As Exception
             hsWritelog("zalreVex", "ScatterPopup")
@@ -792,7 +791,7 @@ Class BLEASP
         Return s1
     End Function
     Public Function BeaconPopup() As String
-        Dim s, s1 As String
+        Dim s1 As String
         Try
             Dim fsg As New StringBuilder
             fsg.Append("<SCRIPT LANGUAGE=""JavaScript"">" & vbCrLf)
@@ -800,9 +799,8 @@ Class BLEASP
             fsg.Append("  settings=""toolbar=no,location=no,directories=no,status=no,menubar=no,scrollbars=yes,resizable=yes,width=740,height=540"";" & vbCrLf)
             fsg.Append("  MyNewWindow=window.open(url,""Current"",settings);}" & vbCrLf)
             fsg.Append("</Script>")
-            s = fsg.ToString
+            s1 = fsg.ToString
             fsg = Nothing
-            s1 = s
 
         Catch ex As Exception
             hsWritelog("zalreVex", "BeaconPopup")
@@ -855,7 +853,7 @@ Class BLEASP
 
         ' "all" purges every beacon. Any other category purges only names with "-" at positions 2,
         ' 5 and 8, the address-shaped ones.
-        Dim bAll As Boolean = CStr(sCategory) = "all"
+        Dim bAll As Boolean = sCategory = "all"
         Dim slRemoved As New Generic.List(Of String)
         For iRow = 0 To oBLEdata.Length - 1
             Dim sName As String = oBLEdata(iRow).Name
@@ -1144,7 +1142,6 @@ Class BLEASP
     ''' </summary>
     Private Function BeaconUpdate(iReturn As MqttAppModule.ReturnTypes) As String
 
-        Dim sReturn As String
         If gBeaconTopic = "" Then Return ""
         Try
 
@@ -1237,9 +1234,8 @@ Class BLEASP
                 End If
             Next
             s3 = Nothing
-            sReturn = MakeBeacon(iReturn)
+            Return MakeBeacon(iReturn)
 
-            Return sReturn
 
         Catch ex As Exception
             hsWritelogEx("zalreVex Debug", "BeaconUpdate", ex.Message)
@@ -2603,17 +2599,15 @@ Class BLEASP
     ''' Charts 24 hours of one beacon's history from the selected scanner over the fixed scanner
     ''' squares.
     ''' </summary>
-    Private Function ScatterUpdate(iReturn As MqttAppModule.ReturnTypes, sBeaconAddress As String) As String
+    Private Function ScatterUpdate(iReturn As MqttAppModule.ReturnTypes, sBeaconName As String) As String
 
-        Dim sReturn, sFile, sBeaconTopic, sBeaconName As String
+        Dim sBeaconTopic As String
         Dim sPlotFile As String
         Dim parts() As String
         If gBeaconTopic = "" Then Return ""
 
-        sBeaconName = sBeaconAddress
         If sBeaconName = "" Then Return ""
 
-        sBeaconTopic = gBeaconTopic
         ' The history topic is root/selectedScanner/name, for example "BLEScan/1/Tag1".
         parts = {gBeaconTopic, "/", gSelectedScanner, "/", sBeaconName}
         sBeaconTopic = String.Concat(parts)
@@ -2686,8 +2680,7 @@ Class BLEASP
             Next
             s3 = Nothing
 
-            sFile = MakeScatter(iReturn, sBeaconName & " (" & sBeaconAddress & ")")
-            Return sFile
+            Return MakeScatter(iReturn, sBeaconName & " (" & sBeaconName & ")")
 
         Catch ex As Exception
             hsWritelogEx("zalreVex Debug", "ScatterUpdate", ex.Message)
