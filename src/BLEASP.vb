@@ -89,7 +89,7 @@ Class BLEASP
         Dim result As String = ""
         Dim id As String = "0"
         Dim value As String = ""
-        Dim key, sid, atr, S1, S2, S3, sDate, sDevice, sNewText, sRef As String
+        Dim key, sChart, sColumn, S1, S2, S3, sDate, sDevice, sNewText, sRef As String
         Try
 
 
@@ -136,8 +136,8 @@ Class BLEASP
                     If gBeaconChartRefresh Then
                         gBeaconChartRefresh = False
                         MakeBeaconScannerLists()
-                        sid = BeaconUpdate(MqttAppModule.ReturnTypes.HTML)
-                        divToUpdate.Add("BeaconWindowDiv", sid)
+                        sChart = BeaconUpdate(MqttAppModule.ReturnTypes.HTML)
+                        divToUpdate.Add("BeaconWindowDiv", sChart)
 
                     End If
                     If gScannerRefresh Then
@@ -365,16 +365,16 @@ Class BLEASP
             S1 = value.Substring(0, 1)
             S2 = value.Substring(1)
             ' Table controls post ids of the form "F" + column digit + address, with ":" written
-            ' as "-". For example "F512-34-56-78-9A-BC" gives atr "5" and sRef
+            ' as "-". For example "F512-34-56-78-9A-BC" gives sColumn "5" and sRef
             ' "12:34:56:78:9A:BC". Every named command above also falls through to here, so none
             ' of them may start with "F".
             If S1 = "F" OrElse (IsNumeric(S2)) Then
                 If S1 = "F" Then
-                    atr = S2.Substring(0, 1)
+                    sColumn = S2.Substring(0, 1)
                     ' Reverses the ":" to "-" swap made by AddBeaconTable (sNew), so sRef matches
                     ' the addresses held in oBLEdata and the INI "Beacon" keys.
                     sRef = Replace(S2.Substring(1), "-", ":")
-                    If atr = "1" Then
+                    If sColumn = "1" Then
                         Dim sChecked As String = CheckToInteger(sNewText)
                         Dim sLine As String = hs.GetINISetting("Beacon", sRef, "", "zalreVex.ini")
                         Dim parts2() As String
@@ -395,7 +395,7 @@ Class BLEASP
 
                         hs.SaveINISetting("Beacon", sRef, Join(parts2, ","), "zalreVex.ini")
 
-                    ElseIf atr = "2" Then
+                    ElseIf sColumn = "2" Then
                         ' Columns 2 to 4 only mark or unmark the address in a pending list.
                         ' Publishing waits for the column header button, and the header is redrawn
                         ' so the button appears as soon as the list is not empty.
@@ -410,7 +410,7 @@ Class BLEASP
                             End If
                         End If
                         divToUpdate.Add("RemoveHeader", RemoveHeader())
-                    ElseIf atr = "3" Then
+                    ElseIf sColumn = "3" Then
                         Dim sChecked As String = CheckToInteger(sNewText)
                         If sChecked = "1" Then
                             If Not BlackList.Contains(sRef) Then
@@ -422,7 +422,7 @@ Class BLEASP
                             End If
                         End If
                         divToUpdate.Add("BlacklistHeader", BlacklistHeader())
-                    ElseIf atr = "4" Then
+                    ElseIf sColumn = "4" Then
                         Dim sChecked As String = CheckToInteger(sNewText)
                         If sChecked = "1" Then
                             If Not UnBlackList.Contains(sRef) Then
@@ -434,7 +434,7 @@ Class BLEASP
                             End If
                         End If
                         divToUpdate.Add("UnBlacklistHeader", UnBlacklistHeader())
-                    ElseIf atr = "5" Then
+                    ElseIf sColumn = "5" Then
                         Dim sBlack As String = hs.GetINISetting("Beacon", sRef, "", "zalreVex.ini")
                         Dim parts2() As String
 
@@ -452,7 +452,7 @@ Class BLEASP
                         hs.SaveINISetting("Beacon", sRef, Join(parts2, ","), "zalreVex.ini")
                         PublishBLE("BeaconName", sRef & "," & sNewText)
 
-                    ElseIf atr = "6" Then
+                    ElseIf sColumn = "6" Then
                         ' TxPower is always published as "address,power@1m,power@10m". The column
                         ' that was not edited is taken from the current oBLEdata row. If the
                         ' address has no row, nothing is published.
@@ -462,14 +462,14 @@ Class BLEASP
                                 Exit For
                             End If
                         Next
-                    ElseIf atr = "7" Then
+                    ElseIf sColumn = "7" Then
                         For iRow = 0 To oBLEdata.Length - 1
                             If oBLEdata(iRow).Address = sRef Then
                                 PublishBLE("BeaconTxPower", sRef & "," & oBLEdata(iRow).Power1 & "," & sNewText)
                                 Exit For
                             End If
                         Next
-                    ElseIf atr = "8" Then
+                    ElseIf sColumn = "8" Then
                         Dim sParts() As String = Split(sNewText, ",")
                         If sParts.Length = 2 Then
                             If IsNumeric(sParts(0)) AndAlso IsNumeric(sParts(1)) Then
@@ -487,7 +487,7 @@ Class BLEASP
                                 End If
                             End If
                         End If
-                    ElseIf atr = "9" Then
+                    ElseIf sColumn = "9" Then
                         ' For columns 8 and 9, sRef is a scanner number rather than a beacon
                         ' address. Gain is sent only to that scanner, and only when the root topic
                         ' is set.
