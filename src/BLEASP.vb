@@ -1923,7 +1923,7 @@ Class BLEASP
         Dim bKnownAddress As Boolean = False
         Dim bRateLimitExceeded As Boolean = False
         Dim iIndex As Integer
-        Dim cellList(), pluginList() As String
+        Dim sKeyParts(), sNameParts() As String
 
         ' With gSelectedScanner "0" ("Stop Updates") this is -1, and no key's scanner field is
         ' "0", so no beacon rows are built.
@@ -1951,19 +1951,19 @@ Class BLEASP
                 For i1 = 0 To 5
                     Try
                         For Each sLine In BLEScanList
-                            cellList = Split(sLine, "/", -1)
+                            sKeyParts = Split(sLine, "/", -1)
                             ' Keys must be exactly root/scanner/name:group:field, for example
                             ' "BLEScan/1/Tag1:Location:BeaconX", with three "/" parts and three
                             ' ":" parts.
-                            If cellList.Length = 3 AndAlso cellList(1) = gSelectedScanner Then
-                                pluginList = Split(cellList(2), ":", -1)
+                            If sKeyParts.Length = 3 AndAlso sKeyParts(1) = gSelectedScanner Then
+                                sNameParts = Split(sKeyParts(2), ":", -1)
                                 ' Names used for status and command topics are not beacons and
                                 ' never get a row.
-                                If pluginList.Length = 3 AndAlso pluginList(0) <> "" AndAlso pluginList(0) <> "RESULT" AndAlso pluginList(0) <> "CONFIG" AndAlso pluginList(0) <> "STATE" AndAlso pluginList(0).ToUpper <> "CMND" AndAlso pluginList(0) <> "SENSOR" AndAlso pluginList(0) <> "POWER" Then
+                                If sNameParts.Length = 3 AndAlso sNameParts(0) <> "" AndAlso sNameParts(0) <> "RESULT" AndAlso sNameParts(0) <> "CONFIG" AndAlso sNameParts(0) <> "STATE" AndAlso sNameParts(0).ToUpper <> "CMND" AndAlso sNameParts(0) <> "SENSOR" AndAlso sNameParts(0) <> "POWER" Then
 
                                     iRow = -1
                                     For iIndex = 0 To oBLEdata.Length - 1
-                                        If oBLEdata(iIndex).Name = pluginList(0) Then
+                                        If oBLEdata(iIndex).Name = sNameParts(0) Then
                                             iRow = iIndex
                                             Exit For
                                         End If
@@ -1994,7 +1994,7 @@ Class BLEASP
                                         oBLEdata(iRow).RawRssi = ""
                                         oBLEdata(iRow).FilteredRssi = ""
                                         oBLEdata(iRow).Zone = ""
-                                        oBLEdata(iRow).Name = pluginList(0)
+                                        oBLEdata(iRow).Name = sNameParts(0)
                                         oBLEdata(iRow).Blacklist = ""
                                         oBLEdata(iRow).Present = ""
 
@@ -2002,7 +2002,7 @@ Class BLEASP
                                     oReport = MQTTReceiveDictionary(sLine)
 
 
-                                    If pluginList(2) = "Address" AndAlso Not pluginList(1) = "Characteristics" Then
+                                    If sNameParts(2) = "Address" AndAlso Not sNameParts(1) = "Characteristics" Then
                                         sNew = oReport.Payload
                                         bKnownAddress = False
                                         ' An address already held by another row means both rows
@@ -2102,25 +2102,25 @@ Class BLEASP
                                     If DateDiff(DateInterval.Hour, oReport.LastDate, Now()) < 24 Then
                                         oBLEdata(iRow).Present = "1"
 
-                                        If pluginList(2) = "BeaconFOM" Then
+                                        If sNameParts(2) = "BeaconFOM" Then
                                             oBLEdata(iRow).FOM = oReport.Payload
-                                        ElseIf pluginList(2) = "BeaconX" Then
+                                        ElseIf sNameParts(2) = "BeaconX" Then
                                             oBLEdata(iRow).X = oReport.Payload
-                                        ElseIf pluginList(2) = "BeaconY" Then
+                                        ElseIf sNameParts(2) = "BeaconY" Then
                                             oBLEdata(iRow).Y = oReport.Payload
-                                        ElseIf pluginList(2) = "TxPower_1" Then
+                                        ElseIf sNameParts(2) = "TxPower_1" Then
                                             oBLEdata(iRow).Power1 = oReport.Payload
-                                        ElseIf pluginList(2) = "TxPower_10" Then
+                                        ElseIf sNameParts(2) = "TxPower_10" Then
                                             oBLEdata(iRow).Power10 = oReport.Payload
-                                        ElseIf pluginList(2) = "Blacklist" Then
+                                        ElseIf sNameParts(2) = "Blacklist" Then
                                             oBLEdata(iRow).Blacklist = oReport.Payload
-                                        ElseIf pluginList(2) = "RawRSSI" Then
+                                        ElseIf sNameParts(2) = "RawRSSI" Then
                                             oBLEdata(iRow).RawRssi = oReport.Payload
-                                        ElseIf pluginList(2) = "FilteredRSSI" Then
+                                        ElseIf sNameParts(2) = "FilteredRSSI" Then
                                             oBLEdata(iRow).FilteredRssi = oReport.Payload
-                                        ElseIf pluginList(2) = "Zone" Then
+                                        ElseIf sNameParts(2) = "Zone" Then
                                             oBLEdata(iRow).Zone = oReport.Payload
-                                        ElseIf pluginList(2) = "BeaconDistance" Then
+                                        ElseIf sNameParts(2) = "BeaconDistance" Then
                                             ' Builds one "|"-terminated field per scanner index,
                                             ' for example "4.2|6.0||" for three scanners. Scanners
                                             ' with no master report contribute an empty field, so
@@ -2136,7 +2136,7 @@ Class BLEASP
                                                         ' Other scanners' distances are read by swapping the
                                                         ' scanner number in the same key, for example
                                                         ' "BLEScan/2/Tag1:Location:BeaconDistance".
-                                                        Dim sTest As String = cellList(0) & "/" & (iq + 1).ToString & "/" & cellList(2)
+                                                        Dim sTest As String = sKeyParts(0) & "/" & (iq + 1).ToString & "/" & sKeyParts(2)
 
                                                         If MQTTReceiveDictionary.ContainsKey(sTest) Then
                                                             sb0.Append(MQTTReceiveDictionary(sTest).Payload)
