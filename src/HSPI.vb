@@ -392,24 +392,24 @@ Public Class HSPI
                     If MQTTReceiveDictionary.ContainsKey(sKey) Then
 
                         Dim bPublish As Boolean = False
-                        Dim hic As MqttReport
-                        hic = MQTTReceiveDictionary(sKey)
+                        Dim oMQTT As MqttReport
+                        oMQTT = MQTTReceiveDictionary(sKey)
 
                         ' condition for topic reporting
-                        If hic.StatusType = 1 OrElse hic.StatusType = 4 Then
+                        If oMQTT.StatusType = 1 OrElse oMQTT.StatusType = 4 Then
                             bPublish = True
                         End If
 
                         If bPublish Then
                             ' The search ignores case, so "$$VALUE" and "$$value" both select the
                             ' numeric value.
-                            If InStr(hic.Template, "$$value", CompareMethod.Text) > 0 Then
+                            If InStr(oMQTT.Template, "$$value", CompareMethod.Text) > 0 Then
 
                                 Dim dValue As Double = CC.ControlValue
                                 ' Double.ToString follows the current culture, so the decimal
                                 ' separator can be a comma on some hosts.
                                 sCAPI = dValue.ToString
-                                If hic.Chart Then
+                                If oMQTT.Chart Then
                                     ' Only numeric values are saved for charting; labels and
                                     ' strings are not.
                                     Database.SaveRef(iRef, CC.ControlValue)
@@ -424,19 +424,19 @@ Public Class HSPI
                             ' Handle Control Types appropriately
                             ' status types: value, label, string, on/off, hexadecimal, decimal
 
-                            If hic.StatusType = 2 Then ' This MQTTReceive is saved as a value only # is number
+                            If oMQTT.StatusType = 2 Then ' This MQTTReceive is saved as a value only # is number
                                 Dim dValue2 As Double = CC.ControlValue
                                 sCAPI = dValue2.ToString
-                                If hic.Chart Then
+                                If oMQTT.Chart Then
                                     Database.SaveRef(iRef, CC.ControlValue)
                                 End If
-                            ElseIf hic.StatusType = 3 Then
+                            ElseIf oMQTT.StatusType = 3 Then
                                 ' Save the simple string sent by the MQTT device as the HomeSeer device's string value
                                 sCAPI = CC.ControlString
-                            ElseIf hic.StatusType = 6 Then
+                            ElseIf oMQTT.StatusType = 6 Then
                                 ' convert the CC.ControlString RGB to decimal and JSON structure
                                 sCAPI = RGB_Dec(CC.ControlString)
-                            ElseIf hic.StatusType = 5 Then
+                            ElseIf oMQTT.StatusType = 5 Then
                                 ' The control string is sent with a "#" prefix; for example,
                                 ' "ff0000" becomes "#ff0000".
                                 sCAPI = "#" & CC.ControlString
@@ -509,18 +509,18 @@ Public Class HSPI
                 ' Ref should be associated with an MQTTReceive
                 ' MQTTreceivedicRefDictionary(iRef) provides the Topic key to the MQTTReceive table
                 Sensor = MQTTReceiveRefDictionary(iRef)
-                Dim hic As MqttReport
+                Dim oMQTT As MqttReport
                 ' Sensor first holds the topic key and is then reused for the payload. A key
                 ' missing from MQTTReceiveDictionary throws, and the Catch logs the ref and
                 ' command without the exception message.
-                hic = MQTTReceiveDictionary(Sensor)
-                With hic
+                oMQTT = MQTTReceiveDictionary(Sensor)
+                With oMQTT
                     If .Template <> "" Then
-                        Sensor = ExpandedPayload(.Template, hic, True, sCAPI)
+                        Sensor = ExpandedPayload(.Template, oMQTT, True, sCAPI)
                     Else
                         Sensor = sCAPI
                     End If
-                    PubTopic = ExpandedTopic(.Topic, hic)
+                    PubTopic = ExpandedTopic(.Topic, oMQTT)
                     ' An empty expanded topic falls back to Source. If both are empty, nothing is
                     ' published, but the refresh record is still queued.
                     If PubTopic = "" Then PubTopic = .Source
