@@ -396,7 +396,7 @@ Public Class HSPI
                         oMQTT = MQTTReceiveDictionary(sKey)
 
                         ' condition for topic reporting
-                        If oMQTT.StatusType = 1 OrElse oMQTT.StatusType = 4 Then
+                        If oMQTT.StatusType = StatusTypes.Button OrElse oMQTT.StatusType = StatusTypes.List Then
                             bPublish = True
                         End If
 
@@ -424,19 +424,19 @@ Public Class HSPI
                             ' Handle Control Types appropriately
                             ' status types: value, label, string, on/off, hexadecimal, decimal
 
-                            If oMQTT.StatusType = 2 Then ' This MQTTReceive is saved as a value only # is number
+                            If oMQTT.StatusType = StatusTypes.Number Then ' This MQTTReceive is saved as a value only # is number
                                 Dim dValue2 As Double = CC.ControlValue
                                 sCAPI = dValue2.ToString
                                 If oMQTT.Chart Then
                                     Database.SaveRef(iRef, CC.ControlValue)
                                 End If
-                            ElseIf oMQTT.StatusType = 3 Then
+                            ElseIf oMQTT.StatusType = StatusTypes.Text Then
                                 ' Save the simple string sent by the MQTT device as the HomeSeer device's string value
                                 sCAPI = CC.ControlString
-                            ElseIf oMQTT.StatusType = 6 Then
+                            ElseIf oMQTT.StatusType = StatusTypes.ColorXY Then
                                 ' convert the CC.ControlString RGB to decimal and JSON structure
                                 sCAPI = RGB_Dec(CC.ControlString)
-                            ElseIf oMQTT.StatusType = 5 Then
+                            ElseIf oMQTT.StatusType = StatusTypes.ColorPicker Then
                                 ' The control string is sent with a "#" prefix; for example,
                                 ' "ff0000" becomes "#ff0000".
                                 sCAPI = "#" & CC.ControlString
@@ -1187,7 +1187,7 @@ Public Class HSPI
                                 ElseIf sCommand = "S" Then
                                     Dim dv As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
                                     If Not dv Is Nothing Then
-                                        sIdentifier = hs.DeviceVSP_GetStatus(iRef, dv.devValue(hs), 1)   ' This is PairControlStatus
+                                        sIdentifier = hs.DeviceVSP_GetStatus(iRef, dv.devValue(hs), ePairStatusControl.Status)   ' This is PairControlStatus
                                     Else
                                         sIdentifier = ""
                                     End If
