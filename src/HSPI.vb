@@ -609,7 +609,7 @@ Public Class HSPI
 
             sChangedValue = "0"
             Dim bPublish As Boolean = False
-            If EventType = 1024 Then  ' Device Changed By API
+            If EventType = HomeSeerAPI.Enums.HSEvent.VALUE_CHANGE Then  ' Device Changed By API
 
                 ' For event 1024 the ref is in parms(4); for event 64 it is in parms(3). The new
                 ' value is parms(2) in both cases.
@@ -621,7 +621,7 @@ Public Class HSPI
                         ' Chart and gDeviceHistoryAll queue every value change of a listed
                         ' device for its chart history.
                         If gDeviceHistoryAll OrElse .Chart _
-                            OrElse (.Accept AndAlso (.ChangeType = 1 OrElse .ChangeType = 5 OrElse .ChangeType = 6 OrElse .ChangeType = 3)) Then
+                            OrElse (.Accept AndAlso (.ChangeType = EventChangeType.ValueChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.ValueAndLogChange OrElse .ChangeType = EventChangeType.AnyChange)) Then
 
                             ' Boolean with one value setting -- could be enhanced
                             sChangedValue = parms(2).ToString
@@ -630,12 +630,12 @@ Public Class HSPI
                     End With
                 End If
 
-            ElseIf EventType = 64 Then     ' Device Changed by Client
+            ElseIf EventType = HomeSeerAPI.Enums.HSEvent.STRING_CHANGE Then     ' Device Changed by Client
 
                 iRefApplies = parms(3)
                 If MQTTSendDictionary.ContainsKey(iRefApplies) Then
                     With MQTTSendDictionary(iRefApplies)
-                        If .Accept AndAlso (.ChangeType = 2 OrElse .ChangeType = 5 OrElse .ChangeType = 7 OrElse .ChangeType = 3) Then
+                        If .Accept AndAlso (.ChangeType = EventChangeType.StringChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.StringAndLogChange OrElse .ChangeType = EventChangeType.AnyChange) Then
 
                             sChangedValue = parms(2).ToString
                             bPublish = True
@@ -643,7 +643,7 @@ Public Class HSPI
                     End With
                 End If
 
-            ElseIf EventType = 2 Then   ' Log Event
+            ElseIf EventType = HomeSeerAPI.Enums.HSEvent.LOG Then   ' Log Event
                 Dim sType As String = parms(2)
                 If sType = "Device Control" Then
 
