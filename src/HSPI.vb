@@ -927,9 +927,9 @@ Public Class HSPI
     Public Function ActionFormatUI(ByVal ActInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As String Implements HomeSeerAPI.IPlugInAPI.ActionFormatUI
         Dim actMQTT As strAction = GetActions(ActInfo, ActInfo.DataIn)
         If Not actMQTT.ActObj Is Nothing Then
-            Dim evms As MyMqttAction = actMQTT.ActObj
-            Dim ms As String = evms.MqttMessage
-            evms = Nothing
+            Dim oAction As MyMqttAction = actMQTT.ActObj
+            Dim ms As String = oAction.MqttMessage
+            oAction = Nothing
             Dim stb As New StringBuilder
             ' Example: "home/lamp=ON" gives n = 10, topic "home/lamp" and payload "ON".
             Dim n As Integer = InStr(ms, "=")
@@ -1001,20 +1001,20 @@ Public Class HSPI
                     ' Create the action object and call the serialization routine
 
                     Dim ac As strAction = GetActions(stmreturn.TrigActInfo, ActInfo.DataIn)
-                    Dim eovms As MyMqttAction = ac.ActObj
+                    Dim oAction As MyMqttAction = ac.ActObj
 
                     ' Action Only properties and Trigger Actions
-                    With eovms
+                    With oAction
                         .ActionUID = ActInfo.UID
                         .ActionInfo = ActInfo
                         .MqttMessage = sPayload
                     End With
 
                     Try
-                        Add_Update_Action(eovms)
+                        Add_Update_Action(oAction)
                         ' DataOut is what the host keeps for this action. If serialization fails,
                         ' the in-memory copy in colActs has already been updated.
-                        If Not SerializeActionObject(eovms, stmreturn.DataOut) Then
+                        If Not SerializeActionObject(oAction, stmreturn.DataOut) Then
                             stmreturn.sResult = "zalreVex Error, Serialization failed. Signal Action not added."
                         End If
                     Catch ex As Exception
@@ -1097,10 +1097,10 @@ Public Class HSPI
 
 
                 Dim iPos As Integer
-                Dim eovms As MyMqttAction
-                eovms = act.ActObj
+                Dim oAction As MyMqttAction
+                oAction = act.ActObj
                 Dim sMessage As String
-                sMessage = eovms.MqttMessage
+                sMessage = oAction.MqttMessage
                 ' InStr is 1-based, so iPos is the 0-based index of "=" plus one, and
                 ' Substring(iPos) starts right after the separator.
                 iPos = InStr(sMessage, "=")   ' topic=payload
@@ -1273,11 +1273,11 @@ Public Class HSPI
             If DataIn IsNot Nothing AndAlso DataIn.Length > 20 Then
                 GetActions = ActionFromData(DataIn)
                 If GetActions.Result Then
-                    Dim LFSR4 As MyMqttAction = GetActions.ActObj
-                    If Not LFSR4 Is Nothing Then
-                        If Not LFSR4.ActionUID = 0 Then
+                    Dim oDataAction As MyMqttAction = GetActions.ActObj
+                    If Not oDataAction Is Nothing Then
+                        If Not oDataAction.ActionUID = 0 Then
                             GetActions = Nothing
-                            GetActions.ActObj = LFSR4
+                            GetActions.ActObj = oDataAction
                             GetActions.Result = True
                             Return GetActions
                         End If
@@ -1324,15 +1324,15 @@ Public Class HSPI
         End If
 
         bResult = False
-        Dim eovms As New MyMqttAction
+        Dim oAction As New MyMqttAction
         Try
-            bResult = DeSerializeActionObject(Data, eovms)
+            bResult = DeSerializeActionObject(Data, oAction)
         Catch ex As Exception
             bResult = False
         End Try
 
         If bResult Then
-            ActionFromData.ActObj = eovms
+            ActionFromData.ActObj = oAction
             ActionFromData.Result = True
             Return ActionFromData
         Else
@@ -1365,19 +1365,19 @@ Public Class HSPI
 
         Dim LookUp As String = ""
 
-        Dim eovms As MyMqttAction = Nothing
+        Dim oAction As MyMqttAction = Nothing
 
         Try
-            eovms = CType(Act, MyMqttAction)
+            oAction = CType(Act, MyMqttAction)
         Catch ex As Exception
-            eovms = Nothing
+            oAction = Nothing
         End Try
 
-        If Not eovms Is Nothing Then
+        If Not oAction Is Nothing Then
 
             ' Actions with an ActionUID below 1 are never stored.
-            If eovms.ActionUID < 1 Then Exit Sub
-            LookUp = "K" & eovms.ActionUID.ToString & "_" & eovms.ActionInfo.evRef.ToString
+            If oAction.ActionUID < 1 Then Exit Sub
+            LookUp = "K" & oAction.ActionUID.ToString & "_" & oAction.ActionInfo.evRef.ToString
             If colActs.ContainsKey(LookUp) Then
                 SyncLock colActs.SyncRoot
                     colActs.Remove(LookUp)
@@ -1385,7 +1385,7 @@ Public Class HSPI
             End If
             ' SortedList.Add throws on an existing key, which is why any old entry is removed
             ' first.
-            colActs.Add(LookUp, eovms)
+            colActs.Add(LookUp, oAction)
             Exit Sub
         End If
 
