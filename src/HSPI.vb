@@ -963,7 +963,7 @@ Public Class HSPI
         'The action is serialized into a byte array and sent back to the server using the DataOut parameter
 
         Dim stmreturn As New HomeSeerAPI.IPlugInAPI.strMultiReturn
-        Dim stbActionName As String = ActInfo.UID.ToString
+        Dim sActionUID As String = ActInfo.UID.ToString
         stmreturn.sResult = ""
         ' DataOut starts as the incoming DataIn, so a post without the action field keeps the
         ' stored action unchanged.
@@ -985,7 +985,7 @@ Public Class HSPI
                     If sKey Is Nothing Then Continue For
                     If String.IsNullOrEmpty(sKey.Trim) Then Continue For
 
-                    If InStr(sKey, "MqttAction_" & stbActionName) > 0 Then
+                    If InStr(sKey, "MqttAction_" & sActionUID) > 0 Then
                         bFound = True
 
                         ' Only the first matching key is used. The whole text is stored as
@@ -2092,13 +2092,13 @@ Public Class HSPI
                         ' A trigger used as a condition gets no editing UI.
                         If ointTrig1.Condition Then Return ""
 
-                        Dim sb As String
-                        sb = TrigInfo.UID.ToString
+                        Dim sUID As String
+                        sUID = TrigInfo.UID.ToString
 
                         ' Topic Name Input Text Box
                         ' <input name="MqttTopic_{ #}" id="MqttTopic_{ #}"  type="text" value="{string value}">
 
-                        Dim cTxtbox As New clsJQuery.jqTextBox("MqttTopic_" & sb & sUnique, "", ointTrig1.SourceAddress, Pagename, 50, True)
+                        Dim cTxtbox As New clsJQuery.jqTextBox("MqttTopic_" & sUID & sUnique, "", ointTrig1.SourceAddress, Pagename, 50, True)
                         cTxtbox.toolTip = "enter the subscription topic which can include wildcard '#' or '+' syntax"
 
                         Dim sb1 As New StringBuilder
@@ -2106,7 +2106,7 @@ Public Class HSPI
                         sb1.Append(cTxtbox.Build())
 
                         ' Expected payload input box
-                        Dim cptxtbox As New clsJQuery.jqTextBox("MqttPayload_" & sb & sUnique, "", ointTrig1.Payload, Pagename, 20, True)
+                        Dim cptxtbox As New clsJQuery.jqTextBox("MqttPayload_" & sUID & sUnique, "", ointTrig1.Payload, Pagename, 20, True)
                         sb1.Append("&nbsp;[optional] and Payload contains")
                         cptxtbox.toolTip = "enter payload text to match or special word 'change' for any change from prior reception"
                         sb1.Append(cptxtbox.Build())
@@ -2137,13 +2137,13 @@ Public Class HSPI
                         If ointTrig2.Condition Then Return ""
 
 
-                        Dim sc3 As String
-                        sc3 = TrigInfo.UID.ToString
+                        Dim sUID As String
+                        sUID = TrigInfo.UID.ToString
                         Dim sb As New StringBuilder
 
                         ' Topic Name Input Text Box
                         ' <input name="MqttTopic_{ #}" id="MqttTopic_{ #}"  type="text" value="{string value}">
-                        Dim cTxtbox As New clsJQuery.jqTextBox("MqttTopic_" & sc3 & sUnique, "", ointTrig2.SourceAddress, Pagename, 80, True)
+                        Dim cTxtbox As New clsJQuery.jqTextBox("MqttTopic_" & sUID & sUnique, "", ointTrig2.SourceAddress, Pagename, 80, True)
 
                         Dim sTimeStamp As String = ""
                         ' A timeout of 0 is shown as an empty box.
@@ -2151,7 +2151,7 @@ Public Class HSPI
 
                         ' Field names are a prefix plus the UID plus sUnique. TriggerProcessPostUI
                         ' finds them by prefix and UID only.
-                        Dim ctxtbox2 As New clsJQuery.jqTextBox("MqttTimeout_" & sc3 & sUnique, "", sTimeStamp, Pagename, 4, True)
+                        Dim ctxtbox2 As New clsJQuery.jqTextBox("MqttTimeout_" & sUID & sUnique, "", sTimeStamp, Pagename, 4, True)
 
                         sb.Append("MQTT Topic")
                         sb.Append(cTxtbox.Build())
@@ -2184,12 +2184,12 @@ Public Class HSPI
                         If ointConn.Condition Then Return ""
 
 
-                        Dim sb As String
+                        Dim sUID As String
                         Dim sConnect As String
-                        sb = TrigInfo.UID.ToString
+                        sUID = TrigInfo.UID.ToString
                         ' The posted value "1" means connect and "0" means disconnect;
                         ' TriggerProcessPostUI reads it back the same way.
-                        Dim rConnect As New clsJQuery.jqRadioButton("MqttConnect_" & sb & sUnique, Pagename, True)
+                        Dim rConnect As New clsJQuery.jqRadioButton("MqttConnect_" & sUID & sUnique, Pagename, True)
                         If ointConn.Connected Then
                             sConnect = "1"
                         Else
