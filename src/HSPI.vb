@@ -1724,17 +1724,17 @@ Public Class HSPI
 
             If TypeOf Trig Is MyTrigger1MqttReceive Then
 
-                Dim eiTrig3 As MyTrigger1MqttReceive = Nothing
+                Dim eiTrig1 As MyTrigger1MqttReceive = Nothing
                 Try
-                    eiTrig3 = CType(Trig, MyTrigger1MqttReceive)
+                    eiTrig1 = CType(Trig, MyTrigger1MqttReceive)
                 Catch ex As Exception
-                    eiTrig3 = Nothing
+                    eiTrig1 = Nothing
                 End Try
 
-                If Not eiTrig3 Is Nothing Then
+                If Not eiTrig1 Is Nothing Then
 
-                    If eiTrig3.TriggerUID < 1 Then Exit Sub
-                    LookUp = "K" & eiTrig3.TriggerUID.ToString & "_" & eiTrig3.EvRef.ToString
+                    If eiTrig1.TriggerUID < 1 Then Exit Sub
+                    LookUp = "K" & eiTrig1.TriggerUID.ToString & "_" & eiTrig1.EvRef.ToString
                     If colTrigs.ContainsKey(LookUp) Then
                         ' SortedList.Add throws ArgumentException on an existing key, so the old
                         ' entry has to be removed before the Add below.
@@ -1742,9 +1742,9 @@ Public Class HSPI
                             colTrigs.Remove(LookUp)
                         End SyncLock
                     End If
-                    colTrigs.Add(LookUp, eiTrig3)
+                    colTrigs.Add(LookUp, eiTrig1)
                     BuildTriggerList()
-                    If gDebugLog Then hsWritelog("zalreVex Debug", "ReceiveTriggerAddUpdate ID=" & eiTrig3.TriggerUID.ToString & ", Topic=" & eiTrig3.SourceAddress & ", Payload=" & eiTrig3.Payload)
+                    If gDebugLog Then hsWritelog("zalreVex Debug", "ReceiveTriggerAddUpdate ID=" & eiTrig1.TriggerUID.ToString & ", Topic=" & eiTrig1.SourceAddress & ", Payload=" & eiTrig1.Payload)
 
                 End If
 
@@ -2229,7 +2229,7 @@ Public Class HSPI
         Get
             Dim ts As strTrigger
             Dim evrec1 As MyTrigger1MqttReceive
-            Dim evime2 As MyTrigger2MqttTimeout
+            Dim evtim2 As MyTrigger2MqttTimeout
 
             ts = GetTrigs(TrigInfo, TrigInfo.DataIn)
 
@@ -2240,11 +2240,11 @@ Public Class HSPI
                 ' A receive trigger needs a topic; the payload is optional.
                 Return (Not evrec1.SourceAddress = "")
             ElseIf ts.WhichTrigger = eTriggerType.TwoTimeout Then
-                evime2 = CType(ts.TrigObj, MyTrigger2MqttTimeout)
+                evtim2 = CType(ts.TrigObj, MyTrigger2MqttTimeout)
 
                 ' A timeout trigger needs both a topic and a timeout above 0; a connect trigger is
                 ' always configured.
-                Return ((Not evime2.SourceAddress = "") And evime2.Timeout > 0)
+                Return ((Not evtim2.SourceAddress = "") And evtim2.Timeout > 0)
 
             ElseIf ts.WhichTrigger = eTriggerType.ThreeConnect Then
 
@@ -2429,9 +2429,9 @@ Public Class HSPI
 
                         ' Any kind other than connect or receive is handled as a timeout trigger
                         ' here.
-                        Dim evrec2 As MyTrigger2MqttTimeout
-                        evrec2 = CType(TrigRes.TrigObj, MyTrigger2MqttTimeout)
-                        With evrec2
+                        Dim evtim2 As MyTrigger2MqttTimeout
+                        evtim2 = CType(TrigRes.TrigObj, MyTrigger2MqttTimeout)
+                        With evtim2
                             .TriggerUID = TrigInfo.UID
                             .TrigInfo = TrigInfo
                             ' Saving a timeout trigger resets LastReceievedDate to now.
@@ -2450,11 +2450,11 @@ Public Class HSPI
                         End With
 
                         Try
-                            Add_Update_Trigger(evrec2)
+                            Add_Update_Trigger(evtim2)
                             ' A new or changed timeout starts its countdown now, not only at the next start.
-                            If Not MqttTimeoutTimerDictionary.ContainsKey(evrec2.TriggerUID) Then MqttTimeoutTimerDictionary.Add(evrec2.TriggerUID, New MqttTimeoutTimer With {.UID = evrec2.TriggerUID})
-                            If evrec2.Timeout > 0 Then MqttTimeoutTimerDictionary(evrec2.TriggerUID).Start(evrec2.Timeout)
-                            ok1 = SerializeTimeoutTrigger(evrec2, stmreturn.DataOut)
+                            If Not MqttTimeoutTimerDictionary.ContainsKey(evtim2.TriggerUID) Then MqttTimeoutTimerDictionary.Add(evtim2.TriggerUID, New MqttTimeoutTimer With {.UID = evtim2.TriggerUID})
+                            If evtim2.Timeout > 0 Then MqttTimeoutTimerDictionary(evtim2.TriggerUID).Start(evtim2.Timeout)
+                            ok1 = SerializeTimeoutTrigger(evtim2, stmreturn.DataOut)
                             If Not ok1 Then stmreturn.sResult = "zalreVex Error, Serialization failed. Signal Trigger not added."
                         Catch ex As Exception
                             hsWritelog("zalreVex", "TriggerPostUI(2) " & ex.Message)
