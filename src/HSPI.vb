@@ -94,19 +94,19 @@ Public Class HSPI
         Try
 
 
-            Dim MethodInfo As System.Reflection.PropertyInfo
+            Dim PropertyInfo As System.Reflection.PropertyInfo
             Dim Type As System.Type
             Type = Me.GetType()
 
-            MethodInfo = Type.GetProperty(proc)
-            If MethodInfo Is Nothing Then
+            PropertyInfo = Type.GetProperty(proc)
+            If PropertyInfo Is Nothing Then
                 hsWritelog("zalreVex", "Property " & proc & " does not exist in this plugin.")
                 Return Nothing
             End If
 
             ' parms is passed as the property's index arguments; it is Nothing for a property
             ' without parameters.
-            Return MethodInfo.GetValue(Me, parms)
+            Return PropertyInfo.GetValue(Me, parms)
         Catch ex As Exception
             hsWritelog("zalreVex", "PluginPropertyGet Error in PluginPropertyGet: " & ex.Message)
         End Try
@@ -116,15 +116,15 @@ Public Class HSPI
     Public Sub PluginPropertySet(proc As String, value As Object) Implements HomeSeerAPI.IPlugInAPI.PluginPropertySet
         Try
 
-            Dim MethodInfo As System.Reflection.PropertyInfo
+            Dim PropertyInfo As System.Reflection.PropertyInfo
             Dim Type As System.Type
             Type = Me.GetType()
-            MethodInfo = Type.GetProperty(proc)
+            PropertyInfo = Type.GetProperty(proc)
 
-            If MethodInfo Is Nothing Then
+            If PropertyInfo Is Nothing Then
                 hsWritelog("zalreVex", "Property " & proc & " does not exist in this plugin.")
             End If
-            MethodInfo.SetValue(Me, value, Nothing)
+            PropertyInfo.SetValue(Me, value, Nothing)
         Catch ex As Exception
             hsWritelog("zalreVex", "PluginPropertySet Error in PluginPropertySet: " & ex.Message)
         End Try
