@@ -2513,17 +2513,17 @@ Public Class HSPI
                         Add_Update_Trigger(trg2)
                         Dim uid As Integer = trig.UID
                         ' There is one timer per timeout-trigger UID. A UID already in
-                        ' MQTTTimeoutTimerDictionary keeps its existing timer, and UID 0 gets
+                        ' MqttTimeoutTimerDictionary keeps its existing timer, and UID 0 gets
                         ' none.
                         If Not uid = 0 AndAlso
-                            Not MQTTTimeoutTimerDictionary.ContainsKey(uid) Then
+                            Not MqttTimeoutTimerDictionary.ContainsKey(uid) Then
 
-                            Dim mtt As New MQTTTimeoutTimer
+                            Dim mtt As New MqttTimeoutTimer
                             mtt.UID = uid
-                            MQTTTimeoutTimerDictionary.Add(uid, mtt)
+                            MqttTimeoutTimerDictionary.Add(uid, mtt)
                             ' Timeout is the number entered in the trigger UI, which labels it as
                             ' minutes.
-                            MQTTTimeoutTimerDictionary(uid).Start(trg2.Timeout)
+                            MqttTimeoutTimerDictionary(uid).Start(trg2.Timeout)
                         End If
 
                     ElseIf trig.WhichTrigger = eTriggerType.ThreeConnect Then
