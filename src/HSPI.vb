@@ -2342,7 +2342,7 @@ Public Class HSPI
             Try
                 Dim sKey As String
 
-                Dim bEventDetectedTimer As Boolean = False
+                Dim bEventDetectedTopic As Boolean = False
                 Dim bEventDetectedConnect As Boolean = False
                 Dim bEventDetectedTimeout As Boolean = False
 
@@ -2363,7 +2363,7 @@ Public Class HSPI
 
                     'sKey = MqttTopic_{ #}
                     If InStr(sKey, "MqttTopic_" & stin) > 0 Then
-                        bEventDetectedTimer = True
+                        bEventDetectedTopic = True
                         sTopic = PostData(sKey)
                     End If
                     If InStr(sKey, "MqttTimeout_" & stin) > 0 Then
@@ -2383,7 +2383,7 @@ Public Class HSPI
 
                 ' Nothing is updated unless a topic field or connect field was posted; a payload
                 ' or timeout field alone changes nothing.
-                If bEventDetectedTimer OrElse bEventDetectedConnect Then
+                If bEventDetectedTopic OrElse bEventDetectedConnect Then
 
                     ' all of these routines do the add/update with the object updated thru reference from the serialized object
                     Dim ok1 As Boolean
