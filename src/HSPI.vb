@@ -94,19 +94,19 @@ Public Class HSPI
         Try
 
 
-            Dim MethodInfo As System.Reflection.PropertyInfo
+            Dim PropertyInfo As System.Reflection.PropertyInfo
             Dim Type As System.Type
             Type = Me.GetType()
 
-            MethodInfo = Type.GetProperty(proc)
-            If MethodInfo Is Nothing Then
+            PropertyInfo = Type.GetProperty(proc)
+            If PropertyInfo Is Nothing Then
                 hsWritelog("zalreVex", "Property " & proc & " does not exist in this plugin.")
                 Return Nothing
             End If
 
             ' parms is passed as the property's index arguments; it is Nothing for a property
             ' without parameters.
-            Return MethodInfo.GetValue(Me, parms)
+            Return PropertyInfo.GetValue(Me, parms)
         Catch ex As Exception
             hsWritelog("zalreVex", "PluginPropertyGet Error in PluginPropertyGet: " & ex.Message)
         End Try
@@ -116,15 +116,15 @@ Public Class HSPI
     Public Sub PluginPropertySet(proc As String, value As Object) Implements HomeSeerAPI.IPlugInAPI.PluginPropertySet
         Try
 
-            Dim MethodInfo As System.Reflection.PropertyInfo
+            Dim PropertyInfo As System.Reflection.PropertyInfo
             Dim Type As System.Type
             Type = Me.GetType()
-            MethodInfo = Type.GetProperty(proc)
+            PropertyInfo = Type.GetProperty(proc)
 
-            If MethodInfo Is Nothing Then
+            If PropertyInfo Is Nothing Then
                 hsWritelog("zalreVex", "Property " & proc & " does not exist in this plugin.")
             End If
-            MethodInfo.SetValue(Me, value, Nothing)
+            PropertyInfo.SetValue(Me, value, Nothing)
         Catch ex As Exception
             hsWritelog("zalreVex", "PluginPropertySet Error in PluginPropertySet: " & ex.Message)
         End Try
@@ -392,24 +392,24 @@ Public Class HSPI
                     If MQTTReceiveDictionary.ContainsKey(sKey) Then
 
                         Dim bPublish As Boolean = False
-                        Dim hic As MqttReport
-                        hic = MQTTReceiveDictionary(sKey)
+                        Dim oMQTT As MqttReport
+                        oMQTT = MQTTReceiveDictionary(sKey)
 
                         ' condition for topic reporting
-                        If hic.StatusType = 1 OrElse hic.StatusType = 4 Then
+                        If oMQTT.StatusType = StatusTypes.Button OrElse oMQTT.StatusType = StatusTypes.List Then
                             bPublish = True
                         End If
 
                         If bPublish Then
                             ' The search ignores case, so "$$VALUE" and "$$value" both select the
                             ' numeric value.
-                            If InStr(hic.Template, "$$value", CompareMethod.Text) > 0 Then
+                            If InStr(oMQTT.Template, "$$value", CompareMethod.Text) > 0 Then
 
                                 Dim dValue As Double = CC.ControlValue
                                 ' Double.ToString follows the current culture, so the decimal
                                 ' separator can be a comma on some hosts.
                                 sCAPI = dValue.ToString
-                                If hic.Chart Then
+                                If oMQTT.Chart Then
                                     ' Only numeric values are saved for charting; labels and
                                     ' strings are not.
                                     Database.SaveRef(iRef, CC.ControlValue)
@@ -424,19 +424,19 @@ Public Class HSPI
                             ' Handle Control Types appropriately
                             ' status types: value, label, string, on/off, hexadecimal, decimal
 
-                            If hic.StatusType = 2 Then ' This MQTTReceive is saved as a value only # is number
+                            If oMQTT.StatusType = StatusTypes.Number Then ' This MQTTReceive is saved as a value only # is number
                                 Dim dValue2 As Double = CC.ControlValue
                                 sCAPI = dValue2.ToString
-                                If hic.Chart Then
+                                If oMQTT.Chart Then
                                     Database.SaveRef(iRef, CC.ControlValue)
                                 End If
-                            ElseIf hic.StatusType = 3 Then
+                            ElseIf oMQTT.StatusType = StatusTypes.Text Then
                                 ' Save the simple string sent by the MQTT device as the HomeSeer device's string value
                                 sCAPI = CC.ControlString
-                            ElseIf hic.StatusType = 6 Then
+                            ElseIf oMQTT.StatusType = StatusTypes.ColorXY Then
                                 ' convert the CC.ControlString RGB to decimal and JSON structure
                                 sCAPI = RGB_Dec(CC.ControlString)
-                            ElseIf hic.StatusType = 5 Then
+                            ElseIf oMQTT.StatusType = StatusTypes.ColorPicker Then
                                 ' The control string is sent with a "#" prefix; for example,
                                 ' "ff0000" becomes "#ff0000".
                                 sCAPI = "#" & CC.ControlString
@@ -509,18 +509,18 @@ Public Class HSPI
                 ' Ref should be associated with an MQTTReceive
                 ' MQTTreceivedicRefDictionary(iRef) provides the Topic key to the MQTTReceive table
                 Sensor = MQTTReceiveRefDictionary(iRef)
-                Dim hic As MqttReport
+                Dim oMQTT As MqttReport
                 ' Sensor first holds the topic key and is then reused for the payload. A key
                 ' missing from MQTTReceiveDictionary throws, and the Catch logs the ref and
                 ' command without the exception message.
-                hic = MQTTReceiveDictionary(Sensor)
-                With hic
+                oMQTT = MQTTReceiveDictionary(Sensor)
+                With oMQTT
                     If .Template <> "" Then
-                        Sensor = ExpandedPayload(.Template, hic, True, sCAPI)
+                        Sensor = ExpandedPayload(.Template, oMQTT, True, sCAPI)
                     Else
                         Sensor = sCAPI
                     End If
-                    PubTopic = ExpandedTopic(.Topic, hic)
+                    PubTopic = ExpandedTopic(.Topic, oMQTT)
                     ' An empty expanded topic falls back to Source. If both are empty, nothing is
                     ' published, but the refresh record is still queued.
                     If PubTopic = "" Then PubTopic = .Source
@@ -609,7 +609,7 @@ Public Class HSPI
 
             sChangedValue = "0"
             Dim bPublish As Boolean = False
-            If EventType = 1024 Then  ' Device Changed By API
+            If EventType = HomeSeerAPI.Enums.HSEvent.VALUE_CHANGE Then  ' Device Changed By API
 
                 ' For event 1024 the ref is in parms(4); for event 64 it is in parms(3). The new
                 ' value is parms(2) in both cases.
@@ -621,7 +621,7 @@ Public Class HSPI
                         ' Chart and gDeviceHistoryAll queue every value change of a listed
                         ' device for its chart history.
                         If gDeviceHistoryAll OrElse .Chart _
-                            OrElse (.Accept AndAlso (.ChangeType = 1 OrElse .ChangeType = 5 OrElse .ChangeType = 6 OrElse .ChangeType = 3)) Then
+                            OrElse (.Accept AndAlso (.ChangeType = EventChangeType.ValueChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.ValueAndLogChange OrElse .ChangeType = EventChangeType.AnyChange)) Then
 
                             ' Boolean with one value setting -- could be enhanced
                             sChangedValue = parms(2).ToString
@@ -630,12 +630,12 @@ Public Class HSPI
                     End With
                 End If
 
-            ElseIf EventType = 64 Then     ' Device Changed by Client
+            ElseIf EventType = HomeSeerAPI.Enums.HSEvent.STRING_CHANGE Then     ' Device Changed by Client
 
                 iRefApplies = parms(3)
                 If MQTTSendDictionary.ContainsKey(iRefApplies) Then
                     With MQTTSendDictionary(iRefApplies)
-                        If .Accept AndAlso (.ChangeType = 2 OrElse .ChangeType = 5 OrElse .ChangeType = 7 OrElse .ChangeType = 3) Then
+                        If .Accept AndAlso (.ChangeType = EventChangeType.StringChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.StringAndLogChange OrElse .ChangeType = EventChangeType.AnyChange) Then
 
                             sChangedValue = parms(2).ToString
                             bPublish = True
@@ -643,7 +643,7 @@ Public Class HSPI
                     End With
                 End If
 
-            ElseIf EventType = 2 Then   ' Log Event
+            ElseIf EventType = HomeSeerAPI.Enums.HSEvent.LOG Then   ' Log Event
                 Dim sType As String = parms(2)
                 If sType = "Device Control" Then
 
@@ -927,9 +927,9 @@ Public Class HSPI
     Public Function ActionFormatUI(ByVal ActInfo As HomeSeerAPI.IPlugInAPI.strTrigActInfo) As String Implements HomeSeerAPI.IPlugInAPI.ActionFormatUI
         Dim actMQTT As strAction = GetActions(ActInfo, ActInfo.DataIn)
         If Not actMQTT.ActObj Is Nothing Then
-            Dim evms As MyMqttAction = actMQTT.ActObj
-            Dim ms As String = evms.MqttMessage
-            evms = Nothing
+            Dim oAction As MyMqttAction = actMQTT.ActObj
+            Dim ms As String = oAction.MqttMessage
+            oAction = Nothing
             Dim stb As New StringBuilder
             ' Example: "home/lamp=ON" gives n = 10, topic "home/lamp" and payload "ON".
             Dim n As Integer = InStr(ms, "=")
@@ -963,7 +963,7 @@ Public Class HSPI
         'The action is serialized into a byte array and sent back to the server using the DataOut parameter
 
         Dim stmreturn As New HomeSeerAPI.IPlugInAPI.strMultiReturn
-        Dim stbActionName As String = ActInfo.UID.ToString
+        Dim sActionUID As String = ActInfo.UID.ToString
         stmreturn.sResult = ""
         ' DataOut starts as the incoming DataIn, so a post without the action field keeps the
         ' stored action unchanged.
@@ -985,7 +985,7 @@ Public Class HSPI
                     If sKey Is Nothing Then Continue For
                     If String.IsNullOrEmpty(sKey.Trim) Then Continue For
 
-                    If InStr(sKey, "MqttAction_" & stbActionName) > 0 Then
+                    If InStr(sKey, "MqttAction_" & sActionUID) > 0 Then
                         bFound = True
 
                         ' Only the first matching key is used. The whole text is stored as
@@ -1001,20 +1001,20 @@ Public Class HSPI
                     ' Create the action object and call the serialization routine
 
                     Dim ac As strAction = GetActions(stmreturn.TrigActInfo, ActInfo.DataIn)
-                    Dim eovms As MyMqttAction = ac.ActObj
+                    Dim oAction As MyMqttAction = ac.ActObj
 
                     ' Action Only properties and Trigger Actions
-                    With eovms
+                    With oAction
                         .ActionUID = ActInfo.UID
                         .ActionInfo = ActInfo
                         .MqttMessage = sPayload
                     End With
 
                     Try
-                        Add_Update_Action(eovms)
+                        Add_Update_Action(oAction)
                         ' DataOut is what the host keeps for this action. If serialization fails,
                         ' the in-memory copy in colActs has already been updated.
-                        If Not SerializeActionObject(eovms, stmreturn.DataOut) Then
+                        If Not SerializeActionObject(oAction, stmreturn.DataOut) Then
                             stmreturn.sResult = "zalreVex Error, Serialization failed. Signal Action not added."
                         End If
                     Catch ex As Exception
@@ -1097,10 +1097,10 @@ Public Class HSPI
 
 
                 Dim iPos As Integer
-                Dim eovms As MyMqttAction
-                eovms = act.ActObj
+                Dim oAction As MyMqttAction
+                oAction = act.ActObj
                 Dim sMessage As String
-                sMessage = eovms.MqttMessage
+                sMessage = oAction.MqttMessage
                 ' InStr is 1-based, so iPos is the 0-based index of "=" plus one, and
                 ' Substring(iPos) starts right after the separator.
                 iPos = InStr(sMessage, "=")   ' topic=payload
@@ -1187,7 +1187,7 @@ Public Class HSPI
                                 ElseIf sCommand = "S" Then
                                     Dim dv As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
                                     If Not dv Is Nothing Then
-                                        sIdentifier = hs.DeviceVSP_GetStatus(iRef, dv.devValue(hs), 1)   ' This is PairControlStatus
+                                        sIdentifier = hs.DeviceVSP_GetStatus(iRef, dv.devValue(hs), ePairStatusControl.Status)   ' This is PairControlStatus
                                     Else
                                         sIdentifier = ""
                                     End If
@@ -1273,11 +1273,11 @@ Public Class HSPI
             If DataIn IsNot Nothing AndAlso DataIn.Length > 20 Then
                 GetActions = ActionFromData(DataIn)
                 If GetActions.Result Then
-                    Dim LFSR4 As MyMqttAction = GetActions.ActObj
-                    If Not LFSR4 Is Nothing Then
-                        If Not LFSR4.ActionUID = 0 Then
+                    Dim oDataAction As MyMqttAction = GetActions.ActObj
+                    If Not oDataAction Is Nothing Then
+                        If Not oDataAction.ActionUID = 0 Then
                             GetActions = Nothing
-                            GetActions.ActObj = LFSR4
+                            GetActions.ActObj = oDataAction
                             GetActions.Result = True
                             Return GetActions
                         End If
@@ -1324,15 +1324,15 @@ Public Class HSPI
         End If
 
         bResult = False
-        Dim eovms As New MyMqttAction
+        Dim oAction As New MyMqttAction
         Try
-            bResult = DeSerializeActionObject(Data, eovms)
+            bResult = DeSerializeActionObject(Data, oAction)
         Catch ex As Exception
             bResult = False
         End Try
 
         If bResult Then
-            ActionFromData.ActObj = eovms
+            ActionFromData.ActObj = oAction
             ActionFromData.Result = True
             Return ActionFromData
         Else
@@ -1365,19 +1365,19 @@ Public Class HSPI
 
         Dim LookUp As String = ""
 
-        Dim eovms As MyMqttAction = Nothing
+        Dim oAction As MyMqttAction = Nothing
 
         Try
-            eovms = CType(Act, MyMqttAction)
+            oAction = CType(Act, MyMqttAction)
         Catch ex As Exception
-            eovms = Nothing
+            oAction = Nothing
         End Try
 
-        If Not eovms Is Nothing Then
+        If Not oAction Is Nothing Then
 
             ' Actions with an ActionUID below 1 are never stored.
-            If eovms.ActionUID < 1 Then Exit Sub
-            LookUp = "K" & eovms.ActionUID.ToString & "_" & eovms.ActionInfo.evRef.ToString
+            If oAction.ActionUID < 1 Then Exit Sub
+            LookUp = "K" & oAction.ActionUID.ToString & "_" & oAction.ActionInfo.evRef.ToString
             If colActs.ContainsKey(LookUp) Then
                 SyncLock colActs.SyncRoot
                     colActs.Remove(LookUp)
@@ -1385,7 +1385,7 @@ Public Class HSPI
             End If
             ' SortedList.Add throws on an existing key, which is why any old entry is removed
             ' first.
-            colActs.Add(LookUp, eovms)
+            colActs.Add(LookUp, oAction)
             Exit Sub
         End If
 
@@ -1724,17 +1724,17 @@ Public Class HSPI
 
             If TypeOf Trig Is MyTrigger1MqttReceive Then
 
-                Dim eiTrig3 As MyTrigger1MqttReceive = Nothing
+                Dim eiTrig1 As MyTrigger1MqttReceive = Nothing
                 Try
-                    eiTrig3 = CType(Trig, MyTrigger1MqttReceive)
+                    eiTrig1 = CType(Trig, MyTrigger1MqttReceive)
                 Catch ex As Exception
-                    eiTrig3 = Nothing
+                    eiTrig1 = Nothing
                 End Try
 
-                If Not eiTrig3 Is Nothing Then
+                If Not eiTrig1 Is Nothing Then
 
-                    If eiTrig3.TriggerUID < 1 Then Exit Sub
-                    LookUp = "K" & eiTrig3.TriggerUID.ToString & "_" & eiTrig3.EvRef.ToString
+                    If eiTrig1.TriggerUID < 1 Then Exit Sub
+                    LookUp = "K" & eiTrig1.TriggerUID.ToString & "_" & eiTrig1.EvRef.ToString
                     If colTrigs.ContainsKey(LookUp) Then
                         ' SortedList.Add throws ArgumentException on an existing key, so the old
                         ' entry has to be removed before the Add below.
@@ -1742,9 +1742,9 @@ Public Class HSPI
                             colTrigs.Remove(LookUp)
                         End SyncLock
                     End If
-                    colTrigs.Add(LookUp, eiTrig3)
+                    colTrigs.Add(LookUp, eiTrig1)
                     BuildTriggerList()
-                    If gDebugLog Then hsWritelog("zalreVex Debug", "ReceiveTriggerAddUpdate ID=" & eiTrig3.TriggerUID.ToString & ", Topic=" & eiTrig3.SourceAddress & ", Payload=" & eiTrig3.Payload)
+                    If gDebugLog Then hsWritelog("zalreVex Debug", "ReceiveTriggerAddUpdate ID=" & eiTrig1.TriggerUID.ToString & ", Topic=" & eiTrig1.SourceAddress & ", Payload=" & eiTrig1.Payload)
 
                 End If
 
@@ -2092,13 +2092,13 @@ Public Class HSPI
                         ' A trigger used as a condition gets no editing UI.
                         If ointTrig1.Condition Then Return ""
 
-                        Dim sb As String
-                        sb = TrigInfo.UID.ToString
+                        Dim sUID As String
+                        sUID = TrigInfo.UID.ToString
 
                         ' Topic Name Input Text Box
                         ' <input name="MqttTopic_{ #}" id="MqttTopic_{ #}"  type="text" value="{string value}">
 
-                        Dim cTxtbox As New clsJQuery.jqTextBox("MqttTopic_" & sb & sUnique, "", ointTrig1.SourceAddress, Pagename, 50, True)
+                        Dim cTxtbox As New clsJQuery.jqTextBox("MqttTopic_" & sUID & sUnique, "", ointTrig1.SourceAddress, Pagename, 50, True)
                         cTxtbox.toolTip = "enter the subscription topic which can include wildcard '#' or '+' syntax"
 
                         Dim sb1 As New StringBuilder
@@ -2106,7 +2106,7 @@ Public Class HSPI
                         sb1.Append(cTxtbox.Build())
 
                         ' Expected payload input box
-                        Dim cptxtbox As New clsJQuery.jqTextBox("MqttPayload_" & sb & sUnique, "", ointTrig1.Payload, Pagename, 20, True)
+                        Dim cptxtbox As New clsJQuery.jqTextBox("MqttPayload_" & sUID & sUnique, "", ointTrig1.Payload, Pagename, 20, True)
                         sb1.Append("&nbsp;[optional] and Payload contains")
                         cptxtbox.toolTip = "enter payload text to match or special word 'change' for any change from prior reception"
                         sb1.Append(cptxtbox.Build())
@@ -2137,13 +2137,13 @@ Public Class HSPI
                         If ointTrig2.Condition Then Return ""
 
 
-                        Dim sc3 As String
-                        sc3 = TrigInfo.UID.ToString
+                        Dim sUID As String
+                        sUID = TrigInfo.UID.ToString
                         Dim sb As New StringBuilder
 
                         ' Topic Name Input Text Box
                         ' <input name="MqttTopic_{ #}" id="MqttTopic_{ #}"  type="text" value="{string value}">
-                        Dim cTxtbox As New clsJQuery.jqTextBox("MqttTopic_" & sc3 & sUnique, "", ointTrig2.SourceAddress, Pagename, 80, True)
+                        Dim cTxtbox As New clsJQuery.jqTextBox("MqttTopic_" & sUID & sUnique, "", ointTrig2.SourceAddress, Pagename, 80, True)
 
                         Dim sTimeStamp As String = ""
                         ' A timeout of 0 is shown as an empty box.
@@ -2151,7 +2151,7 @@ Public Class HSPI
 
                         ' Field names are a prefix plus the UID plus sUnique. TriggerProcessPostUI
                         ' finds them by prefix and UID only.
-                        Dim ctxtbox2 As New clsJQuery.jqTextBox("MqttTimeout_" & sc3 & sUnique, "", sTimeStamp, Pagename, 4, True)
+                        Dim ctxtbox2 As New clsJQuery.jqTextBox("MqttTimeout_" & sUID & sUnique, "", sTimeStamp, Pagename, 4, True)
 
                         sb.Append("MQTT Topic")
                         sb.Append(cTxtbox.Build())
@@ -2184,12 +2184,12 @@ Public Class HSPI
                         If ointConn.Condition Then Return ""
 
 
-                        Dim sb As String
+                        Dim sUID As String
                         Dim sConnect As String
-                        sb = TrigInfo.UID.ToString
+                        sUID = TrigInfo.UID.ToString
                         ' The posted value "1" means connect and "0" means disconnect;
                         ' TriggerProcessPostUI reads it back the same way.
-                        Dim rConnect As New clsJQuery.jqRadioButton("MqttConnect_" & sb & sUnique, Pagename, True)
+                        Dim rConnect As New clsJQuery.jqRadioButton("MqttConnect_" & sUID & sUnique, Pagename, True)
                         If ointConn.Connected Then
                             sConnect = "1"
                         Else
@@ -2229,7 +2229,7 @@ Public Class HSPI
         Get
             Dim ts As strTrigger
             Dim evrec1 As MyTrigger1MqttReceive
-            Dim evime2 As MyTrigger2MqttTimeout
+            Dim evtim2 As MyTrigger2MqttTimeout
 
             ts = GetTrigs(TrigInfo, TrigInfo.DataIn)
 
@@ -2240,11 +2240,11 @@ Public Class HSPI
                 ' A receive trigger needs a topic; the payload is optional.
                 Return (Not evrec1.SourceAddress = "")
             ElseIf ts.WhichTrigger = eTriggerType.TwoTimeout Then
-                evime2 = CType(ts.TrigObj, MyTrigger2MqttTimeout)
+                evtim2 = CType(ts.TrigObj, MyTrigger2MqttTimeout)
 
                 ' A timeout trigger needs both a topic and a timeout above 0; a connect trigger is
                 ' always configured.
-                Return ((Not evime2.SourceAddress = "") And evime2.Timeout > 0)
+                Return ((Not evtim2.SourceAddress = "") And evtim2.Timeout > 0)
 
             ElseIf ts.WhichTrigger = eTriggerType.ThreeConnect Then
 
@@ -2342,7 +2342,7 @@ Public Class HSPI
             Try
                 Dim sKey As String
 
-                Dim bEventDetectedTimer As Boolean = False
+                Dim bEventDetectedTopic As Boolean = False
                 Dim bEventDetectedConnect As Boolean = False
                 Dim bEventDetectedTimeout As Boolean = False
 
@@ -2363,7 +2363,7 @@ Public Class HSPI
 
                     'sKey = MqttTopic_{ #}
                     If InStr(sKey, "MqttTopic_" & stin) > 0 Then
-                        bEventDetectedTimer = True
+                        bEventDetectedTopic = True
                         sTopic = PostData(sKey)
                     End If
                     If InStr(sKey, "MqttTimeout_" & stin) > 0 Then
@@ -2383,7 +2383,7 @@ Public Class HSPI
 
                 ' Nothing is updated unless a topic field or connect field was posted; a payload
                 ' or timeout field alone changes nothing.
-                If bEventDetectedTimer OrElse bEventDetectedConnect Then
+                If bEventDetectedTopic OrElse bEventDetectedConnect Then
 
                     ' all of these routines do the add/update with the object updated thru reference from the serialized object
                     Dim ok1 As Boolean
@@ -2429,9 +2429,9 @@ Public Class HSPI
 
                         ' Any kind other than connect or receive is handled as a timeout trigger
                         ' here.
-                        Dim evrec2 As MyTrigger2MqttTimeout
-                        evrec2 = CType(TrigRes.TrigObj, MyTrigger2MqttTimeout)
-                        With evrec2
+                        Dim evtim2 As MyTrigger2MqttTimeout
+                        evtim2 = CType(TrigRes.TrigObj, MyTrigger2MqttTimeout)
+                        With evtim2
                             .TriggerUID = TrigInfo.UID
                             .TrigInfo = TrigInfo
                             ' Saving a timeout trigger resets LastReceievedDate to now.
@@ -2450,11 +2450,11 @@ Public Class HSPI
                         End With
 
                         Try
-                            Add_Update_Trigger(evrec2)
+                            Add_Update_Trigger(evtim2)
                             ' A new or changed timeout starts its countdown now, not only at the next start.
-                            If Not MqttTimeoutTimerDictionary.ContainsKey(evrec2.TriggerUID) Then MqttTimeoutTimerDictionary.Add(evrec2.TriggerUID, New MqttTimeoutTimer With {.UID = evrec2.TriggerUID})
-                            If evrec2.Timeout > 0 Then MqttTimeoutTimerDictionary(evrec2.TriggerUID).Start(evrec2.Timeout)
-                            ok1 = SerializeTimeoutTrigger(evrec2, stmreturn.DataOut)
+                            If Not MqttTimeoutTimerDictionary.ContainsKey(evtim2.TriggerUID) Then MqttTimeoutTimerDictionary.Add(evtim2.TriggerUID, New MqttTimeoutTimer With {.UID = evtim2.TriggerUID})
+                            If evtim2.Timeout > 0 Then MqttTimeoutTimerDictionary(evtim2.TriggerUID).Start(evtim2.Timeout)
+                            ok1 = SerializeTimeoutTrigger(evtim2, stmreturn.DataOut)
                             If Not ok1 Then stmreturn.sResult = "zalreVex Error, Serialization failed. Signal Trigger not added."
                         Catch ex As Exception
                             hsWritelog("zalreVex", "TriggerPostUI(2) " & ex.Message)
@@ -2513,17 +2513,17 @@ Public Class HSPI
                         Add_Update_Trigger(trg2)
                         Dim uid As Integer = trig.UID
                         ' There is one timer per timeout-trigger UID. A UID already in
-                        ' MQTTTimeoutTimerDictionary keeps its existing timer, and UID 0 gets
+                        ' MqttTimeoutTimerDictionary keeps its existing timer, and UID 0 gets
                         ' none.
                         If Not uid = 0 AndAlso
-                            Not MQTTTimeoutTimerDictionary.ContainsKey(uid) Then
+                            Not MqttTimeoutTimerDictionary.ContainsKey(uid) Then
 
-                            Dim mtt As New MQTTTimeoutTimer
+                            Dim mtt As New MqttTimeoutTimer
                             mtt.UID = uid
-                            MQTTTimeoutTimerDictionary.Add(uid, mtt)
+                            MqttTimeoutTimerDictionary.Add(uid, mtt)
                             ' Timeout is the number entered in the trigger UI, which labels it as
                             ' minutes.
-                            MQTTTimeoutTimerDictionary(uid).Start(trg2.Timeout)
+                            MqttTimeoutTimerDictionary(uid).Start(trg2.Timeout)
                         End If
 
                     ElseIf trig.WhichTrigger = eTriggerType.ThreeConnect Then
