@@ -1,6 +1,6 @@
 Imports HomeSeerAPI
 Imports System.Media
-Imports M2Mqtt
+Imports uPLibrary.Networking.M2Mqtt
 Imports System.Web.Script.Serialization
 Imports System.Web
 Imports System.IO.Ports

@@ -4,7 +4,6 @@ Imports System.Web
 Imports uPLibrary.Networking.M2Mqtt
 Imports uPLibrary.Networking.M2Mqtt.Messages
 Imports System.Xml.Serialization
-Imports GALRIRIA.MqttUtility
 Imports System.Reflection
 Imports System.Collections.Concurrent
 
