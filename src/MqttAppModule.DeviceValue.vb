@@ -515,9 +515,9 @@ Partial Module MqttAppModule
 
         SegmentDictionary_Busy += 1
 
-        ' Up to MAX_SCANNERS + 1 attempts. Each attempt starts from empty lists, so a pass that
+        ' Up to 11 attempts. Each attempt starts from empty lists, so a pass that
         ' throws while enumerating never leaves partial results behind.
-        For iRetry As Integer = 0 To MqttAppModule.MAX_SCANNERS
+        For iRetry As Integer = 0 To 10
 
             Try
 
@@ -626,7 +626,7 @@ Partial Module MqttAppModule
 
             HistoryDictionary_Busy += 1
 
-            For retry As Integer = 0 To MAX_SCANNERS
+            For retry As Integer = 0 To 10
 
                 Try
                     Dim lFailed = False
@@ -643,7 +643,7 @@ Partial Module MqttAppModule
 
                         ' lFailed stays set once any inner attempt throws, so the outer loop
                         ' rebuilds from empty lists even if a later inner attempt succeeds.
-                        For seg1 = 0 To MqttAppModule.MAX_SCANNERS
+                        For iTry = 0 To 10
 
                             Try
                                 For Each sKey As String In MQTTReceiveDictionary.Keys
@@ -675,7 +675,7 @@ Partial Module MqttAppModule
                             MQTTSendDictionary_Busy += 1
 
 
-                            For seg1 As Integer = 0 To MqttAppModule.MAX_SCANNERS
+                            For iTry As Integer = 0 To 10
 
                                 Try
                                     For Each oMQTT As MqttReport In MQTTSendDictionary.Values

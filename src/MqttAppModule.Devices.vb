@@ -373,7 +373,7 @@ Partial Module MqttAppModule
             End Try
             If Not bRedo Then Exit Do
             iLoopCount = iLoopCount + 1
-        Loop Until iLoopCount > MAX_SCANNERS
+        Loop Until iLoopCount > 10
         DeviceFilterDictionary_Busy = DeviceFilterDictionary_Busy - 1
         If DeviceFilterDictionary_Busy < 0 Then DeviceFilterDictionary_Busy = 0
     End Sub

@@ -45,8 +45,8 @@ Partial Module MqttAppModule
         If IsNumeric(s) Then
             gReceiveQueueInterval = s
         End If
-        ' The interval never ends below MAX_SCANNERS (10).
-        If gReceiveQueueInterval < MAX_SCANNERS Then gReceiveQueueInterval = MAX_SCANNERS
+        ' The interval never ends below 10.
+        If gReceiveQueueInterval < 10 Then gReceiveQueueInterval = 10
     End Sub
 
     ''' <summary>

@@ -252,8 +252,8 @@ Partial Module MqttAppModule
     End Function
     ''' <summary>
     ''' The enumerators throw if a dictionary changes during the scan. Any failure restarts the
-    ''' whole build with fresh sets. With iScan starting at 0 and MAX_SCANNERS at 10, there are at
-    ''' most 11 attempts.
+    ''' whole build with fresh sets. With iScan starting at 0 and retrying while it is at most 10,
+    ''' there are at most 11 attempts.
     ''' </summary>
     Public Sub BuildChartList()
         Dim iScan As Integer = 0
@@ -351,7 +351,7 @@ GETOUT2:
 
         If bFail Then
             iScan += 1
-            If iScan <= MAX_SCANNERS Then GoTo TryAgain
+            If iScan <= 10 Then GoTo TryAgain
 
         End If
     End Sub

@@ -317,9 +317,9 @@ Partial Module MqttAppModule
             MQTTReceiveDictionary_Busy += 1
             Dim iTries As Integer = 0
             Dim iTopicCount As Integer
-            ' If enumeration throws, the list is rebuilt from scratch, up to MAX_SCANNERS + 1
-            ' attempts, sleeping MAX_SCANNERS ms between tries.
-            While iTries <= MAX_SCANNERS
+            ' If enumeration throws, the list is rebuilt from scratch, up to 11 attempts,
+            ' sleeping 10 ms between tries.
+            While iTries <= 10
                 ReDim arrTopic(0)
                 ReDim iqos(0)
                 Dim bRestartScan As Boolean = True
@@ -353,7 +353,7 @@ Partial Module MqttAppModule
                 Catch ex As Exception
                     hsWritelog(PLUGIN_DEBUG, "MQTTSubscribe Try " & iTries.ToString & " " & ex.Message)
                 End Try
-                Thread.Sleep(MAX_SCANNERS)
+                Thread.Sleep(10)
                 iTries += 1
             End While
             MQTTReceiveDictionary_Busy -= 1
