@@ -560,7 +560,7 @@ Module Database
     Public Function ReadTransform(ByVal sSource As String) As Transform
         Dim sSQL As String = "SELECT * FROM tblTransform WHERE Source='" & Replace(Replace(sSource, Quote, "^1"), """", "^2") & "'"
         Dim Transform As Transform
-        Transform.AccumReset = 2
+        Transform.AccumReset = AccumTypes.ResetDelta
         Transform.AccumDevice = -1
         Transform.AccumMidnight = 0
         Transform.RateDevice = -1
@@ -580,10 +580,10 @@ Module Database
                         Transform.AccumDevice = IntegerNotNull(rsTransform, "AccumDevice")
                         Transform.AccumReset = IntegerNotNull(rsTransform, "AccumReset")
                         If Transform.AccumReset < 0 Then
-                            Transform.AccumReset = 2
+                            Transform.AccumReset = AccumTypes.ResetDelta
                         End If
                         Transform.AccumMidnight = DoubleNotNull(rsTransform, "AccumMidnight")
-                        If Transform.AccumReset <> 0 Then
+                        If Transform.AccumReset <> AccumTypes.NoReset Then
                             If Not (AccumResetList.Contains(sSource)) Then
                                 AccumResetList.Add(sSource)
                             End If
@@ -1596,7 +1596,7 @@ Module Database
                                 If Not (MQTTSendTopicList.Contains(.Topic)) Then MQTTSendTopicList.Add(.Topic)
                                 .QOS = ByteNotNull(rs, "QOS")
                                 .Retain = BooleanNotNull(rs, "RetainFlag")
-                                .PluginDevice = 0
+                                .PluginDevice = RecordType.NonPlugin
                                 If .Express AndAlso Not (ExpressDictionary.ContainsKey(.Source)) Then
                                     ExpressDictionary.Add(.Source, {.Ref, .PluginDevice})
                                 End If
@@ -1670,7 +1670,7 @@ Module Database
                                     End If
                                     .QOS = ByteNotNull(rs, "QOS")
                                     .Retain = BooleanNotNull(rs, "RetainFlag")
-                                    .PluginDevice = 0
+                                    .PluginDevice = RecordType.NonPlugin
                                     .LastDate = CDate(StringNotNull(rs, "LastDate"))
                                     If gDebugLog Then
                                         'Write out the payload

@@ -234,7 +234,7 @@ Public Class ExpressProcessMessage
                         sValueMapped = sValue
                     End If
 
-                    If iPluginDevice = 0 Then
+                    If iPluginDevice = RecordType.NonPlugin Then
                         bStatus = CAPIControl(iRef, sValueMapped, InternationalDecimal(sValueMapped))(0)
                         If Not bStatus Then hsCommon.hsWritelog("zalreVex", "Unable to find CAPI control " & sValueMapped & " for device " & iRef.ToString)
                     ElseIf .StatusType = MqttAppModule.StatusTypes.Number Then

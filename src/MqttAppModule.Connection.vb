@@ -172,7 +172,7 @@ Partial Module MqttAppModule
                         If bFirstPass = True Then
                             hsCommon.hsWritelog(PLUGIN_DEBUG, "MQTT Thread Not Connected Yet")
                         End If
-                        If gUpdateStatistics = True Then hs.SetDeviceValueByRef(gStatusRef(0), 0, True)
+                        If gUpdateStatistics = True Then hs.SetDeviceValueByRef(gStatusRef(Statistics.BrokerStatus), 0, True)
 
                         Dim bSSL As Boolean = False
                         Dim cACert As X509Certificate2 = Nothing
@@ -299,7 +299,7 @@ Partial Module MqttAppModule
                                     oMQTTClient = Nothing
                                 Else
                                     gOnlineTime = Now
-                                    If gCreateStatusDevices = True Then hs.SetDeviceValueByRef(gStatusRef(0), 1, True)
+                                    If gCreateStatusDevices = True Then hs.SetDeviceValueByRef(gStatusRef(Statistics.BrokerStatus), 1, True)
 
                                     'Connected OK
                                     Dim sTopic As String = gThisComputer & "/zalreVex/LWT"
@@ -336,9 +336,9 @@ Partial Module MqttAppModule
                     gReceiveAcceptedCountToday = 0
 
                     If gUpdateStatistics = True Then
-                        hs.SetDeviceValueByRef(gStatusRef(2), 0, True)
-                        hs.SetDeviceValueByRef(gStatusRef(4), 0, True)
-                        hs.SetDeviceValueByRef(gStatusRef(6), 0, True)
+                        hs.SetDeviceValueByRef(gStatusRef(Statistics.PublishCountToday), 0, True)
+                        hs.SetDeviceValueByRef(gStatusRef(Statistics.ReceiveAcceptedCountToday), 0, True)
+                        hs.SetDeviceValueByRef(gStatusRef(Statistics.ReceiveNotAcceptedCountToday), 0, True)
                     End If
 
                     'Prune history
@@ -354,7 +354,7 @@ Partial Module MqttAppModule
                             Dim oMQTTReceive As MqttReport = MQTTReceiveDictionary.Item(sDevCode)
                             Dim oTransform As Transform = oMQTTReceive.Transform
                             iAccumDevRef = oTransform.AccumDevice
-                            If oTransform.AccumReset = 2 Then
+                            If oTransform.AccumReset = AccumTypes.ResetDelta Then
                                 Dim oDev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iAccumDevRef)
                                 If oDev IsNot Nothing Then
                                     ' The accumulator holds the reading less the last midnight
@@ -398,9 +398,9 @@ Partial Module MqttAppModule
                 If bConnected = True AndAlso (oMQTTClient Is Nothing OrElse oMQTTClient.IsConnected = False) Then
                     'Now Disconnected but used to be Connected.  Update the status
                     If gUpdateStatistics = True Then
-                        hs.SetDeviceValueByRef(gStatusRef(0), 0, True)
-                        hs.SetDeviceValueByRef(gStatusRef(16), gAverageReceiveMilliseconds, True)
-                        hs.SetDeviceValueByRef(gStatusRef(17), gAverageReceiveInterval, True)
+                        hs.SetDeviceValueByRef(gStatusRef(Statistics.BrokerStatus), 0, True)
+                        hs.SetDeviceValueByRef(gStatusRef(Statistics.AverageReceiveTime), gAverageReceiveMilliseconds, True)
+                        hs.SetDeviceValueByRef(gStatusRef(Statistics.AverageReceiveInterval), gAverageReceiveInterval, True)
                     End If
                     'RaiseConnectionEvent
                     RaiseConnectionEvent(False)
@@ -435,7 +435,7 @@ Partial Module MqttAppModule
 
             Loop
             ' Reached only after gShutdown ends the loop, leaving the status device at offline.
-            If gUpdateStatistics = True Then hs.SetDeviceValueByRef(gStatusRef(0), 0, True)
+            If gUpdateStatistics = True Then hs.SetDeviceValueByRef(gStatusRef(Statistics.BrokerStatus), 0, True)
         Catch ex As Exception
             hsCommon.hsWritelogEx(PLUGIN_NAME, "StartMQTTThread", ex.Message)
         End Try

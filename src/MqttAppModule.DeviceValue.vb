@@ -143,9 +143,9 @@ Partial Module MqttAppModule
                                             ' second. For example, 100 to 160 over 30 s is 2,
                                             ' which becomes 120 or 7200.
                                             Select Case oTransform.RateInterval
-                                                Case 1
+                                                Case RateIntervals.PerMinute
                                                     RateAmount *= 60
-                                                Case 2
+                                                Case RateIntervals.PerHour
                                                     RateAmount *= (60 * 60)
 
                                             End Select
@@ -178,7 +178,7 @@ Partial Module MqttAppModule
                                     ' Reset mode 2 treats the payload as a running meter total:
                                     ' reading 1520 with AccumMidnight 1500 stores 20. Every other
                                     ' mode adds each reading to the accumulator's current value.
-                                    If oTransform.AccumReset = 2 Then
+                                    If oTransform.AccumReset = AccumTypes.ResetDelta Then
                                         dAccumValue = nValue - oTransform.AccumMidnight
                                         hs.SetDeviceValueByRef(iAccumRef, dAccumValue, True)
 

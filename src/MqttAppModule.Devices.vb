@@ -465,7 +465,7 @@ Partial Module MqttAppModule
                                                             oMqttReport = MQTTReceiveDictionary(sNewSource)
                                                         End If
                                                         With oMqttReport
-                                                            .PluginDevice = 2
+                                                            .PluginDevice = RecordType.Parent
                                                             .Ref = iRef
                                                             .Source = sNewSource
                                                             .Accept = True

@@ -273,7 +273,7 @@ TryAgain:
                     ' And binds tighter than Or here, so an entry is skipped when it is
                     ' non-accepted while gIncludeNonAccepted is off, or whenever StatusType is 3.
                     ' TextType sets StatusType 3, so text devices are never charted.
-                    If Not gIncludeNonAccepted AndAlso Not .Accept OrElse .StatusType = 3 Then
+                    If Not gIncludeNonAccepted AndAlso Not .Accept OrElse .StatusType = StatusTypes.Text Then
                         GoTo GETOUT1
                     End If
                     ' This reads as: subscribe history, or checked history on an entry flagged
@@ -439,7 +439,7 @@ End Sub
             oMyControlType = Nothing
         End If
         ' StatusType 3 marks a text device, which BuildChartList excludes from charting.
-        oMQTT.StatusType = 3
+        oMQTT.StatusType = StatusTypes.Text
     End Sub
     Public Sub NumberType(iRef As Integer, bControlable As Boolean, oMQTT As MqttReport)
         Dim oMyStatusControl As ePairStatusControl
@@ -479,6 +479,6 @@ End Sub
         oVSPair = Nothing
         oMyControlType = Nothing
         ' StatusType 2 marks a number device.
-        oMQTT.StatusType = 2
+        oMQTT.StatusType = StatusTypes.Number
     End Sub
 End Module
