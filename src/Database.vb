@@ -147,7 +147,7 @@ Module Database
                                     If arrField(b) = "StatusType" Then
                                         sValue = "0"
                                     ElseIf arrField(b) = "MISC" Then
-                                        sValue = 262160
+                                        sValue = DEFAULTMISC
                                     Else
                                         If IsDBNull(rs(arrField(b))) Then
                                             sValue = "0"
@@ -1474,7 +1474,7 @@ Module Database
                                             sDevice = sSource.Substring(0, I2 - 1)
                                         End If
                                         .PluginDevice = IntegerNotNull(rs, "PluginDevice")
-                                        .Misc = IntegerNotNull(rs, "MISC", 262160)
+                                        .Misc = IntegerNotNull(rs, "MISC", DEFAULTMISC)
                                         .StatusType = IntegerNotNull(rs, "StatusType")
                                         If .Ref <> -1 Then
                                             If bDoOnlyAccepted Then
@@ -1605,7 +1605,7 @@ Module Database
                             Dim iCount As Integer = 0
                             If MQTTSendDictionary_Busy > 0 Then
                                 hsCommon.hsWritelog("zalreVex Debug", "GetMQTTSend Wait")
-                                Do While MQTTSendDictionary_Busy > 0 AndAlso iCount < 100
+                                Do While MQTTSendDictionary_Busy > 0 AndAlso iCount < SYNCTIMEOUT
                                     iCount += 1
                                     System.Threading.Thread.Sleep(10)
                                 Loop
@@ -1716,7 +1716,7 @@ Module Database
                     Dim iCount As Integer = 0
                     If MQTTSendDictionary_Busy > 0 Then
                         hsCommon.hsWritelog("zalreVex Debug", "AddToMQTTSend Wait")
-                        Do While MQTTSendDictionary_Busy > 0 AndAlso iCount < 100
+                        Do While MQTTSendDictionary_Busy > 0 AndAlso iCount < SYNCTIMEOUT
                             iCount += 1
                             System.Threading.Thread.Sleep(10)
                         Loop

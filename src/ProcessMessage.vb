@@ -415,7 +415,7 @@ Public Class ProcessMessage
                     If MQTTReceiveDictionary_Busy > 0 Then
                         bReceiveConflict = True
                         hsCommon.hsWritelog("zalreVex Debug", "ProcessMessage Wait")
-                        While MQTTReceiveDictionary_Busy > 0 AndAlso iRetry < 100
+                        While MQTTReceiveDictionary_Busy > 0 AndAlso iRetry < SYNCTIMEOUT
                             iRetry += 1
                             System.Threading.Thread.Sleep(10)
                         End While

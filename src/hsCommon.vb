@@ -154,7 +154,7 @@ Module hsCommon
                     BuildTriggerList()
                     hsWritelogFile("zalreVex Debug", "Trigger Ready")
                     ' This clears 11 slots, indexes 0 to 10.
-                    For index = 0 To 10
+                    For index = 0 To MAX_SCANNERS
                         arrBLEScannerLWT(index) = ""
                     Next
                 End If
