@@ -634,13 +634,11 @@ Module Database
 
     Public Function ExecuteCommand(ByVal sCommand As String) As Integer
         Try
-            Dim ico As Integer
             Using MyConnection As New SqliteConnection
                 MyConnection.ConnectionString = sConnectionString
                 MyConnection.Open()
                 Using MyCommand As New SqliteCommand(sCommand, MyConnection)
-                    ico = MyCommand.ExecuteNonQuery
-                    Return ico
+                    Return MyCommand.ExecuteNonQuery
                 End Using
             End Using
         Catch e As Exception
@@ -651,13 +649,11 @@ Module Database
 
     Private Function HistoryExecuteCommand(ByVal sCommand As String) As Integer
         Try
-            Dim ico As Integer
             Using MyConnection As New SqliteConnection
                 MyConnection.ConnectionString = sConnectionStringHistory
                 MyConnection.Open()
                 Using MyCommand As New SqliteCommand(sCommand, MyConnection)
-                    ico = MyCommand.ExecuteNonQuery
-                    Return ico
+                    Return MyCommand.ExecuteNonQuery
                 End Using
             End Using
         Catch e As Exception
@@ -815,14 +811,12 @@ Module Database
     End Function
 
     Private Function ExecuteScalar(ByVal sCommand As String) As Object
-        Dim obj As Object
         Try
             Using MyConnection As New SqliteConnection
                 MyConnection.ConnectionString = sConnectionString
                 MyConnection.Open()
                 Using MyCommand As New SqliteCommand(sCommand, MyConnection)
-                    obj = MyCommand.ExecuteScalar
-                    Return obj
+                    Return MyCommand.ExecuteScalar
                 End Using
             End Using
         Catch e As Exception
@@ -832,14 +826,12 @@ Module Database
     End Function
 
     Private Function HistoryExecuteScalar(ByVal sCommand As String) As Object
-        Dim obj As Object
         Try
             Using MyConnection As New SqliteConnection
                 MyConnection.ConnectionString = sConnectionStringHistory
                 MyConnection.Open()
                 Using MyCommand As New SqliteCommand(sCommand, MyConnection)
-                    obj = MyCommand.ExecuteScalar
-                    Return obj
+                    Return MyCommand.ExecuteScalar
                 End Using
             End Using
         Catch e As Exception
@@ -1457,7 +1449,7 @@ Module Database
                         Dim arrVGP() As VGPItem
                         While rs.Read
                             iPluginDevice = IntegerNotNull(rs, "PluginDevice")
-                            sSource = Replace(Replace(StringNotNull(rs, "Source").ToString, "^1", "'"), "^2", """")
+                            sSource = Replace(Replace(StringNotNull(rs, "Source"), "^1", "'"), "^2", """")
                             iRef = IntegerNotNull(rs, "Ref")
                             If gDebugLog Then hsCommon.hsWritelog("zalreVex Debug", "PopulateReceiveDict " & sSource & ", PluginDevice=" & iPluginDevice.ToString & ", Ref=" & iRef)
                             If sSource <> "" Then

@@ -19,7 +19,6 @@ Public Class ExpressProcessMessage
 
         Dim sValue As String
         Dim sTopic As String
-        Dim arrTopic() As String
         ' The payload is decoded as UTF-8 and trimmed. A blank payload returns here, so it updates
         ' no device and runs no script or trigger.
         sValue = System.Text.Encoding.UTF8.GetString(oEventArg.Message).Trim
@@ -31,7 +30,6 @@ Public Class ExpressProcessMessage
         iRef = arrI(0)
         iPluginDevice = arrI(1)
         sTopic = oEventArg.Topic
-        arrTopic = Split(sTopic, "/")
         ' The topic goes in as a one-element array. Each parse level adds one key, and the parts
         ' are joined with ":".
         ParseExpressJSON(New String() {sTopic}, sValue)

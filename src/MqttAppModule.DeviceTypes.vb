@@ -47,9 +47,7 @@ Partial Module MqttAppModule
             CAPIControlType = HomeSeerAPI.Enums.CAPIControlType.Not_Specified
             ePairStatusControl = HomeSeerAPI.ePairStatusControl.Status
         End If
-        Dim names = Nothing
         Dim graphicDir = "images/HomeSeer/status/"
-        Dim graphicDirOtherDir = True
         Dim key = ""
         Dim bHasGraphic = False
         Dim grepairs As String()
@@ -220,8 +218,7 @@ Partial Module MqttAppModule
     ''' casing of both words.
     ''' </summary>
     Public Function GetPairs(sPayload As String) As String()
-        Dim Payload As String = sPayload
-        Select Case Payload
+        Select Case sPayload
             Case "OPEN", "CLOSED"
                 Return {"CLOSED", "OPEN"}
             Case "ON", "OFF"

@@ -24,7 +24,6 @@ Partial Module MqttAppModule
 
             Dim bDeviceChanged As Boolean = False
 
-            Dim EvaluatedCAPI As String = UCase(sValue)
             Dim DeviceAccessed As Boolean = False
             Dim ValueChanged As Boolean = True
 
@@ -136,7 +135,7 @@ Partial Module MqttAppModule
 
                                             Dim dRateSource As Double = gRateDev.devValue(Nothing)
 
-                                            Dim RateSensitivity = CDbl(oTransform.RateSensitivity)
+                                            Dim RateSensitivity = oTransform.RateSensitivity
 
                                             ' The rate is per second. Interval 1 multiplies by 60
                                             ' and interval 2 by 3600; any other value keeps it per

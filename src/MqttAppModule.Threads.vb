@@ -61,7 +61,7 @@ Partial Module MqttAppModule
                                 If Not aSuccess(0) Then
                                     hsWritelog(PLUGIN_NAME, "Unable to find CAPI control " & sMessage & " for device " & iCntrlRef.ToString)
                                 End If
-                                If gExpressType AndAlso "MQTT" IsNot Nothing AndAlso oExpressReport IsNot Nothing Then
+                                If gExpressType AndAlso oExpressReport IsNot Nothing Then
                                     oExpressReport.Payload = sMessage
                                     oExpressReport.LastDate = Now
                                 End If

@@ -41,7 +41,6 @@ Public Class ProcessMessage
             hs.SetDeviceString(gStatusRef(Statistics.LastReceiveTime), Now.ToString("yyyy-MM-dd HH:mm:ss"), True)
         End If
         Try
-            Dim sSplitChar() As String = Split(sTopic, "/")
             ' A one-element path, so ParseJSON can append each field name. Topic "a/b" with
             ' {"t":5} becomes key "a/b:t".
             Dim sTopicSplit() As String = {sTopic}
@@ -449,7 +448,6 @@ Public Class ProcessMessage
     ''' </summary>
     Private Function XY_RGB(ByVal x As Double, ByVal y As Double, ByVal nBrightness As Double) As String
         Dim p72 As Double = 1.0 / 2.4
-        Dim zRemain As Double = 1.0F - x - y
         ' Brightness becomes Y, and X and Z are scaled by Y / y. The later × 0.01 makes brightness
         ' 100 into Y = 1.0.
         Dim dY As Double = nBrightness
@@ -480,38 +478,34 @@ Public Class ProcessMessage
         Else
             b = (12.92 * b)
         End If
-        Dim R1 As Double = r
-        Dim G1 As Double = g
-        Dim B1 As Double = b
         Dim strHexR As String
         Dim strHexG As String
         Dim strHexB As String
         ' Each channel is clamped to 0..1, then scaled to two hex digits: 0.2 × 255 = 51 gives
         ' "33".
-        If R1 >= 1.0F Then
+        If r >= 1.0F Then
             strHexR = "FF"
-        ElseIf R1 <= 0.0F Then
+        ElseIf r <= 0.0F Then
             strHexR = "00"
         Else
-            strHexR = Right("0" & Hex(CInt(R1 * 255)), 2)
+            strHexR = Right("0" & Hex(CInt(r * 255)), 2)
         End If
-        If G1 >= 1.0F Then
+        If g >= 1.0F Then
             strHexG = "FF"
-        ElseIf G1 <= 0.0F Then
+        ElseIf g <= 0.0F Then
             strHexG = "00"
         Else
-            strHexG = Right("0" & Hex(CInt(G1 * 255)), 2)
+            strHexG = Right("0" & Hex(CInt(g * 255)), 2)
         End If
-        If B1 >= 1.0F Then
+        If b >= 1.0F Then
             strHexB = "FF"
-        ElseIf B1 <= 0.0F Then
+        ElseIf b <= 0.0F Then
             strHexB = "00"
         Else
-            strHexB = Right("0" & Hex(CInt(B1 * 255)), 2)
+            strHexB = Right("0" & Hex(CInt(b * 255)), 2)
         End If
 
-        Dim hexString As String = strHexR & strHexG & strHexB
-        Return hexString
+        Return strHexR & strHexG & strHexB
     End Function
 
 End Class

@@ -299,10 +299,8 @@ Module hsCommon
     End Function
 
     Public Function hsQueryString(ByRef oRequest As Object, ByRef sKey As String) As String
-        Dim sString As String
         Try
-            sString = oRequest.QueryString.item(sKey)
-            Return sString
+            Return oRequest.QueryString.item(sKey)
         Catch
             Return ""
         End Try
