@@ -15,7 +15,7 @@ Public Class ExpressProcessMessage
 
     Dim iUnique() As Integer = {2, 2, 2, 2, 2, 2, 2, 2, 2, 2}
     Dim iRef As Integer
-    Public Sub New(ByVal oEventArg As MqttMsgPublishEventArgs, ByVal arrI() As Integer)
+    Public Sub New(ByVal oEventArg As MqttMsgPublishEventArgs, ByVal arrAddresses() As Integer)
 
         Dim sValue As String
         Dim sTopic As String
@@ -25,10 +25,10 @@ Public Class ExpressProcessMessage
 
         If sValue = "" Then Return
 
-        ' arrI must hold at least two items: the device ref first, then the plug-in device flag. A
-        ' plug-in device flag of 0 makes ProcessExpressMessage use CAPI control.
-        iRef = arrI(0)
-        iPluginDevice = arrI(1)
+        ' arrAddresses must hold at least two items: the device ref first, then the plug-in device
+        ' flag. A plug-in device flag of 0 makes ProcessExpressMessage use CAPI control.
+        iRef = arrAddresses(0)
+        iPluginDevice = arrAddresses(1)
         sTopic = oEventArg.Topic
         ' The topic goes in as a one-element array. Each parse level adds one key, and the parts
         ' are joined with ":".
@@ -57,12 +57,12 @@ Public Class ExpressProcessMessage
         'The string should have key/value pairs with the value being a string or a number starting with $
         'Similar to the GUI string for Denon and possibly Pioneer Amplifiers but with two " combinations (key value pairs) on a single line.
         Dim iNext As Integer
-        Dim [iF] As Integer
+        Dim iStartOfValue As Integer
         Dim iStart As Integer
         Dim iStart2 As Integer
-        Dim iL As Integer
+        Dim iArraySize As Integer
         ' As a 1-based InStr start, 2 skips the opening "{".
-        Dim iArr As Integer = 2
+        Dim iStartPointer As Integer = 2
         Dim sKey As String
         Dim sTempValue As String
         Dim sValue As String
@@ -74,10 +74,10 @@ Public Class ExpressProcessMessage
         Dim sJSONArray As String
         Dim iCnt As Integer
         'subscription with wildcard(s), topic in format : <topic>/leaf name
-        iL = arrTopic.Length
+        iArraySize = arrTopic.Length
         ' ReDim Preserve gives this call its own array one element longer, so the caller's topic
         ' parts are unchanged. Each recursion level adds one more key slot.
-        ReDim Preserve arrTopic(iL) 'increase the array size by one to make room for topic 
+        ReDim Preserve arrTopic(iArraySize) 'increase the array size by one to make room for topic 
 
         sValue = sValueIn.Trim
         bJSONArray = False
@@ -86,11 +86,11 @@ Public Class ExpressProcessMessage
         Try
             While True
                 'Key search starting at current start position to first colon
-                If iArr >= sValue.Length Then Exit While
+                If iStartPointer >= sValue.Length Then Exit While
                 ' Set only after an object value. A "{" here is the next array element, keyed by a
                 ' two-digit counter. The first such element is "02", and 12 gives "12".
-                If bJSONArray AndAlso sValue.Substring(iArr, 1) = "{" Then
-                    [iF] = iArr
+                If bJSONArray AndAlso sValue.Substring(iStartPointer, 1) = "{" Then
+                    iStartOfValue = iStartPointer
                     iCnt = iCnt + 1
                     If iCnt < 10 Then
                         sKey = "0" & iCnt.ToString
@@ -99,43 +99,43 @@ Public Class ExpressProcessMessage
                     End If
                     bJSONArray = False
                 Else
-                    ' InStr is 1-based, so [iF] used as a 0-based Substring index points at the
-                    ' character just after the colon.
-                    [iF] = InStr(iArr, sValue, ":") '   find the next colon which denotes the end of the key
-                    If [iF] = 0 Then Exit While
-                    iStart = InStr(iArr, sValue, """")  ' Find the start of the key
+                    ' InStr is 1-based, so iStartOfValue used as a 0-based Substring index points at
+                    ' the character just after the colon.
+                    iStartOfValue = InStr(iStartPointer, sValue, ":") '   find the next colon which denotes the end of the key
+                    If iStartOfValue = 0 Then Exit While
+                    iStart = InStr(iStartPointer, sValue, """")  ' Find the start of the key
                     If iStart = 0 Then Exit While
-                    If [iF] < iStart Then Exit While
+                    If iStartOfValue < iStart Then Exit While
                     'Save parent key value.  If array send the parent topic, then the json array string
-                    sKey = Replace(sValue.Substring(iStart - 1, [iF] - iStart), """", "").Trim
-                    ' "[{" marks an array of objects. Stepping [iF] by one makes the value start
-                    ' at "{", and iEndBracket keeps the 1-based position of "[".
-                    If sValue.Length > [iF] + 1 AndAlso sValue.Substring([iF], 2) = "[{" Then
+                    sKey = Replace(sValue.Substring(iStart - 1, iStartOfValue - iStart), """", "").Trim
+                    ' "[{" marks an array of objects. Stepping iStartOfValue by one makes the value
+                    ' start at "{", and iEndBracket keeps the 1-based position of "[".
+                    If sValue.Length > iStartOfValue + 1 AndAlso sValue.Substring(iStartOfValue, 2) = "[{" Then
                         'Parent key, with array value
-                        [iF] += 1
-                        iEndBracket = [iF]
+                        iStartOfValue += 1
+                        iEndBracket = iStartOfValue
                     End If
                 End If
-                If sValue.Substring([iF], 1) <> "{" Then
+                If sValue.Substring(iStartOfValue, 1) <> "{" Then
                     'Non object 
                     bIsObject = False
-                    If sValue.Substring([iF], 1) = """" Then
+                    If sValue.Substring(iStartOfValue, 1) = """" Then
                         ' A quoted value ends at the first comma after its closing quote, so
                         ' commas inside the string do not split it.
-                        iNext = InStr([iF] + 2, sValue, """")   ' Look for the end of the string
+                        iNext = InStr(iStartOfValue + 2, sValue, """")   ' Look for the end of the string
                         If iNext <> 0 Then iNext = InStr(iNext, sValue, ",")
                     Else
-                        iNext = InStr([iF] + 1, sValue, ",")   ' Look for the end of the number string
+                        iNext = InStr(iStartOfValue + 1, sValue, ",")   ' Look for the end of the number string
                         ' A digit right after the comma means the comma is a decimal separator, so
                         ' "21,5" stays one value.
                         If IsNumeric(sValue.Substring(iNext, 1)) Then iNext = InStr(iNext + 1, sValue, ",")
                     End If
-                    If iNext = 0 Then iNext = InStr([iF] + 1, sValue, "}")   ' this must be the last value before the final bracket, so look for the end of the object
+                    If iNext = 0 Then iNext = InStr(iStartOfValue + 1, sValue, "}")   ' this must be the last value before the final bracket, so look for the end of the object
                 Else
                     'Start of an object  (value starts with {)
                     bIsObject = True
                     ' Each time a "{" comes before the next "}", one nested block is skipped.
-                    iStart2 = [iF] + 2
+                    iStart2 = iStartOfValue + 2
                     While True
                         iNext = InStr(iStart2, sValue, "}")
                         iNextBracket = InStr(iStart2, sValue, "{")
@@ -144,10 +144,11 @@ Public Class ExpressProcessMessage
                     End While
                 End If
                 If iNext = 0 Then iNext = sValue.Length + 1
-                ' For {"temp":21}, [iF] is 8 and the "}" is at 11, so Substring(8, 2) gives "21".
-                sTempValue = sValue.Substring([iF], iNext - [iF] - 1).Trim
+                ' For {"temp":21}, iStartOfValue is 8 and the "}" is at 11, so Substring(8, 2) gives
+                ' "21".
+                sTempValue = sValue.Substring(iStartOfValue, iNext - iStartOfValue - 1).Trim
 
-                arrTopic(iL) = sKey
+                arrTopic(iArraySize) = sKey
                 ' Subscription "home/sensor" with key "temp" gives "home/sensor:temp", the key
                 ' looked up in MQTTReceiveDictionary.
                 sTopic = Join(arrTopic, ":")
@@ -178,7 +179,7 @@ Public Class ExpressProcessMessage
                                 sJSONArray = iCnt.ToString
                             End If
                             'Process all fields in the array as a {ord:value} reset iNext and the iCount
-                            sJSONArray = "{""" & sJSONArray & """:" & sValue.Substring([iF], iEndBracket - [iF] - 1) & "}"
+                            sJSONArray = "{""" & sJSONArray & """:" & sValue.Substring(iStartOfValue, iEndBracket - iStartOfValue - 1) & "}"
                             ' Scanning resumes after the array's closing "]".
                             iNext = iEndBracket
                             iCnt = 1
@@ -191,7 +192,7 @@ Public Class ExpressProcessMessage
                     bJSONArray = True
                 End If
                 'Process the value (sTempValue) need to handle JSON within JSON string  (Denon) 
-                iArr = iNext + 1
+                iStartPointer = iNext + 1
             End While
             arrTopic = Nothing
         Catch ex As Exception
