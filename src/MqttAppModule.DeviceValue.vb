@@ -36,21 +36,21 @@ Partial Module MqttAppModule
 
             If iRef > -1 Then
 
-                Dim gDev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
+                Dim oDev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
 
 
-                If Not gDev Is Nothing Then
+                If Not oDev Is Nothing Then
 
                     ' True unless the device is flagged not to change its last-change time on set.
                     ' It makes the last-change stamp at the end happen even when the value is
                     ' unchanged.
-                    DeviceAccessed = (Not gDev.MISC_Check(Nothing, Enums.dvMISC.SET_DOES_NOT_CHANGE_LAST_CHANGE))
+                    DeviceAccessed = (Not oDev.MISC_Check(Nothing, Enums.dvMISC.SET_DOES_NOT_CHANGE_LAST_CHANGE))
 
-                    Dim dSourceValue As Double = gDev.devValue(Nothing)
+                    Dim dSourceValue As Double = oDev.devValue(Nothing)
 
                     ' Only devices owned by this plugin get their value or string set directly.
                     ' Any other device is driven through its CAPI controls in the Else branch.
-                    If gDev.Interface(Nothing) = PLUGIN_NAME Then
+                    If oDev.Interface(Nothing) = PLUGIN_NAME Then
 
                         If gDebugLog Then
                             hsCommon.hsWritelog(PLUGIN_DEBUG, "Updating Device from " & dSourceValue.ToString & " PayloadNumeric=" & IsNumeric(sValue))
@@ -60,9 +60,9 @@ Partial Module MqttAppModule
                         ' A child reference is returned only when this device is a child with
                         ' exactly one association. The result is -1 for other plugin devices, and
                         ' 0 when the device is missing or not owned by this plugin.
-                        If gDev.AssociatedDevices_Count(Nothing) = 1 AndAlso gDev.Relationship(Nothing) = Enums.eRelationship.Child Then
+                        If oDev.AssociatedDevices_Count(Nothing) = 1 AndAlso oDev.Relationship(Nothing) = Enums.eRelationship.Child Then
 
-                            Dim rAry() As Integer = gDev.AssociatedDevices(Nothing)
+                            Dim rAry() As Integer = oDev.AssociatedDevices(Nothing)
 
                             iChildRef = rAry(0)
                         End If
@@ -126,14 +126,14 @@ Partial Module MqttAppModule
 
                                         RateAmount /= RateTime
 
-                                        Dim gRateDev As Scheduler.Classes.DeviceClass
-                                        gRateDev = hs.GetDeviceByRef(iRateRef)
+                                        Dim oRateDev As Scheduler.Classes.DeviceClass
+                                        oRateDev = hs.GetDeviceByRef(iRateRef)
 
                                         Dim rValue As Double
 
-                                        If Not gRateDev Is Nothing Then
+                                        If Not oRateDev Is Nothing Then
 
-                                            Dim dRateSource As Double = gRateDev.devValue(Nothing)
+                                            Dim dRateSource As Double = oRateDev.devValue(Nothing)
 
                                             Dim RateSensitivity = oTransform.RateSensitivity
 
@@ -183,12 +183,12 @@ Partial Module MqttAppModule
 
                                     Else
 
-                                        Dim gAccumDev As Scheduler.Classes.DeviceClass
-                                        gAccumDev = hs.GetDeviceByRef(iAccumRef)
+                                        Dim oAccumDev As Scheduler.Classes.DeviceClass
+                                        oAccumDev = hs.GetDeviceByRef(iAccumRef)
 
-                                        If Not gAccumDev Is Nothing Then
+                                        If Not oAccumDev Is Nothing Then
 
-                                            dAccumValue = nValue + gAccumDev.devValue(Nothing)
+                                            dAccumValue = nValue + oAccumDev.devValue(Nothing)
                                             hs.SetDeviceValueByRef(iAccumRef, dAccumValue, True)
 
                                         End If
@@ -324,7 +324,7 @@ Partial Module MqttAppModule
                         ValueChanged = rlt(0)
                         bDeviceChanged = rlt(1)
 
-                        Dim dTargetValue As Double = gDev.devValue(Nothing)
+                        Dim dTargetValue As Double = oDev.devValue(Nothing)
 
                         If Not ValueChanged Then
                             hsCommon.hsWritelog(PLUGIN_NAME, "Unable to find CAPI control " & sValue & " for device " & iRef.ToString)
@@ -520,7 +520,7 @@ Partial Module MqttAppModule
 
             Try
 
-                Dim lFailed As Boolean = False
+                Dim bFailed As Boolean = False
 
                 For i As Integer = 0 To SegmentDictionary.Length - 1
 
@@ -550,7 +550,7 @@ Partial Module MqttAppModule
                         Next
 
                     Catch ex As Exception
-                        lFailed = True
+                        bFailed = True
                         hsCommon.hsWritelogEx(PLUGIN_DEBUG, "BuildSegmentDictionaries Receive", ex.Message)
 
 
@@ -563,7 +563,7 @@ Partial Module MqttAppModule
 
                 End If
 
-                If Not lFailed Then
+                If Not bFailed Then
 
                     If MQTTSendDictionary.Count > 0 Then
 
@@ -579,7 +579,7 @@ Partial Module MqttAppModule
                             Next
 
                         Catch ex As Exception
-                            lFailed = True
+                            bFailed = True
                             hsCommon.hsWritelogEx(PLUGIN_DEBUG, "BuildSegmentDictionaries Send", ex.Message)
 
                         End Try
@@ -589,7 +589,7 @@ Partial Module MqttAppModule
 
                     End If
 
-                    If Not lFailed Then
+                    If Not bFailed Then
 
                         ' Clears any level filter whose selected value no longer appears at that
                         ' level. gFilter must not be longer than SegmentDictionary.
@@ -628,7 +628,7 @@ Partial Module MqttAppModule
             For retry As Integer = 0 To 10
 
                 Try
-                    Dim lFailed = False
+                    Dim bFailed = False
 
                     For i As Integer = 0 To HistoryDictionary.Length - 1
 
@@ -640,7 +640,7 @@ Partial Module MqttAppModule
 
                         MQTTReceiveDictionary_Busy += 1
 
-                        ' lFailed stays set once any inner attempt throws, so the outer loop
+                        ' bFailed stays set once any inner attempt throws, so the outer loop
                         ' rebuilds from empty lists even if a later inner attempt succeeds.
                         For iTry = 0 To 10
 
@@ -654,7 +654,7 @@ Partial Module MqttAppModule
                                 Exit For
 
                             Catch ex As Exception
-                                lFailed = True
+                                bFailed = True
 
                             End Try
 
@@ -667,7 +667,7 @@ Partial Module MqttAppModule
 
                     End If
 
-                    If Not lFailed Then
+                    If Not bFailed Then
 
                         If MQTTSendDictionary.Count > 0 And gIncludeOutbound Then
 
@@ -688,7 +688,7 @@ Partial Module MqttAppModule
                                     Exit For
 
                                 Catch ex As Exception
-                                    lFailed = True
+                                    bFailed = True
                                 End Try
 
                             Next
@@ -700,7 +700,7 @@ Partial Module MqttAppModule
                         End If
 
 
-                        If Not lFailed Then
+                        If Not bFailed Then
 
                             Exit For
                         End If
