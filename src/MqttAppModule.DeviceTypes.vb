@@ -50,7 +50,7 @@ Partial Module MqttAppModule
         Dim graphicDir = "images/HomeSeer/status/"
         Dim key = ""
         Dim bHasGraphic = False
-        Dim grepairs As String()
+        Dim sPairs As String()
 
         ' With no list given, the two states are derived from the last payload. Index 0 gets value
         ' 0 and index 1 gets value 1. Example: payload "100" gives {"0","100"}, and "" gives
@@ -58,18 +58,18 @@ Partial Module MqttAppModule
         If VGPList.Count = 0 Then
             Dim p = oMQTT.Payload
             If p = "0" OrElse p = "1" Then
-                grepairs = {"0", "1"}
+                sPairs = {"0", "1"}
             ElseIf p = "100" Then
-                grepairs = {"0", "100"}
+                sPairs = {"0", "100"}
             ElseIf p = "" Then
-                grepairs = {"Off", "On"}
-            Else : grepairs = GetPairs(p)
+                sPairs = {"Off", "On"}
+            Else : sPairs = GetPairs(p)
             End If
             Dim v As New VGPItem
-            v.Topic = grepairs(0)
+            v.Topic = sPairs(0)
             v.Value = 0
             oMQTT.AddVGP(v)
-            v.Topic = grepairs(1)
+            v.Topic = sPairs(1)
             v.Value = 1
             oMQTT.AddVGP(v)
         Else

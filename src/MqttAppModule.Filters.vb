@@ -53,12 +53,12 @@ Partial Module MqttAppModule
     ''' Parts are not range-checked, so "25:99" is returned unchanged.
     ''' </summary>
     Function GoodTimes(ByVal sTime As String) As String
-        Dim ibf As Boolean
+        Dim bValid As Boolean
         Dim sArr As String()
         sArr = Split(sTime, ":")
         If sArr.Length = 2 Then
-            ibf = IsNumeric(sArr(0)) AndAlso IsNumeric(sArr(1))
-            If ibf Then
+            bValid = IsNumeric(sArr(0)) AndAlso IsNumeric(sArr(1))
+            If bValid Then
                 Return (sTime)
             End If
         End If

@@ -46,11 +46,11 @@ Partial Module MqttAppModule
             hsCommon.hsWritelogEx(PLUGIN_DEBUG, "AddToReceiveRefreshQueue", ex.Message)
         End Try
     End Sub
-    Public Sub AddToSendRefreshQueue(str As RefreshPair)
+    Public Sub AddToSendRefreshQueue(oRefreshPair As RefreshPair)
         Try
             If DateDiff(DateInterval.Second, gPostTime, Now) < 10 Then
                 SyncLock RefreshQueue
-                    RefreshQueue.Enqueue(str)
+                    RefreshQueue.Enqueue(oRefreshPair)
                 End SyncLock
             Else
                 SyncLock RefreshQueue

@@ -189,8 +189,8 @@ Partial Module MqttAppModule
                     ' Only the first status device is checked for being a root parent before
                     ' AddParentToStatistics is called.
                     If i = 0 Then
-                        Dim s2 As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(gStatusRef(i))
-                        If s2.Relationship(hs) = HomeSeerAPI.Enums.eRelationship.Parent_Root Then
+                        Dim oDevice As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(gStatusRef(i))
+                        If oDevice.Relationship(hs) = HomeSeerAPI.Enums.eRelationship.Parent_Root Then
                             AddParentToStatistics()
                         End If
                     End If
@@ -224,9 +224,9 @@ Partial Module MqttAppModule
     ''' A numeric value with a fraction is rounded on assignment, so "3.7" becomes 4.
     ''' </summary>
     Private Function GetInteger(sKey As String, Optional iDefault As Integer = 0) As Integer
-        Dim idef As String = Replace(hs.GetINISetting("General", sKey, iDefault.ToString, MQTT_INI_FILE), Chr(34), "")
-        If IsNumeric(idef) Then
-            GetInteger = idef
+        Dim sValue As String = Replace(hs.GetINISetting("General", sKey, iDefault.ToString, MQTT_INI_FILE), Chr(34), "")
+        If IsNumeric(sValue) Then
+            GetInteger = sValue
         Else
             GetInteger = 0
         End If

@@ -447,7 +447,7 @@ Public Class ProcessMessage
     ''' Converts CIE x, y and a brightness into sRGB hex "RRGGBB".
     ''' </summary>
     Private Function XY_RGB(ByVal x As Double, ByVal y As Double, ByVal nBrightness As Double) As String
-        Dim p72 As Double = 1.0 / 2.4
+        Dim dInverseGamma As Double = 1.0 / 2.4
         ' Brightness becomes Y, and X and Z are scaled by Y / y. The later × 0.01 makes brightness
         ' 100 into Y = 1.0.
         Dim dY As Double = nBrightness
@@ -464,17 +464,17 @@ Public Class ProcessMessage
         ' sRGB gamma: linear values above 0.0031308 use 1.055 × v^(1/2.4) − 0.055; smaller ones
         ' use 12.92 × v.
         If (r > 0.0031308) Then
-            r = 1.055 * Math.Pow(r, p72) - 0.055
+            r = 1.055 * Math.Pow(r, dInverseGamma) - 0.055
         Else
             r = (12.92 * r)
         End If
         If (g > 0.0031308) Then
-            g = 1.055 * Math.Pow(g, p72) - 0.055
+            g = 1.055 * Math.Pow(g, dInverseGamma) - 0.055
         Else
             g = (12.92 * g)
         End If
         If (b > 0.0031308) Then
-            b = 1.055 * Math.Pow(b, p72) - 0.055
+            b = 1.055 * Math.Pow(b, dInverseGamma) - 0.055
         Else
             b = (12.92 * b)
         End If
