@@ -26,7 +26,6 @@ Module Database
     Public Const adUseServer As Short = 2
     Private Const gUseSQL As Boolean = False
     Private Const DBProvider As String = "Data Source="
-    Private Const Pound As String = "'"
     Private Const Quote As String = "'"
     Private sDatabase, sConnectionString As String
     Private SchemaList As List(Of String)
@@ -140,9 +139,9 @@ Module Database
                                             sDate = "2000-01-01 00:00:00"
                                         End If
                                     End If
-                                    .Append(Pound)
+                                    .Append(Quote)
                                     .Append(sDate)
-                                    .Append(Pound)
+                                    .Append(Quote)
                                 ElseIf arrKeyType(b) = adInteger Then
                                     If arrField(b) = "StatusType" Then
                                         sValue = "0"
@@ -161,18 +160,18 @@ Module Database
                                     .Append(sValue)
                                 ElseIf arrField(b) = "Template" Then
                                     sValue = ""
-                                    .Append(Pound)
+                                    .Append(Quote)
                                     .Append(sValue)
-                                    .Append(Pound)
+                                    .Append(Quote)
                                 Else
                                     If IsDBNull(rs(arrField(b))) OrElse (iPublish = 0 AndAlso arrField(b) = "Source") Then
                                         sValue = ""
                                     Else
                                         sValue = rs(arrField(b))
                                     End If
-                                    .Append(Pound)
+                                    .Append(Quote)
                                     .Append(Replace(Replace(sValue, Quote, "^1"), """", "^2"))
-                                    .Append(Pound)
+                                    .Append(Quote)
                                 End If
                             Next
                             .Append(")")
@@ -300,7 +299,7 @@ Module Database
 
     Public Sub DeleteSourceRecord(ByVal sSource As String)
         If sSource <> "" Then
-            Dim sSQL As String = "DELETE FROM " & "MQTT_MESSAGE" & " WHERE Source='" & Replace(Replace(sSource, Pound, "^1"), """", "^2") & "'"
+            Dim sSQL As String = "DELETE FROM " & "MQTT_MESSAGE" & " WHERE Source='" & Replace(Replace(sSource, Quote, "^1"), """", "^2") & "'"
             Try
                 If gDebugLog Then
                     galriria.hsCommon.hsWritelog("zalreVex Debug", "DeleteSourceRecord " & sSQL)
@@ -314,7 +313,7 @@ Module Database
     Public Sub DeleteFromDatabase(ByVal iRef As Integer, ByVal sSource As String)
         If sSource <> "" Then
             Dim sSQL, sBase As String
-            sBase = " WHERE Source='" & Replace(Replace(sSource, Pound, "^1"), """", "^2") & "'"
+            sBase = " WHERE Source='" & Replace(Replace(sSource, Quote, "^1"), """", "^2") & "'"
             sSQL = "DELETE FROM " & "MQTT_MESSAGE" & sBase
             Try
                 ExecuteCommand(sSQL)
@@ -347,7 +346,7 @@ Module Database
 
     Public Sub SaveTransform(ByVal sSource As String, ByVal oTransform As Transform)
         Const TableName As String = "tblTransform"
-        Dim Cmd As String = "DELETE FROM " & TableName & " WHERE Source='" & Replace(Replace(sSource, Pound, "^1"), """", "^2") & "'"
+        Dim Cmd As String = "DELETE FROM " & TableName & " WHERE Source='" & Replace(Replace(sSource, Quote, "^1"), """", "^2") & "'"
         Try
             ExecuteCommand(Cmd)
             Dim sbTemplate As New StringBuilder
@@ -441,9 +440,9 @@ Module Database
                 .Append("',Match='")
                 .Append(Replace(Replace(oMQTT.Regex(2), Quote, "^1"), """", "^2"))
                 .Append("',LastDate=")
-                .Append(Pound)
+                .Append(Quote)
                 .Append(hsCommon.StdTime(oMQTT.LastDate))
-                .Append(Pound)
+                .Append(Quote)
                 .Append(",Reject=")
                 .Append(SQLBoolean(oMQTT.Reject))
                 .Append(",Express=")
