@@ -45,25 +45,25 @@ Module hsCommon
 
         End Try
     End Sub
-    Public Sub hsWritelogEx(s1 As String, s2 As String, s3 As String)
+    Public Sub hsWritelogEx(sLogType As String, sMessage As String, sError As String)
         Try
             Dim sLine As String
-            If s3 <> "" Then
-                sLine = " Line " & Erl() & " " & s3
+            If sError <> "" Then
+                sLine = " Line " & Erl() & " " & sError
             Else
                 sLine = ""
             End If
             ' The "zalreVex Debug" source goes to the plug-in's own trace file instead of the
             ' HomeSeer log.
-            If s1 = "zalreVex Debug" Then
-                hsWritelogFile(s2, s3)
+            If sLogType = "zalreVex Debug" Then
+                hsWritelogFile(sMessage, sError)
             Else
-                hs.WriteLog(s1, s2 & " " & sLine)
+                hs.WriteLog(sLogType, sMessage & " " & sLine)
             End If
         Catch
         End Try
     End Sub
-    Public Sub hsWritelog(s1 As String, s2 As String)
+    Public Sub hsWritelog(sLogType As String, sMessage As String)
         Try
             Dim sLine As String
             ' Err is cleared after it is reported so that later log calls do not repeat the same
@@ -74,10 +74,10 @@ Module hsCommon
             Else
                 sLine = ""
             End If
-            If s1 = "zalreVex Debug" Then
-                hsWritelogFile(s2)
+            If sLogType = "zalreVex Debug" Then
+                hsWritelogFile(sMessage)
             Else
-                hs.WriteLog(s1, s2 & " " & sLine)
+                hs.WriteLog(sLogType, sMessage & " " & sLine)
             End If
         Catch ex As Exception
         End Try
