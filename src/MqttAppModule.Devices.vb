@@ -55,8 +55,8 @@ Partial Module MqttAppModule
         With oDevice
             .Device_Type_String(hs) = MQTT_STATUS
             .Interface(hs) = PLUGIN_NAME
-            .Location(hs) = "MQTT"
-            .Location2(hs) = ""
+            .Location(hs) = MQTT_LOCATION
+            .Location2(hs) = MQTT_LOCATION2
             ' Clearing flags this device should not have.
             .MISC_Clear(hs, Enums.dvMISC.IS_SECURITY)
             .MISC_Clear(hs, Enums.dvMISC.NO_LOG)
@@ -165,8 +165,8 @@ Partial Module MqttAppModule
                     With oDevice
                         .Device_Type_String(hs) = MQTT_STATUS
                         .Interface(hs) = PLUGIN_NAME
-                        .Location(hs) = "MQTT"
-                        .Location2(hs) = ""
+                        .Location(hs) = MQTT_LOCATION
+                        .Location2(hs) = MQTT_LOCATION2
                         ' Clearing flags this device should not have.
                         .MISC_Clear(hs, Enums.dvMISC.IS_SECURITY)
                         .MISC_Set(hs, Enums.dvMISC.NO_LOG)
