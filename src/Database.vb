@@ -905,7 +905,7 @@ Module Database
                             .Append(arrField(iFieldIndex))
                             .Append(" ")
                             If KeyType(iFieldIndex) = adDate Then
-                                .Append("text".ToUpper)
+                                .Append("TEXT")
                                 .Append(" NULL ")
                             ElseIf KeyType(iFieldIndex) = adVarWChar Then
                                 .Append(" VARCHAR (255) NULL ")
@@ -1154,7 +1154,6 @@ Module Database
     Public Function PopulateRefChartFile(ByVal sSQL As String, ByVal oChart As System.Web.UI.DataVisualization.Charting.Chart, ByVal sLine As String,
                                 Optional ByVal bBubble As Boolean = False) As DataInfo
         Dim tempDataInfo As DataInfo
-        Dim UTF8 As New System.Text.UTF8Encoding(False)
         Dim iDataPoints As Integer = 0
         Dim bFirstRecord As Boolean = True
         Dim sDate As String = Now.ToString
@@ -1269,7 +1268,6 @@ Module Database
                                       ByVal sLine As String, ByVal sTopic As String) As DataInfo
         Dim tempDataInfo As DataInfo
         Dim bRegexExpand As Boolean = (InStr(sTopic, ":") > 0)
-        Dim UTF8 As New System.Text.UTF8Encoding(False)
         Dim iDataPoints As Integer = 0
         Dim bFirstRecord As Boolean = True
         Dim sDate As String = Now.ToString
