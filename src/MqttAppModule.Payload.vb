@@ -358,13 +358,13 @@ GETOUT2:
     Public Sub SetInitialProperties(oMQTT As MqttReport, iRef As Integer)
 
         oMQTT.Misc = 262400
-        Dim iPairs As Dictionary(Of String, Integer)
+        Dim oVGP As Dictionary(Of String, Integer)
         ' A device gets a control pair only when it has a publish topic.
         Dim bTopic As Boolean = oMQTT.Topic <> ""
-        iPairs = oMQTT.GetVGP
+        oVGP = oMQTT.GetVGP
         ' With no value/status pairs, the payload decides the type. An empty or numeric payload
         ' gives a number device, and anything else gives a text device.
-        If iPairs.Count = 0 Then
+        If oVGP.Count = 0 Then
             If oMQTT.Payload = "" OrElse IsNumeric(oMQTT.Payload) Then
                 NumberType(iRef, bTopic, oMQTT)
             Else
@@ -373,7 +373,7 @@ GETOUT2:
         Else
             Dim bNumeric As Boolean = True
             ' If every pair code is numeric, the device is treated as a number device.
-            For Each sCode In iPairs.Keys
+            For Each sCode In oVGP.Keys
                 If Not IsNumeric(sCode) Then
                     bNumeric = False
                     Exit For
@@ -381,13 +381,13 @@ GETOUT2:
             Next
             If bNumeric Then
                 NumberType(iRef, bTopic, oMQTT)
-            ElseIf iPairs.Count = 1 Then
+            ElseIf oVGP.Count = 1 Then
                 Dim sStatus As String
                 Dim iCode As Integer
                 sStatus = ""
-                For Each sKey In iPairs.Keys
+                For Each sKey In oVGP.Keys
                     sStatus = sKey
-                    iCode = iPairs(sKey)
+                    iCode = oVGP(sKey)
                     Exit For
                 Next
                 Select Case sStatus.ToUpper
@@ -395,17 +395,17 @@ GETOUT2:
                     ' GetPairs gets value 0 and the second gets value 1.
                     Case "ON", "OFF", "OPEN", "CLOSED", "ONLINE", "OFFLINE", "DISARMED", "ARMED",
                      "TRUE", "FALSE", "ACTIVE", "INACTIVE"
-                        Dim iPair As String() = GetPairs(sStatus)
+                        Dim sPair As String() = GetPairs(sStatus)
                         Dim oPairs As New Dictionary(Of String, Integer)
-                        oPairs.Add(iPair(0), 0)
-                        oPairs.Add(iPair(1), 1)
+                        oPairs.Add(sPair(0), 0)
+                        oPairs.Add(sPair(1), 1)
                         ButtonType(iRef, bTopic, oPairs, oMQTT)
                     Case Else
                         TextType(iRef, bTopic, oMQTT)
                 End Select
-            ElseIf iPairs.Count = 2 Then
+            ElseIf oVGP.Count = 2 Then
                 Dim oPairs As New Dictionary(Of String, Integer)
-                For Each oPair As KeyValuePair(Of String, Integer) In iPairs
+                For Each oPair As KeyValuePair(Of String, Integer) In oVGP
                     oPairs.Add(oPair.Key, oPair.Value)
                 Next
                 ButtonType(iRef, bTopic, oPairs, oMQTT)

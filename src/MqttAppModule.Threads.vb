@@ -29,7 +29,7 @@ Partial Module MqttAppModule
                         oMsg = ReceiveQueue.Dequeue()
                     End SyncLock
                     ' The timer measures processing only, not time spent waiting in the queue.
-                    Dim cmsgtimer As Stopwatch = Stopwatch.StartNew()
+                    Dim oMessageTimer As Stopwatch = Stopwatch.StartNew()
                     Dim sTopic As String = oMsg.Topic
                     oExpressReport = Nothing
                     If ExpressDictionary.ContainsKey(sTopic) Then
@@ -165,8 +165,8 @@ Partial Module MqttAppModule
                         ' constructor. The object is not kept.
                         Dim oProcessTopic As New ProcessMessage(oMsg)
                     End If
-                    cmsgtimer.Stop()
-                    Dim millisec As Long = cmsgtimer.ElapsedMilliseconds
+                    oMessageTimer.Stop()
+                    Dim millisec As Long = oMessageTimer.ElapsedMilliseconds
                     gTotalReceived += 1
                     gTotalElapsed += millisec
                     If gTotalReceived > 0 Then
