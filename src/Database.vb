@@ -26,7 +26,6 @@ Module Database
     Public Const adUseServer As Short = 2
     Private Const gUseSQL As Boolean = False
     Private Const DBProvider As String = "Data Source="
-    Private Const Pound As String = "'"
     Private Const Quote As String = "'"
     Private sDatabase, sConnectionString As String
     Private SchemaList As List(Of String)
@@ -140,14 +139,14 @@ Module Database
                                             sDate = "2000-01-01 00:00:00"
                                         End If
                                     End If
-                                    .Append(Pound)
+                                    .Append(Quote)
                                     .Append(sDate)
-                                    .Append(Pound)
+                                    .Append(Quote)
                                 ElseIf arrKeyType(b) = adInteger Then
                                     If arrField(b) = "StatusType" Then
                                         sValue = "0"
                                     ElseIf arrField(b) = "MISC" Then
-                                        sValue = 262160
+                                        sValue = DEFAULTMISC
                                     Else
                                         If IsDBNull(rs(arrField(b))) Then
                                             sValue = "0"
@@ -161,18 +160,18 @@ Module Database
                                     .Append(sValue)
                                 ElseIf arrField(b) = "Template" Then
                                     sValue = ""
-                                    .Append(Pound)
+                                    .Append(Quote)
                                     .Append(sValue)
-                                    .Append(Pound)
+                                    .Append(Quote)
                                 Else
                                     If IsDBNull(rs(arrField(b))) OrElse (iPublish = 0 AndAlso arrField(b) = "Source") Then
                                         sValue = ""
                                     Else
                                         sValue = rs(arrField(b))
                                     End If
-                                    .Append(Pound)
+                                    .Append(Quote)
                                     .Append(Replace(Replace(sValue, Quote, "^1"), """", "^2"))
-                                    .Append(Pound)
+                                    .Append(Quote)
                                 End If
                             Next
                             .Append(")")
@@ -300,7 +299,7 @@ Module Database
 
     Public Sub DeleteSourceRecord(ByVal sSource As String)
         If sSource <> "" Then
-            Dim sSQL As String = "DELETE FROM " & "MQTT_MESSAGE" & " WHERE Source='" & Replace(Replace(sSource, Pound, "^1"), """", "^2") & "'"
+            Dim sSQL As String = "DELETE FROM " & "MQTT_MESSAGE" & " WHERE Source='" & Replace(Replace(sSource, Quote, "^1"), """", "^2") & "'"
             Try
                 If gDebugLog Then
                     galriria.hsCommon.hsWritelog("zalreVex Debug", "DeleteSourceRecord " & sSQL)
@@ -314,7 +313,7 @@ Module Database
     Public Sub DeleteFromDatabase(ByVal iRef As Integer, ByVal sSource As String)
         If sSource <> "" Then
             Dim sSQL, sBase As String
-            sBase = " WHERE Source='" & Replace(Replace(sSource, Pound, "^1"), """", "^2") & "'"
+            sBase = " WHERE Source='" & Replace(Replace(sSource, Quote, "^1"), """", "^2") & "'"
             sSQL = "DELETE FROM " & "MQTT_MESSAGE" & sBase
             Try
                 ExecuteCommand(sSQL)
@@ -347,7 +346,7 @@ Module Database
 
     Public Sub SaveTransform(ByVal sSource As String, ByVal oTransform As Transform)
         Const TableName As String = "tblTransform"
-        Dim Cmd As String = "DELETE FROM " & TableName & " WHERE Source='" & Replace(Replace(sSource, Pound, "^1"), """", "^2") & "'"
+        Dim Cmd As String = "DELETE FROM " & TableName & " WHERE Source='" & Replace(Replace(sSource, Quote, "^1"), """", "^2") & "'"
         Try
             ExecuteCommand(Cmd)
             Dim sbTemplate As New StringBuilder
@@ -441,9 +440,9 @@ Module Database
                 .Append("',Match='")
                 .Append(Replace(Replace(oMQTT.Regex(2), Quote, "^1"), """", "^2"))
                 .Append("',LastDate=")
-                .Append(Pound)
+                .Append(Quote)
                 .Append(hsCommon.StdTime(oMQTT.LastDate))
-                .Append(Pound)
+                .Append(Quote)
                 .Append(",Reject=")
                 .Append(SQLBoolean(oMQTT.Reject))
                 .Append(",Express=")
@@ -560,7 +559,7 @@ Module Database
     Public Function ReadTransform(ByVal sSource As String) As Transform
         Dim sSQL As String = "SELECT * FROM tblTransform WHERE Source='" & Replace(Replace(sSource, Quote, "^1"), """", "^2") & "'"
         Dim Transform As Transform
-        Transform.AccumReset = 2
+        Transform.AccumReset = AccumTypes.ResetDelta
         Transform.AccumDevice = -1
         Transform.AccumMidnight = 0
         Transform.RateDevice = -1
@@ -580,10 +579,10 @@ Module Database
                         Transform.AccumDevice = IntegerNotNull(rsTransform, "AccumDevice")
                         Transform.AccumReset = IntegerNotNull(rsTransform, "AccumReset")
                         If Transform.AccumReset < 0 Then
-                            Transform.AccumReset = 2
+                            Transform.AccumReset = AccumTypes.ResetDelta
                         End If
                         Transform.AccumMidnight = DoubleNotNull(rsTransform, "AccumMidnight")
-                        If Transform.AccumReset <> 0 Then
+                        If Transform.AccumReset <> AccumTypes.NoReset Then
                             If Not (AccumResetList.Contains(sSource)) Then
                                 AccumResetList.Add(sSource)
                             End If
@@ -634,13 +633,11 @@ Module Database
 
     Public Function ExecuteCommand(ByVal sCommand As String) As Integer
         Try
-            Dim ico As Integer
             Using MyConnection As New SqliteConnection
                 MyConnection.ConnectionString = sConnectionString
                 MyConnection.Open()
                 Using MyCommand As New SqliteCommand(sCommand, MyConnection)
-                    ico = MyCommand.ExecuteNonQuery
-                    Return ico
+                    Return MyCommand.ExecuteNonQuery
                 End Using
             End Using
         Catch e As Exception
@@ -651,13 +648,11 @@ Module Database
 
     Private Function HistoryExecuteCommand(ByVal sCommand As String) As Integer
         Try
-            Dim ico As Integer
             Using MyConnection As New SqliteConnection
                 MyConnection.ConnectionString = sConnectionStringHistory
                 MyConnection.Open()
                 Using MyCommand As New SqliteCommand(sCommand, MyConnection)
-                    ico = MyCommand.ExecuteNonQuery
-                    Return ico
+                    Return MyCommand.ExecuteNonQuery
                 End Using
             End Using
         Catch e As Exception
@@ -815,14 +810,12 @@ Module Database
     End Function
 
     Private Function ExecuteScalar(ByVal sCommand As String) As Object
-        Dim obj As Object
         Try
             Using MyConnection As New SqliteConnection
                 MyConnection.ConnectionString = sConnectionString
                 MyConnection.Open()
                 Using MyCommand As New SqliteCommand(sCommand, MyConnection)
-                    obj = MyCommand.ExecuteScalar
-                    Return obj
+                    Return MyCommand.ExecuteScalar
                 End Using
             End Using
         Catch e As Exception
@@ -832,14 +825,12 @@ Module Database
     End Function
 
     Private Function HistoryExecuteScalar(ByVal sCommand As String) As Object
-        Dim obj As Object
         Try
             Using MyConnection As New SqliteConnection
                 MyConnection.ConnectionString = sConnectionStringHistory
                 MyConnection.Open()
                 Using MyCommand As New SqliteCommand(sCommand, MyConnection)
-                    obj = MyCommand.ExecuteScalar
-                    Return obj
+                    Return MyCommand.ExecuteScalar
                 End Using
             End Using
         Catch e As Exception
@@ -914,7 +905,7 @@ Module Database
                             .Append(arrField(iFieldIndex))
                             .Append(" ")
                             If KeyType(iFieldIndex) = adDate Then
-                                .Append("text".ToUpper)
+                                .Append("TEXT")
                                 .Append(" NULL ")
                             ElseIf KeyType(iFieldIndex) = adVarWChar Then
                                 .Append(" VARCHAR (255) NULL ")
@@ -1163,7 +1154,6 @@ Module Database
     Public Function PopulateRefChartFile(ByVal sSQL As String, ByVal oChart As System.Web.UI.DataVisualization.Charting.Chart, ByVal sLine As String,
                                 Optional ByVal bBubble As Boolean = False) As DataInfo
         Dim tempDataInfo As DataInfo
-        Dim UTF8 As New System.Text.UTF8Encoding(False)
         Dim iDataPoints As Integer = 0
         Dim bFirstRecord As Boolean = True
         Dim sDate As String = Now.ToString
@@ -1278,7 +1268,6 @@ Module Database
                                       ByVal sLine As String, ByVal sTopic As String) As DataInfo
         Dim tempDataInfo As DataInfo
         Dim bRegexExpand As Boolean = (InStr(sTopic, ":") > 0)
-        Dim UTF8 As New System.Text.UTF8Encoding(False)
         Dim iDataPoints As Integer = 0
         Dim bFirstRecord As Boolean = True
         Dim sDate As String = Now.ToString
@@ -1457,7 +1446,7 @@ Module Database
                         Dim arrVGP() As VGPItem
                         While rs.Read
                             iPluginDevice = IntegerNotNull(rs, "PluginDevice")
-                            sSource = Replace(Replace(StringNotNull(rs, "Source").ToString, "^1", "'"), "^2", """")
+                            sSource = Replace(Replace(StringNotNull(rs, "Source"), "^1", "'"), "^2", """")
                             iRef = IntegerNotNull(rs, "Ref")
                             If gDebugLog Then hsCommon.hsWritelog("zalreVex Debug", "PopulateReceiveDict " & sSource & ", PluginDevice=" & iPluginDevice.ToString & ", Ref=" & iRef)
                             If sSource <> "" Then
@@ -1474,7 +1463,7 @@ Module Database
                                             sDevice = sSource.Substring(0, I2 - 1)
                                         End If
                                         .PluginDevice = IntegerNotNull(rs, "PluginDevice")
-                                        .Misc = IntegerNotNull(rs, "MISC", 262160)
+                                        .Misc = IntegerNotNull(rs, "MISC", DEFAULTMISC)
                                         .StatusType = IntegerNotNull(rs, "StatusType")
                                         If .Ref <> -1 Then
                                             If bDoOnlyAccepted Then
@@ -1596,7 +1585,7 @@ Module Database
                                 If Not (MQTTSendTopicList.Contains(.Topic)) Then MQTTSendTopicList.Add(.Topic)
                                 .QOS = ByteNotNull(rs, "QOS")
                                 .Retain = BooleanNotNull(rs, "RetainFlag")
-                                .PluginDevice = 0
+                                .PluginDevice = RecordType.NonPlugin
                                 If .Express AndAlso Not (ExpressDictionary.ContainsKey(.Source)) Then
                                     ExpressDictionary.Add(.Source, {.Ref, .PluginDevice})
                                 End If
@@ -1605,7 +1594,7 @@ Module Database
                             Dim iCount As Integer = 0
                             If MQTTSendDictionary_Busy > 0 Then
                                 hsCommon.hsWritelog("zalreVex Debug", "GetMQTTSend Wait")
-                                Do While MQTTSendDictionary_Busy > 0 AndAlso iCount < 100
+                                Do While MQTTSendDictionary_Busy > 0 AndAlso iCount < SYNCTIMEOUT
                                     iCount += 1
                                     System.Threading.Thread.Sleep(10)
                                 Loop
@@ -1670,7 +1659,7 @@ Module Database
                                     End If
                                     .QOS = ByteNotNull(rs, "QOS")
                                     .Retain = BooleanNotNull(rs, "RetainFlag")
-                                    .PluginDevice = 0
+                                    .PluginDevice = RecordType.NonPlugin
                                     .LastDate = CDate(StringNotNull(rs, "LastDate"))
                                     If gDebugLog Then
                                         'Write out the payload
@@ -1716,7 +1705,7 @@ Module Database
                     Dim iCount As Integer = 0
                     If MQTTSendDictionary_Busy > 0 Then
                         hsCommon.hsWritelog("zalreVex Debug", "AddToMQTTSend Wait")
-                        Do While MQTTSendDictionary_Busy > 0 AndAlso iCount < 100
+                        Do While MQTTSendDictionary_Busy > 0 AndAlso iCount < SYNCTIMEOUT
                             iCount += 1
                             System.Threading.Thread.Sleep(10)
                         Loop

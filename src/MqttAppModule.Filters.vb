@@ -45,20 +45,20 @@ Partial Module MqttAppModule
         If IsNumeric(s) Then
             gReceiveQueueInterval = s
         End If
-        ' The interval never ends below MAX_SCANNERS (10).
-        If gReceiveQueueInterval < MAX_SCANNERS Then gReceiveQueueInterval = MAX_SCANNERS
+        ' The interval never ends below 10.
+        If gReceiveQueueInterval < 10 Then gReceiveQueueInterval = 10
     End Sub
 
     ''' <summary>
     ''' Parts are not range-checked, so "25:99" is returned unchanged.
     ''' </summary>
     Function GoodTimes(ByVal sTime As String) As String
-        Dim ibf As Boolean
+        Dim bValid As Boolean
         Dim sArr As String()
         sArr = Split(sTime, ":")
         If sArr.Length = 2 Then
-            ibf = IsNumeric(sArr(0)) AndAlso IsNumeric(sArr(1))
-            If ibf Then
+            bValid = IsNumeric(sArr(0)) AndAlso IsNumeric(sArr(1))
+            If bValid Then
                 Return (sTime)
             End If
         End If

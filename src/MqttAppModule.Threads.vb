@@ -29,7 +29,7 @@ Partial Module MqttAppModule
                         oMsg = ReceiveQueue.Dequeue()
                     End SyncLock
                     ' The timer measures processing only, not time spent waiting in the queue.
-                    Dim cmsgtimer As Stopwatch = Stopwatch.StartNew()
+                    Dim oMessageTimer As Stopwatch = Stopwatch.StartNew()
                     Dim sTopic As String = oMsg.Topic
                     oExpressReport = Nothing
                     If ExpressDictionary.ContainsKey(sTopic) Then
@@ -61,7 +61,7 @@ Partial Module MqttAppModule
                                 If Not aSuccess(0) Then
                                     hsWritelog(PLUGIN_NAME, "Unable to find CAPI control " & sMessage & " for device " & iCntrlRef.ToString)
                                 End If
-                                If gExpressType AndAlso "MQTT" IsNot Nothing AndAlso oExpressReport IsNot Nothing Then
+                                If gExpressType AndAlso oExpressReport IsNot Nothing Then
                                     oExpressReport.Payload = sMessage
                                     oExpressReport.LastDate = Now
                                 End If
@@ -165,8 +165,8 @@ Partial Module MqttAppModule
                         ' constructor. The object is not kept.
                         Dim oProcessTopic As New ProcessMessage(oMsg)
                     End If
-                    cmsgtimer.Stop()
-                    Dim millisec As Long = cmsgtimer.ElapsedMilliseconds
+                    oMessageTimer.Stop()
+                    Dim millisec As Long = oMessageTimer.ElapsedMilliseconds
                     gTotalReceived += 1
                     gTotalElapsed += millisec
                     If gTotalReceived > 0 Then
@@ -317,9 +317,9 @@ Partial Module MqttAppModule
             MQTTReceiveDictionary_Busy += 1
             Dim iTries As Integer = 0
             Dim iTopicCount As Integer
-            ' If enumeration throws, the list is rebuilt from scratch, up to MAX_SCANNERS + 1
-            ' attempts, sleeping MAX_SCANNERS ms between tries.
-            While iTries <= MAX_SCANNERS
+            ' If enumeration throws, the list is rebuilt from scratch, up to 11 attempts,
+            ' sleeping 10 ms between tries.
+            While iTries <= 10
                 ReDim arrTopic(0)
                 ReDim iqos(0)
                 Dim bRestartScan As Boolean = True
@@ -353,7 +353,7 @@ Partial Module MqttAppModule
                 Catch ex As Exception
                     hsWritelog(PLUGIN_DEBUG, "MQTTSubscribe Try " & iTries.ToString & " " & ex.Message)
                 End Try
-                Thread.Sleep(MAX_SCANNERS)
+                Thread.Sleep(10)
                 iTries += 1
             End While
             MQTTReceiveDictionary_Busy -= 1

@@ -55,8 +55,8 @@ Partial Module MqttAppModule
         With oDevice
             .Device_Type_String(hs) = MQTT_STATUS
             .Interface(hs) = PLUGIN_NAME
-            .Location(hs) = "MQTT"
-            .Location2(hs) = ""
+            .Location(hs) = MQTT_LOCATION
+            .Location2(hs) = MQTT_LOCATION2
             ' Clearing flags this device should not have.
             .MISC_Clear(hs, Enums.dvMISC.IS_SECURITY)
             .MISC_Clear(hs, Enums.dvMISC.NO_LOG)
@@ -165,8 +165,8 @@ Partial Module MqttAppModule
                     With oDevice
                         .Device_Type_String(hs) = MQTT_STATUS
                         .Interface(hs) = PLUGIN_NAME
-                        .Location(hs) = "MQTT"
-                        .Location2(hs) = ""
+                        .Location(hs) = MQTT_LOCATION
+                        .Location2(hs) = MQTT_LOCATION2
                         ' Clearing flags this device should not have.
                         .MISC_Clear(hs, Enums.dvMISC.IS_SECURITY)
                         .MISC_Set(hs, Enums.dvMISC.NO_LOG)
@@ -373,7 +373,7 @@ Partial Module MqttAppModule
             End Try
             If Not bRedo Then Exit Do
             iLoopCount = iLoopCount + 1
-        Loop Until iLoopCount > MAX_SCANNERS
+        Loop Until iLoopCount > 10
         DeviceFilterDictionary_Busy = DeviceFilterDictionary_Busy - 1
         If DeviceFilterDictionary_Busy < 0 Then DeviceFilterDictionary_Busy = 0
     End Sub
@@ -465,7 +465,7 @@ Partial Module MqttAppModule
                                                             oMqttReport = MQTTReceiveDictionary(sNewSource)
                                                         End If
                                                         With oMqttReport
-                                                            .PluginDevice = 2
+                                                            .PluginDevice = RecordType.Parent
                                                             .Ref = iRef
                                                             .Source = sNewSource
                                                             .Accept = True

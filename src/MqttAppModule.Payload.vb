@@ -46,11 +46,11 @@ Partial Module MqttAppModule
             hsCommon.hsWritelogEx(PLUGIN_DEBUG, "AddToReceiveRefreshQueue", ex.Message)
         End Try
     End Sub
-    Public Sub AddToSendRefreshQueue(str As RefreshPair)
+    Public Sub AddToSendRefreshQueue(oRefreshPair As RefreshPair)
         Try
             If DateDiff(DateInterval.Second, gPostTime, Now) < 10 Then
                 SyncLock RefreshQueue
-                    RefreshQueue.Enqueue(str)
+                    RefreshQueue.Enqueue(oRefreshPair)
                 End SyncLock
             Else
                 SyncLock RefreshQueue
@@ -252,8 +252,8 @@ Partial Module MqttAppModule
     End Function
     ''' <summary>
     ''' The enumerators throw if a dictionary changes during the scan. Any failure restarts the
-    ''' whole build with fresh sets. With iScan starting at 0 and MAX_SCANNERS at 10, there are at
-    ''' most 11 attempts.
+    ''' whole build with fresh sets. With iScan starting at 0 and retrying while it is at most 10,
+    ''' there are at most 11 attempts.
     ''' </summary>
     Public Sub BuildChartList()
         Dim iScan As Integer = 0
@@ -273,7 +273,7 @@ TryAgain:
                     ' And binds tighter than Or here, so an entry is skipped when it is
                     ' non-accepted while gIncludeNonAccepted is off, or whenever StatusType is 3.
                     ' TextType sets StatusType 3, so text devices are never charted.
-                    If Not gIncludeNonAccepted AndAlso Not .Accept OrElse .StatusType = 3 Then
+                    If Not gIncludeNonAccepted AndAlso Not .Accept OrElse .StatusType = StatusTypes.Text Then
                         GoTo GETOUT1
                     End If
                     ' This reads as: subscribe history, or checked history on an entry flagged
@@ -351,20 +351,20 @@ GETOUT2:
 
         If bFail Then
             iScan += 1
-            If iScan <= MAX_SCANNERS Then GoTo TryAgain
+            If iScan <= 10 Then GoTo TryAgain
 
         End If
     End Sub
     Public Sub SetInitialProperties(oMQTT As MqttReport, iRef As Integer)
 
         oMQTT.Misc = 262400
-        Dim iPairs As Dictionary(Of String, Integer)
+        Dim oVGP As Dictionary(Of String, Integer)
         ' A device gets a control pair only when it has a publish topic.
         Dim bTopic As Boolean = oMQTT.Topic <> ""
-        iPairs = oMQTT.GetVGP
+        oVGP = oMQTT.GetVGP
         ' With no value/status pairs, the payload decides the type. An empty or numeric payload
         ' gives a number device, and anything else gives a text device.
-        If iPairs.Count = 0 Then
+        If oVGP.Count = 0 Then
             If oMQTT.Payload = "" OrElse IsNumeric(oMQTT.Payload) Then
                 NumberType(iRef, bTopic, oMQTT)
             Else
@@ -373,7 +373,7 @@ GETOUT2:
         Else
             Dim bNumeric As Boolean = True
             ' If every pair code is numeric, the device is treated as a number device.
-            For Each sCode In iPairs.Keys
+            For Each sCode In oVGP.Keys
                 If Not IsNumeric(sCode) Then
                     bNumeric = False
                     Exit For
@@ -381,13 +381,13 @@ GETOUT2:
             Next
             If bNumeric Then
                 NumberType(iRef, bTopic, oMQTT)
-            ElseIf iPairs.Count = 1 Then
+            ElseIf oVGP.Count = 1 Then
                 Dim sStatus As String
                 Dim iCode As Integer
                 sStatus = ""
-                For Each sKey In iPairs.Keys
+                For Each sKey In oVGP.Keys
                     sStatus = sKey
-                    iCode = iPairs(sKey)
+                    iCode = oVGP(sKey)
                     Exit For
                 Next
                 Select Case sStatus.ToUpper
@@ -395,17 +395,17 @@ GETOUT2:
                     ' GetPairs gets value 0 and the second gets value 1.
                     Case "ON", "OFF", "OPEN", "CLOSED", "ONLINE", "OFFLINE", "DISARMED", "ARMED",
                      "TRUE", "FALSE", "ACTIVE", "INACTIVE"
-                        Dim iPair As String() = GetPairs(sStatus)
+                        Dim sPair As String() = GetPairs(sStatus)
                         Dim oPairs As New Dictionary(Of String, Integer)
-                        oPairs.Add(iPair(0), 0)
-                        oPairs.Add(iPair(1), 1)
+                        oPairs.Add(sPair(0), 0)
+                        oPairs.Add(sPair(1), 1)
                         ButtonType(iRef, bTopic, oPairs, oMQTT)
                     Case Else
                         TextType(iRef, bTopic, oMQTT)
                 End Select
-            ElseIf iPairs.Count = 2 Then
+            ElseIf oVGP.Count = 2 Then
                 Dim oPairs As New Dictionary(Of String, Integer)
-                For Each oPair As KeyValuePair(Of String, Integer) In iPairs
+                For Each oPair As KeyValuePair(Of String, Integer) In oVGP
                     oPairs.Add(oPair.Key, oPair.Value)
                 Next
                 ButtonType(iRef, bTopic, oPairs, oMQTT)
@@ -439,7 +439,7 @@ End Sub
             oMyControlType = Nothing
         End If
         ' StatusType 3 marks a text device, which BuildChartList excludes from charting.
-        oMQTT.StatusType = 3
+        oMQTT.StatusType = StatusTypes.Text
     End Sub
     Public Sub NumberType(iRef As Integer, bControlable As Boolean, oMQTT As MqttReport)
         Dim oMyStatusControl As ePairStatusControl
@@ -479,6 +479,6 @@ End Sub
         oVSPair = Nothing
         oMyControlType = Nothing
         ' StatusType 2 marks a number device.
-        oMQTT.StatusType = 2
+        oMQTT.StatusType = StatusTypes.Number
     End Sub
 End Module
