@@ -4,7 +4,7 @@ Imports Scheduler
 Imports Scheduler.Classes
 Imports Scheduler.PageBuilderAndMenu
 Imports System.Web
-Imports M2MqttLib
+Imports uPLibrary.Networking.M2Mqtt
 Imports Scheduler.clsJQuery
 Imports System.Web.UI.DataVisualization.Charting
 Imports System.Web.UI
