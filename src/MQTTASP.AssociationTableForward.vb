@@ -305,7 +305,7 @@ Partial Class MQTTASP
                     fPlugIn = False
                     ' fPlugIn is True only when PluginDevice is 0. Those rows take the send layout
                     ' further down and are keyed by Ref in SendRowDictionary.
-                    If MqttRep.PluginDevice = 0 Then fPlugIn = True
+                    If MqttRep.PluginDevice = RecordType.NonPlugin Then fPlugIn = True
 
                     With MqttRep
                         sRow = iRow.ToString
@@ -339,7 +339,7 @@ Partial Class MQTTASP
                         arrIndex(iRow - 1) = .Source & "~" & iIndex.ToString & "~" & fPlugIn.ToString.ToLower & "~"
                         ' PluginDevice 2 marks a parent row. It gets "Parent" as its marker and,
                         ' in the receive layout, a single spanning topic cell.
-                        If MqttRep.PluginDevice = 2 Then
+                        If MqttRep.PluginDevice = RecordType.Parent Then
                             arrIndex(iRow - 1) = arrIndex(iRow - 1) & "Parent"
                         Else
                             arrIndex(iRow - 1) = arrIndex(iRow - 1) & i.ToString
@@ -361,7 +361,7 @@ Partial Class MQTTASP
                             If .Source IsNot Nothing AndAlso Not ReceiveRowDictionary.ContainsKey(.Source) Then ReceiveRowDictionary.Add(.Source, sRow)
                             sbRow.Append(hsCommon.formatCell(AcceptColumn(sRow, MqttRep, "Check to associate new HS Device with MQTT Topic.  If Topic is to be associated with existing HS Device then use the Ref box to the right to enter the non-plugin Device Reference."), sBackColor, "1", "Center"))
                             sbRow.Append(hsCommon.formatCell(RefColumn(sRow, MqttRep), sBackColor, "1", "Center"))
-                            If MqttRep.PluginDevice = 2 Then
+                            If MqttRep.PluginDevice = RecordType.Parent Then
                                 If gHandDcheckboxes = True Then
                                     ' The span covers Topic, Payload, History, Chart and Date when
                                     ' the H and D checkboxes are shown, and Topic, Payload and

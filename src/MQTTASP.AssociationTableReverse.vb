@@ -307,7 +307,7 @@ Partial Friend Class MQTTASP
                         curr_row += 1
                         ' myPlugin is True only when PluginDevice is 0. Those rows get the send
                         ' layout below, and every other value gets the receive layout.
-                        Dim myPlugin As Boolean = (.PluginDevice = 0)
+                        Dim myPlugin As Boolean = (.PluginDevice = RecordType.NonPlugin)
                         Dim plabel As String = .Ref.ToString
                         Dim HSREF As Integer = .Ref
                         Dim shade As Integer
@@ -331,7 +331,7 @@ Partial Friend Class MQTTASP
                         ' Entry format is Source~Ref~true|false~shade, with "Parent" replacing the
                         ' shade when PluginDevice is 2. For example: "a:b~42~false~1".
                         arrIndex(curr_row - 1) = .Source & "~" & plabel & "~" & myPlugin.ToString.ToLower & "~"
-                        If .PluginDevice = 2 Then
+                        If .PluginDevice = RecordType.Parent Then
                             arrIndex(curr_row - 1) &= "Parent"
                         Else
                             arrIndex(curr_row - 1) &= shade.ToString
@@ -352,7 +352,7 @@ Partial Friend Class MQTTASP
                             sRow.Append(FormatCell(AcceptColumn(nr, myRecord, "Check to associate new HS Device with MQTT Topic.  If Topic is to be associated with existing HS Device then use the Ref box to the right to enter the non-plugin Device Reference."), rowStyle))
                             'COLUMN: REF DROPDOWN ····················
                             sRow.Append(FormatCell(RefColumn(nr, myRecord), rowStyle))
-                            If .PluginDevice = 2 Then
+                            If .PluginDevice = RecordType.Parent Then
                                 arrIndex(curr_row - 1) &= "Parent"
                                 Dim mycolspan As Integer
                                 If MqttAppModule.gHandDcheckboxes Then

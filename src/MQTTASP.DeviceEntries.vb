@@ -456,7 +456,7 @@ Partial Friend Class MQTTASP
                         If Not MQTTReceiveDictionary.ContainsKey(sParentTopic) Then
                             Dim m As New MqttReport
                             With m
-                                .PluginDevice = 2
+                                .PluginDevice = RecordType.Parent
                                 .Ref = iParentRef
                                 .Source = sParentTopic
                                 .Accept = True

@@ -92,7 +92,7 @@ Partial Friend Class MQTTASP
                             If Not .Accept Then
                                 .Ref = iEditRef
                                 .LastDate = #1/1/1900#
-                                .PluginDevice = 0
+                                .PluginDevice = RecordType.NonPlugin
                                 .Accept = True
                                 .Reject = False
                                 .Express = gExpressModeDefault
@@ -165,7 +165,7 @@ Partial Friend Class MQTTASP
                     iRef = myReceive.Ref
                     ' A topic already linked to a non-plugin device is edited through that
                     ' device's send entry, so the Ref, Express and save below apply to that entry.
-                    If myReceive.PluginDevice = 0 AndAlso iRef <> -1 Then
+                    If myReceive.PluginDevice = RecordType.NonPlugin AndAlso iRef <> -1 Then
                         If MQTTSendDictionary.ContainsKey(iRef) Then
                             myReceive = MQTTSendDictionary(iRef)
                         End If
@@ -179,7 +179,7 @@ Partial Friend Class MQTTASP
                         .Express = gExpressModeDefault
                         .StatusType = 0
                         .Subscribe = True
-                        .PluginDevice = 1
+                        .PluginDevice = RecordType.Child
                     End With
                     Dim bWait As Boolean = False
                     gDictionaryChangedBy = "PopulatePluginTable"

@@ -406,7 +406,7 @@ Partial Friend Class MQTTASP
                         .Append(hsCommon.FormatCell(sbEdit.ToString, "tablerowUplugineven", "1", "Left"))
 
                         'add parent selection capability here
-                        If oMQTTEntry.PluginDevice <> 2 Then
+                        If oMQTTEntry.PluginDevice <> RecordType.Parent Then
                             .Append("</tr><tr>")
                             .Append(hsCommon.FormatCell("Grouping Parent Ref", "tablerowUpluginodd", "1", "Left"))
                             sbEdit.Clear()

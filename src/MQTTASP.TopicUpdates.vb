@@ -22,7 +22,7 @@ Partial Friend Class MQTTASP
             ' Only a subscription whose Ref also has a publish entry is unlinked here. Either way,
             ' its row is still redrawn below.
             If MQTTSendDictionary.ContainsKey(iRef) Then 'Unassociate regular device
-                oMQTT.PluginDevice = 1
+                oMQTT.PluginDevice = RecordType.Child
                 ' This must run before Ref is set to -1 because it uses the old Ref.
                 UpdateRefDictionary(oMQTT.Ref) 'Remove old Ref reference
                 oMQTT.Ref = -1
@@ -34,7 +34,7 @@ Partial Friend Class MQTTASP
                     .Topic = ""
                     .Accept = False
                     UpdateEditPub(oPub)
-                    .PluginDevice = 0
+                    .PluginDevice = RecordType.NonPlugin
                 End With
                 SaveSend(oPub)
 
@@ -74,7 +74,7 @@ Partial Friend Class MQTTASP
                         DeleteDeviceAndParentLink(oldRef)
                         UpdateRefDictionary(oldRef) 'Remove old Ref reference
                         oMQTT.Ref = iRef
-                        oMQTT.PluginDevice = 0
+                        oMQTT.PluginDevice = RecordType.NonPlugin
                         DeleteRefRecord(iRef)
                         SaveReceive(oMQTT)
 
@@ -143,13 +143,13 @@ Partial Friend Class MQTTASP
         Else
             ' PDevice stays 1 unless the Ref already has a publish entry. In that case the link
             ' goes to the existing device (0).
-            Dim PDevice As Integer = 1
+            Dim PDevice As Integer = RecordType.Child
             Dim sPubTopic As String = ""
             If MQTTSendDictionary.ContainsKey(iRef) = True Then
                 Dim oPub As MqttReport = MQTTSendDictionary(iRef)
                 Dim sStoredSource As String = oPub.Source
                 sPubTopic = oPub.Topic
-                PDevice = 0
+                PDevice = RecordType.NonPlugin
                 If sStoredSource <> "" AndAlso sStoredSource <> sSource Then
                     pageCommands.Add("popmessage", "Ref " & sValue & " has already been associated with subscription " & sStoredSource)
                     Dim iRow As Integer = CInt(ReceiveRowDictionary(sSource))
@@ -179,7 +179,7 @@ Partial Friend Class MQTTASP
                 ' The publish topic comes from the first of these that is set: the other
                 ' subscription's topic, this subscription's Topic, the existing publish topic, or
                 ' DefaultTopic.
-                If PDevice = 0 Then
+                If PDevice = RecordType.NonPlugin Then
                     If oOtherSub Is Nothing Then
                         If ESub.Topic = "" Then
                             If sPubTopic = "" Then
@@ -205,7 +205,7 @@ Partial Friend Class MQTTASP
                         ESub = MQTTSendDictionary(iRef)
                         ESub.Source = sSource
                         ESub.Topic = sPubTopic
-                        ESub.PluginDevice = 0
+                        ESub.PluginDevice = RecordType.NonPlugin
                         ESub.Template = sTemplate
                         ESub.Accept = True
                         ESub.ChangeType = iChange
@@ -379,7 +379,7 @@ Partial Friend Class MQTTASP
                 ' A plugin-owned subscription is deleted along with its device. A subscription
                 ' linked to an existing device only loses its source and is saved as a send record
                 ' if it has a Ref.
-                If oRec.PluginDevice <> 0 Then
+                If oRec.PluginDevice <> RecordType.NonPlugin Then
                     Dim iOtherRef As Integer = oRec.Ref
                     If iOtherRef <> -1 Then DeleteDeviceAndParentLink(iOtherRef)
                     DeleteSourceRecord(sValue)

@@ -420,7 +420,7 @@ Partial Friend Class MQTTASP
                             Dim oRec As MqttReport = MQTTReceiveDictionary(sEditTopic)
                             ' A plug-in topic goes with its device; a non-plug-in device only loses
                             ' its subscribe topic, as in UpdateCommandTopic.
-                            If oRec.PluginDevice <> 0 Then
+                            If oRec.PluginDevice <> RecordType.NonPlugin Then
                                 RemoveObsolete(sEditTopic)
                             Else
                                 UpdateExpress(sEditTopic, "", oRec)
