@@ -344,32 +344,32 @@ Partial Friend Class MQTTASP
                 ' log, 5 value+update, 6 value+log, 7 update+log, 3 all. Each checkbox moves
                 ' between these codes by table, so adding or removing one kind must never be done
                 ' with Or/And. A code that already includes the kind is left as it is.
-                If mySend.ChangeType = 0 Then 'none
-                    mySend.ChangeType = 2 'update
-                ElseIf mySend.ChangeType = 1 Then 'value
-                    mySend.ChangeType = 5 'value+update
-                ElseIf mySend.ChangeType = 4 Then 'log
-                    mySend.ChangeType = 7 'update+log
-                ElseIf mySend.ChangeType = 6 Then 'value+log
-                    mySend.ChangeType = 3 'all
+                If mySend.ChangeType = EventChangeType.IgnoreChange Then 'none
+                    mySend.ChangeType = EventChangeType.StringChange 'update
+                ElseIf mySend.ChangeType = EventChangeType.ValueChange Then 'value
+                    mySend.ChangeType = EventChangeType.ValueAndStringChange 'value+update
+                ElseIf mySend.ChangeType = EventChangeType.LogChange Then 'log
+                    mySend.ChangeType = EventChangeType.StringAndLogChange 'update+log
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndLogChange Then 'value+log
+                    mySend.ChangeType = EventChangeType.AnyChange 'all
                 End If
             Else
-                If mySend.ChangeType = 3 Then 'all
-                    mySend.ChangeType = 6 'value+log
-                ElseIf mySend.ChangeType = 2 Then 'update
-                    mySend.ChangeType = 0 'none
-                ElseIf mySend.ChangeType = 5 Then 'value+update
-                    mySend.ChangeType = 1 'value
-                ElseIf mySend.ChangeType = 7 Then 'update+log
-                    mySend.ChangeType = 4 'log
+                If mySend.ChangeType = EventChangeType.AnyChange Then 'all
+                    mySend.ChangeType = EventChangeType.ValueAndLogChange 'value+log
+                ElseIf mySend.ChangeType = EventChangeType.StringChange Then 'update
+                    mySend.ChangeType = EventChangeType.IgnoreChange 'none
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndStringChange Then 'value+update
+                    mySend.ChangeType = EventChangeType.ValueChange 'value
+                ElseIf mySend.ChangeType = EventChangeType.StringAndLogChange Then 'update+log
+                    mySend.ChangeType = EventChangeType.LogChange 'log
                 End If
             End If
             ' Once the string callback is registered the global flag stays True and clearing the
             ' box never unregisters it, so RegisterEvents(2) runs only while the flag is still
             ' False.
             If Not gStringCallback Then
-                If mySend.ChangeType = 2 OrElse mySend.ChangeType = 7 OrElse
-                        mySend.ChangeType = 5 OrElse mySend.ChangeType = 3 Then
+                If mySend.ChangeType = EventChangeType.StringChange OrElse mySend.ChangeType = EventChangeType.StringAndLogChange OrElse
+                        mySend.ChangeType = EventChangeType.ValueAndStringChange OrElse mySend.ChangeType = EventChangeType.AnyChange Then
                     gStringCallback = True
                     RegisterEvents(2)
                 End If
@@ -392,14 +392,14 @@ Partial Friend Class MQTTASP
             End If
 
             If sValue = "checked" Then
-                If mySend.ChangeType = 0 Then 'none
-                    mySend.ChangeType = 4 'log
-                ElseIf mySend.ChangeType = 1 Then 'value
-                    mySend.ChangeType = 6 'value+log
-                ElseIf mySend.ChangeType = 2 Then 'update
-                    mySend.ChangeType = 7 'update+log
-                ElseIf mySend.ChangeType = 5 Then 'value+update
-                    mySend.ChangeType = 3 'all
+                If mySend.ChangeType = EventChangeType.IgnoreChange Then 'none
+                    mySend.ChangeType = EventChangeType.LogChange 'log
+                ElseIf mySend.ChangeType = EventChangeType.ValueChange Then 'value
+                    mySend.ChangeType = EventChangeType.ValueAndLogChange 'value+log
+                ElseIf mySend.ChangeType = EventChangeType.StringChange Then 'update
+                    mySend.ChangeType = EventChangeType.StringAndLogChange 'update+log
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndStringChange Then 'value+update
+                    mySend.ChangeType = EventChangeType.AnyChange 'all
                 End If
                 ' Keyed by Location2, Location and Name joined without a separator; a device with
                 ' no such name is not added, and a repeated display name keeps the first ref.
@@ -407,14 +407,14 @@ Partial Friend Class MQTTASP
                     LogDeviceDictionary.Add(sDisplayName, iRef)
                 End If
             Else
-                If mySend.ChangeType = 3 Then 'all
-                    mySend.ChangeType = 5 'value+update
-                ElseIf mySend.ChangeType = 7 Then 'update+log
-                    mySend.ChangeType = 2 'update
-                ElseIf mySend.ChangeType = 6 Then 'value+log
-                    mySend.ChangeType = 1 'value
+                If mySend.ChangeType = EventChangeType.AnyChange Then 'all
+                    mySend.ChangeType = EventChangeType.ValueAndStringChange 'value+update
+                ElseIf mySend.ChangeType = EventChangeType.StringAndLogChange Then 'update+log
+                    mySend.ChangeType = EventChangeType.StringChange 'update
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndLogChange Then 'value+log
+                    mySend.ChangeType = EventChangeType.ValueChange 'value
                 Else
-                    mySend.ChangeType = 0 'none
+                    mySend.ChangeType = EventChangeType.IgnoreChange 'none
                 End If
                 If sDisplayName <> "" AndAlso LogDeviceDictionary.ContainsKey(sDisplayName) Then
                     LogDeviceDictionary.Remove(sDisplayName)
@@ -423,8 +423,8 @@ Partial Friend Class MQTTASP
             ' Likewise RegisterEvents(3) runs only the first time a code containing log (4, 6, 7
             ' or 3) is set.
             If Not gLogCallback Then
-                If mySend.ChangeType = 4 OrElse mySend.ChangeType = 7 OrElse
-                        mySend.ChangeType = 6 OrElse mySend.ChangeType = 3 Then
+                If mySend.ChangeType = EventChangeType.LogChange OrElse mySend.ChangeType = EventChangeType.StringAndLogChange OrElse
+                        mySend.ChangeType = EventChangeType.ValueAndLogChange OrElse mySend.ChangeType = EventChangeType.AnyChange Then
                     gLogCallback = True
                     RegisterEvents(3)
                 End If
@@ -437,31 +437,31 @@ Partial Friend Class MQTTASP
         If MQTTSendDictionary.ContainsKey(iRef) Then
             Dim mySend As MqttReport = MQTTSendDictionary(iRef)
             If sValue = "checked" Then
-                If mySend.ChangeType = 0 Then 'none
-                    mySend.ChangeType = 1 'value
-                ElseIf mySend.ChangeType = 4 Then 'log
-                    mySend.ChangeType = 6 'value+log
-                ElseIf mySend.ChangeType = 2 Then 'update
-                    mySend.ChangeType = 5 'value+update
-                ElseIf mySend.ChangeType = 7 Then 'update+log
-                    mySend.ChangeType = 3 'all
+                If mySend.ChangeType = EventChangeType.IgnoreChange Then 'none
+                    mySend.ChangeType = EventChangeType.ValueChange 'value
+                ElseIf mySend.ChangeType = EventChangeType.LogChange Then 'log
+                    mySend.ChangeType = EventChangeType.ValueAndLogChange 'value+log
+                ElseIf mySend.ChangeType = EventChangeType.StringChange Then 'update
+                    mySend.ChangeType = EventChangeType.ValueAndStringChange 'value+update
+                ElseIf mySend.ChangeType = EventChangeType.StringAndLogChange Then 'update+log
+                    mySend.ChangeType = EventChangeType.AnyChange 'all
                 End If
             Else
-                If mySend.ChangeType = 3 Then 'all
-                    mySend.ChangeType = 7 'update+log
-                ElseIf mySend.ChangeType = 1 Then 'value
-                    mySend.ChangeType = 0 'none
-                ElseIf mySend.ChangeType = 5 Then 'value+update
-                    mySend.ChangeType = 2 'update
-                ElseIf mySend.ChangeType = 6 Then 'value+log
-                    mySend.ChangeType = 4 'log
+                If mySend.ChangeType = EventChangeType.AnyChange Then 'all
+                    mySend.ChangeType = EventChangeType.StringAndLogChange 'update+log
+                ElseIf mySend.ChangeType = EventChangeType.ValueChange Then 'value
+                    mySend.ChangeType = EventChangeType.IgnoreChange 'none
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndStringChange Then 'value+update
+                    mySend.ChangeType = EventChangeType.StringChange 'update
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndLogChange Then 'value+log
+                    mySend.ChangeType = EventChangeType.LogChange 'log
                 End If
             End If
             ' Likewise RegisterEvents(1) runs only the first time a code containing value (1, 5, 6
             ' or 3) is set.
             If Not gValueCallback Then
-                If mySend.ChangeType = 1 OrElse mySend.ChangeType = 6 OrElse
-                        mySend.ChangeType = 5 OrElse mySend.ChangeType = 3 Then
+                If mySend.ChangeType = EventChangeType.ValueChange OrElse mySend.ChangeType = EventChangeType.ValueAndLogChange OrElse
+                        mySend.ChangeType = EventChangeType.ValueAndStringChange OrElse mySend.ChangeType = EventChangeType.AnyChange Then
                     gValueCallback = True
                     RegisterEvents(1)
                 End If

@@ -314,9 +314,9 @@ Partial Friend Class MQTTASP
                     ' String, 6 checks Value and Log, 7 checks String and Log, and 1, 2 and 4
                     ' check one box each. Any other value, such as 0 or 8, leaves every box
                     ' unchecked.
-                    bValue = (.ChangeType = 1 OrElse .ChangeType = 5 OrElse .ChangeType = 6) OrElse (.ChangeType = 3)
-                    bDevice = (.ChangeType = 2 OrElse .ChangeType = 5 OrElse .ChangeType = 7) OrElse (.ChangeType = 3)
-                    bLog = (.ChangeType = 4 OrElse .ChangeType = 6 OrElse .ChangeType = 7) OrElse (.ChangeType = 3)
+                    bValue = (.ChangeType = EventChangeType.ValueChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.ValueAndLogChange) OrElse (.ChangeType = EventChangeType.AnyChange)
+                    bDevice = (.ChangeType = EventChangeType.StringChange OrElse .ChangeType = EventChangeType.ValueAndStringChange OrElse .ChangeType = EventChangeType.StringAndLogChange) OrElse (.ChangeType = EventChangeType.AnyChange)
+                    bLog = (.ChangeType = EventChangeType.LogChange OrElse .ChangeType = EventChangeType.ValueAndLogChange OrElse .ChangeType = EventChangeType.StringAndLogChange) OrElse (.ChangeType = EventChangeType.AnyChange)
                 End With
             End If
             Dim jqc As New StringBuilder

@@ -160,7 +160,7 @@ Partial Friend Class MQTTASP
             Dim sOtherTopic As String = ""
             Dim oOtherSub As MqttReport = Nothing
             Dim sTemplate As String = gDefaultPayloadTemplate
-            Dim iChange As Integer = 1
+            Dim iChange As Integer = EventChangeType.ValueChange
             ' The device is checked again because the receive entry may be missing. Then only the
             ' edit state below is set.
             If MQTTReceiveDictionary.ContainsKey(sSource) = True AndAlso hs.DeviceExistsRef(iRef) Then

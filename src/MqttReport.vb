@@ -306,7 +306,7 @@ Friend Class MqttReport
         .AccumMidnight = 0,
         .FilterSensitivity = 1,
         .Expression = ""}
-    Private iChangeType As Integer = 1
+    Private iChangeType As Integer = EventChangeType.ValueChange
 
 
 #Region "VGP Control"
