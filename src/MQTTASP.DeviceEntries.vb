@@ -133,7 +133,7 @@ Partial Friend Class MQTTASP
             If MQTTReceiveDictionary.ContainsKey(sEditTopic) Then
                 Dim mqd As MqttReport = MQTTReceiveDictionary.Item(sEditTopic)
                 ' Types 2 (Number) and 5 (ColorPicker) get no VSP editor.
-                If mqd.StatusType = 2 OrElse mqd.StatusType = 5 Then
+                If mqd.StatusType = StatusTypes.Number OrElse mqd.StatusType = StatusTypes.ColorPicker Then
                     stb.Append("&nbsp;")
                 Else
                     Dim dVGP As Dictionary(Of String, Integer) = mqd.GetVGP

@@ -177,7 +177,7 @@ Partial Friend Class MQTTASP
                         .Source = sValue
                         ManageExpress(myReceive)
                         .Express = gExpressModeDefault
-                        .StatusType = 0
+                        .StatusType = StatusTypes.StatusOnly
                         .Subscribe = True
                         .PluginDevice = RecordType.Child
                     End With
@@ -486,9 +486,9 @@ Partial Friend Class MQTTASP
                         .AddVGPNew(arrValues(idx).Trim)
                     Next
                     If arrValues.Length > 3 Then
-                        .StatusType = 4
+                        .StatusType = StatusTypes.List
                     Else
-                        .StatusType = 1
+                        .StatusType = StatusTypes.Button
                     End If
                     divToUpdate.Add("SubTypeEntry", SubTypeEntry(.Ref, .Payload))
                 Else

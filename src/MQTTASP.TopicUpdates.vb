@@ -596,7 +596,7 @@ Partial Friend Class MQTTASP
         divToUpdate.Add("SubReplaceEntry", SubReplaceEntry(""))
         divToUpdate.Add("SubExtractEntry", SubExtractEntry(""))
         divToUpdate.Add("SubTopicEntry", SubTopicEntry(""))
-        divToUpdate.Add("SubMiscEntry", SubMiscEntry(262160))
+        divToUpdate.Add("SubMiscEntry", SubMiscEntry(DEFAULTMISC))
         divToUpdate.Add("SubParentEntry", SubParentEntry(""))
         divToUpdate.Add("SubTypeEntry", SubTypeEntry(-1, ""))
         divToUpdate.Add("SubVGPEntry", SubVGPEntry())

@@ -102,7 +102,7 @@ Partial Friend Class MQTTASP
                             ' cleared only when Misc bit 262144 is set, so otherwise existing
                             ' graphics are kept.
                             hs.DeviceVSP_ClearAll(iRef, True)
-                            If (ReceiveItem.Misc And 262144) <> 0 Then
+                            If (ReceiveItem.Misc And Enums.dvMISC.NO_GRAPHICS_DISPLAY) <> 0 Then
                                 hs.DeviceVGP_ClearAll(iRef, True)
                             End If
 
@@ -110,16 +110,16 @@ Partial Friend Class MQTTASP
                                 ' Turns bit 256 on and bit 16 off. For the default Misc of 262160,
                                 ' this gives 262400. The change is saved below and then mirrored
                                 ' onto the device.
-                                ReceiveItem.Misc = (ReceiveItem.Misc Or 256) And Not 16
+                                ReceiveItem.Misc = (ReceiveItem.Misc Or Enums.dvMISC.SHOW_VALUES) And Not Enums.dvMISC.STATUS_ONLY
                             End If
 
                             ' Types 5 and 6 share the colour picker, and any type not listed here
                             ' falls back to text.
-                            If iStatusType = 4 Then
+                            If iStatusType = StatusTypes.List Then
                                 ListType(iRef, bConstainSet, oVGPList, ReceiveItem)
-                            ElseIf iStatusType = 0 Then
+                            ElseIf iStatusType = StatusTypes.StatusOnly Then
                                 SetInitialProperties(ReceiveItem, iRef)
-                            ElseIf iStatusType = 1 Then
+                            ElseIf iStatusType = StatusTypes.Button Then
                                 ' A single stored value is expanded into a two-state button.
                                 ' GetPairs must return at least two entries, or the indexing below
                                 ' throws and is caught by the outer handler.
@@ -146,11 +146,11 @@ Partial Friend Class MQTTASP
                                     ButtonType(iRef, bConstainSet, oVGPList1, ReceiveItem)
                                 End If
 
-                            ElseIf iStatusType = 2 Then
+                            ElseIf iStatusType = StatusTypes.Number Then
                                 NumberType(iRef, bConstainSet, ReceiveItem)
-                            ElseIf iStatusType = 5 Then
+                            ElseIf iStatusType = StatusTypes.ColorPicker Then
                                 ColorPickerType(iRef, bConstainSet, ReceiveItem)
-                            ElseIf iStatusType = 6 Then
+                            ElseIf iStatusType = StatusTypes.ColorXY Then
                                 ColorPickerType(iRef, bConstainSet, ReceiveItem)
                             Else
                                 TextType(iRef, bConstainSet, ReceiveItem)
@@ -164,35 +164,35 @@ Partial Friend Class MQTTASP
                             ' Each of these six bits is copied onto the device, set when on and
                             ' cleared when off. Bits not listed here are left as they are on the
                             ' device.
-                            If (iMiscFlags And 524288) <> 0 Then
-                                .MISC_Set(hs, CType(524288, Enums.dvMISC))
+                            If (iMiscFlags And Enums.dvMISC.NO_STATUS_DISPLAY) <> 0 Then
+                                .MISC_Set(hs, Enums.dvMISC.NO_STATUS_DISPLAY)
                             Else
-                                .MISC_Clear(hs, CType(524288, Enums.dvMISC))
+                                .MISC_Clear(hs, Enums.dvMISC.NO_STATUS_DISPLAY)
                             End If
-                            If (iMiscFlags And 262144) <> 0 Then
-                                .MISC_Set(hs, CType(262144, Enums.dvMISC))
+                            If (iMiscFlags And Enums.dvMISC.NO_GRAPHICS_DISPLAY) <> 0 Then
+                                .MISC_Set(hs, Enums.dvMISC.NO_GRAPHICS_DISPLAY)
                             Else
-                                .MISC_Clear(hs, CType(262144, Enums.dvMISC))
+                                .MISC_Clear(hs, Enums.dvMISC.NO_GRAPHICS_DISPLAY)
                             End If
-                            If (iMiscFlags And 512) <> 0 Then
-                                .MISC_Set(hs, CType(512, Enums.dvMISC))
+                            If (iMiscFlags And Enums.dvMISC.AUTO_VOICE_COMMAND) <> 0 Then
+                                .MISC_Set(hs, Enums.dvMISC.AUTO_VOICE_COMMAND)
                             Else
-                                .MISC_Clear(hs, CType(512, Enums.dvMISC))
+                                .MISC_Clear(hs, Enums.dvMISC.AUTO_VOICE_COMMAND)
                             End If
-                            If (iMiscFlags And 4096) <> 0 Then
-                                .MISC_Set(hs, CType(4096, Enums.dvMISC))
+                            If (iMiscFlags And Enums.dvMISC.SET_DOES_NOT_CHANGE_LAST_CHANGE) <> 0 Then
+                                .MISC_Set(hs, Enums.dvMISC.SET_DOES_NOT_CHANGE_LAST_CHANGE)
                             Else
-                                .MISC_Clear(hs, CType(4096, Enums.dvMISC))
+                                .MISC_Clear(hs, Enums.dvMISC.SET_DOES_NOT_CHANGE_LAST_CHANGE)
                             End If
-                            If (iMiscFlags And 256) <> 0 Then
-                                .MISC_Set(hs, CType(256, Enums.dvMISC))
+                            If (iMiscFlags And Enums.dvMISC.SHOW_VALUES) <> 0 Then
+                                .MISC_Set(hs, Enums.dvMISC.SHOW_VALUES)
                             Else
-                                .MISC_Clear(hs, CType(256, Enums.dvMISC))
+                                .MISC_Clear(hs, Enums.dvMISC.SHOW_VALUES)
                             End If
-                            If (iMiscFlags And 16) <> 0 Then
-                                .MISC_Set(hs, CType(16, Enums.dvMISC))
+                            If (iMiscFlags And Enums.dvMISC.STATUS_ONLY) <> 0 Then
+                                .MISC_Set(hs, Enums.dvMISC.STATUS_ONLY)
                             Else
-                                .MISC_Clear(hs, CType(16, Enums.dvMISC))
+                                .MISC_Clear(hs, Enums.dvMISC.STATUS_ONLY)
                             End If
                         End If
                     End If
@@ -295,7 +295,7 @@ Friend Class MqttReport
     ''' The default is 262160. Bit 262144 lets UpdateDeviceProperties clear graphic pairs, and bit
     ''' 16 is cleared there once a Topic is set.
     ''' </summary>
-    Private iMisc As Integer = 262144 Or 16
+    Private iMisc As Integer = DEFAULTMISC
     Private sTemplate As String = gDefaultPayloadTemplate
     Private oTransform As New Transform With {
         .RateDevice = -1,
