@@ -20,7 +20,7 @@ Partial Class MQTTASP
         'Purpose is to associate Plugin Subscription with sort index so when HS selects items the same items are selected on MQTT side.
 
         Dim SortedAssociationDictionary As New SortedDictionary(Of String, MqttReport)
-        Dim fPlugIn As Boolean
+        Dim fNonPlugin As Boolean
         Dim sbRow As StringBuilder
         Dim sB As StringBuilder
         Dim iRow, i, iColSpan As Integer
@@ -302,10 +302,10 @@ Partial Class MQTTASP
                     sbRow.Clear()
                     sbRow.Append("<tr>")
 
-                    fPlugIn = False
-                    ' fPlugIn is True only when PluginDevice is 0. Those rows take the send layout
+                    fNonPlugin = False
+                    ' fNonPlugin is True only when PluginDevice is 0. Those rows take the send layout
                     ' further down and are keyed by Ref in SendRowDictionary.
-                    If MqttRep.PluginDevice = RecordType.NonPlugin Then fPlugIn = True
+                    If MqttRep.PluginDevice = RecordType.NonPlugin Then fNonPlugin = True
 
                     With MqttRep
                         sRow = iRow.ToString
@@ -318,7 +318,7 @@ Partial Class MQTTASP
                         If NonPluginSubscriptionList.Contains(MqttRep.Ref) Then
                             sBackColor = arrHistoryStyle(iRow Mod 2)
                         Else
-                            If fPlugIn = False Then
+                            If fNonPlugin = False Then
                                 sBackColor = arrPluginStyle(If(InStr(.Source, ":", CompareMethod.Binary) = 0, 0, 1))
                             Else
                                 sBackColor = arrNonPluginStyle(iRow Mod 2)
@@ -333,10 +333,10 @@ Partial Class MQTTASP
                         Else
                             i = 1
                         End If
-                        ' Entry format is Source~Ref~fPlugIn~marker. For example, Source
-                        ' "home/temp", Ref 12, fPlugIn False and no colon give
+                        ' Entry format is Source~Ref~fNonPlugin~marker. For example, Source
+                        ' "home/temp", Ref 12, fNonPlugin False and no colon give
                         ' "home/temp~12~false~0".
-                        arrIndex(iRow - 1) = .Source & "~" & iIndex.ToString & "~" & fPlugIn.ToString.ToLower & "~"
+                        arrIndex(iRow - 1) = .Source & "~" & iIndex.ToString & "~" & fNonPlugin.ToString.ToLower & "~"
                         ' PluginDevice 2 marks a parent row. It gets "Parent" as its marker and,
                         ' in the receive layout, a single spanning topic cell.
                         If MqttRep.PluginDevice = RecordType.Parent Then
@@ -355,7 +355,7 @@ Partial Class MQTTASP
                         End If
 
                         sbRow.Append(hsCommon.formatCell(ExpressColumn(sRow, MqttRep), sBackColor, "1", "Center"))
-                        If fPlugIn = False Then
+                        If fNonPlugin = False Then
                             ' A Source of Nothing has no row key, and a repeated Source keeps its
                             ' first row, so the build goes on with the rows after it.
                             If .Source IsNot Nothing AndAlso Not ReceiveRowDictionary.ContainsKey(.Source) Then ReceiveRowDictionary.Add(.Source, sRow)

@@ -305,9 +305,9 @@ Partial Friend Class MQTTASP
                     With myRecord
                         Dim nr As String = curr_row.ToString
                         curr_row += 1
-                        ' myPlugin is True only when PluginDevice is 0. Those rows get the send
+                        ' myNonPlugin is True only when PluginDevice is 0. Those rows get the send
                         ' layout below, and every other value gets the receive layout.
-                        Dim myPlugin As Boolean = (.PluginDevice = RecordType.NonPlugin)
+                        Dim myNonPlugin As Boolean = (.PluginDevice = RecordType.NonPlugin)
                         Dim plabel As String = .Ref.ToString
                         Dim HSREF As Integer = .Ref
                         Dim shade As Integer
@@ -323,14 +323,14 @@ Partial Friend Class MQTTASP
                             ' curr_row was already incremented, so the alternation follows the
                             ' 1-based row number.
                             rowStyle = MqttAppModule.arrHistoryStyle(curr_row Mod 2)
-                        ElseIf Not myPlugin Then
+                        ElseIf Not myNonPlugin Then
                             rowStyle = MqttAppModule.arrPluginStyle(shade)
                         Else
                             rowStyle = MqttAppModule.arrNonPluginStyle(curr_row Mod 2)
                         End If
                         ' Entry format is Source~Ref~true|false~shade, with "Parent" replacing the
                         ' shade when PluginDevice is 2. For example: "a:b~42~false~1".
-                        arrIndex(curr_row - 1) = .Source & "~" & plabel & "~" & myPlugin.ToString.ToLower & "~"
+                        arrIndex(curr_row - 1) = .Source & "~" & plabel & "~" & myNonPlugin.ToString.ToLower & "~"
                         If .PluginDevice = RecordType.Parent Then
                             arrIndex(curr_row - 1) &= "Parent"
                         Else
@@ -344,7 +344,7 @@ Partial Friend Class MQTTASP
                         End If
                         'COLUMN: EXPRESS ····················
                         sRow.Append(FormatCell(ExpressColumn(nr, myRecord), rowStyle))
-                        If Not myPlugin Then
+                        If Not myNonPlugin Then
                             ' A Source of Nothing has no row key, and a repeated Source keeps its
                             ' first row, so rendering goes on with the rows after it.
                             If .Source IsNot Nothing AndAlso Not ReceiveRowDictionary.ContainsKey(.Source) Then ReceiveRowDictionary.Add(.Source, nr)
