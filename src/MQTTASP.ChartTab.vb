@@ -150,16 +150,16 @@ Partial Friend Class MQTTASP
         ' (ChartRefList); any other text is matched against the first list (ChartList). Exactly
         ' one of the two locals is non-empty unless sSelected is empty.
         If IsNumeric(sSelected) Then
-            sSelectedDevice = ""
-            sSelectedTopic = sSelected
-        Else
             sSelectedDevice = sSelected
             sSelectedTopic = ""
+        Else
+            sSelectedDevice = ""
+            sSelectedTopic = sSelected
         End If
 
         s = New StringBuilder()
         Dim DropListA As New jqDropList(MyPageId & sName, "MQTT Setup", False)
-        If sSelectedDevice = "" Then
+        If sSelectedTopic = "" Then
             DropListA.AddItem("", "", True)
         Else
             DropListA.AddItem("", "", False)
@@ -167,7 +167,7 @@ Partial Friend Class MQTTASP
 
         If Not ChartList Is Nothing Then
             For Each ThisTopic In ChartList
-                If sSelectedDevice = ThisTopic Then
+                If sSelectedTopic = ThisTopic Then
                     DropListA.AddItem(ThisTopic, ThisTopic, True)
                 Else
                     DropListA.AddItem(ThisTopic, ThisTopic, False)
@@ -180,7 +180,7 @@ Partial Friend Class MQTTASP
         ' The device list gets the same control id plus "B", so both lists for one axis post back
         ' under related names.
         Dim DropListB As New jqDropList(MyPageId & sName & "B", "MQTT Setup", False)
-        If sSelectedTopic = "" Then
+        If sSelectedDevice = "" Then
             DropListB.AddItem("", "", True)
         Else
             DropListB.AddItem("", "", False)
@@ -202,7 +202,7 @@ Partial Friend Class MQTTASP
                     End If
                 End If
 
-                If sSelectedTopic = sRef Then
+                If sSelectedDevice = sRef Then
                     DropListB.AddItem(selectText, sRef, True)
                 Else
                     DropListB.AddItem(selectText, sRef, False)
