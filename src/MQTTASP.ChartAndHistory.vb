@@ -81,10 +81,10 @@ Partial Class MQTTASP
             MinTime = Double.MaxValue
             dFirstDateTime = Line1info.FirstDate
             dLastDateTime = Line1info.LastDate
-            L2Min = Line1info.MinValue
-            L2Max = Line1info.MaxValue
-            L1Min = Line2Info.MinValue
-            L1Max = Line2Info.MaxValue
+            L1Min = Line1info.MinValue
+            L1Max = Line1info.MaxValue
+            L2Min = Line2Info.MinValue
+            L2Max = Line2Info.MaxValue
             ' The time range covers both series only when the second line is shown; otherwise
             ' Line1 alone sets it.
             If CY2Name <> "" Then
@@ -182,24 +182,24 @@ Partial Class MQTTASP
                 .AxisX.TitleAlignment = System.Drawing.StringAlignment.Center
 
                 'Y1 Axis
-                YRange = (L2Max - L2Min) * 0.1
-                hsCommon.hsWritelog("zalreVex Debug", "MakeChart Y1 RawRange " & YRange.ToString & ", Min=" & L2Min.ToString & ", Max=" & L2Max.ToString)
+                YRange = (L1Max - L1Min) * 0.1
+                hsCommon.hsWritelog("zalreVex Debug", "MakeChart Y1 RawRange " & YRange.ToString & ", Min=" & L1Min.ToString & ", Max=" & L1Max.ToString)
                 ' Pads the axis by 10% of the data span on each side; a zero minimum is kept so
                 ' the axis still starts at 0. Example: min 20, max 30 gives YRange 1 and an axis
                 ' of 19 to 31.
-                If L2Min <> 0 Then L2Min = L2Min - YRange
-                L2Max = L2Max + YRange
+                If L1Min <> 0 Then L1Min = L1Min - YRange
+                L1Max = L1Max + YRange
                 ' Bounds are rounded outward only when the padding exceeds 0.5. Example: min 20,
                 ' max 24 gives YRange 0.4, and the axis stays at 19.6 to 24.4.
                 If YRange > 0.5 Then
-                    L2Min = Math.Floor(L2Min)
-                    L2Max = Math.Ceiling(L2Max)
+                    L1Min = Math.Floor(L1Min)
+                    L1Max = Math.Ceiling(L1Max)
                 End If
                 ' A numeric YMax or YMin from the chart settings replaces the computed bound. Any
                 ' other value keeps the padded one.
-                If IsNumeric(Y1Info.YMax) Then L2Max = Y1Info.YMax
-                If IsNumeric(Y1Info.YMin) Then L2Min = Y1Info.YMin
-                hsCommon.hsWritelog("zalreVex Debug", "MakeChart Y1 range " & YRange.ToString & ", Min=" & L2Min.ToString & ", Max=" & L2Max.ToString)
+                If IsNumeric(Y1Info.YMax) Then L1Max = Y1Info.YMax
+                If IsNumeric(Y1Info.YMin) Then L1Min = Y1Info.YMin
+                hsCommon.hsWritelog("zalreVex Debug", "MakeChart Y1 range " & YRange.ToString & ", Min=" & L1Min.ToString & ", Max=" & L1Max.ToString)
 
                 .AxisY.Enabled = System.Web.UI.DataVisualization.Charting.AxisEnabled.Auto
                 .AxisY.MinorGrid.Enabled = False
@@ -216,8 +216,8 @@ Partial Class MQTTASP
                     .AxisY.Minimum = Double.NaN
                     .AxisY.Maximum = Double.NaN
                 Else
-                    .AxisY.Minimum = L2Min
-                    .AxisY.Maximum = L2Max
+                    .AxisY.Minimum = L1Min
+                    .AxisY.Maximum = L1Max
                 End If
                 .AxisY.Title = CYName
                 .AxisY.TitleFont = New System.Drawing.Font("Verdana", 9, System.Drawing.FontStyle.Regular)
@@ -228,16 +228,16 @@ Partial Class MQTTASP
                 ' The second axis gets the same padding, rounding and override rules as the first.
                 If CY2Name <> "" Then
                     'Y2 Axis
-                    YRange = (L1Max - L1Min) * 0.1
-                    If L1Min <> 0 Then L1Min = L1Min - YRange
-                    L1Max = L1Max + YRange
+                    YRange = (L2Max - L2Min) * 0.1
+                    If L2Min <> 0 Then L2Min = L2Min - YRange
+                    L2Max = L2Max + YRange
                     If YRange > 0.5 Then
-                        L1Min = Math.Floor(L1Min)
-                        L1Max = Math.Ceiling(L1Max)
+                        L2Min = Math.Floor(L2Min)
+                        L2Max = Math.Ceiling(L2Max)
                     End If
-                    If IsNumeric(Y2Info.YMax) Then L1Max = Y2Info.YMax
-                    If IsNumeric(Y2Info.YMin) Then L1Min = Y2Info.YMin
-                    hsCommon.hsWritelog("zalreVex Debug", "MakeChart Y2 range " & YRange.ToString & ", Min=" & L1Min.ToString & ", Max=" & L1Max.ToString)
+                    If IsNumeric(Y2Info.YMax) Then L2Max = Y2Info.YMax
+                    If IsNumeric(Y2Info.YMin) Then L2Min = Y2Info.YMin
+                    hsCommon.hsWritelog("zalreVex Debug", "MakeChart Y2 range " & YRange.ToString & ", Min=" & L2Min.ToString & ", Max=" & L2Max.ToString)
 
                     .AxisY2.Enabled = System.Web.UI.DataVisualization.Charting.AxisEnabled.Auto
                     .AxisY2.MinorGrid.Enabled = False
@@ -253,8 +253,8 @@ Partial Class MQTTASP
                         .AxisY2.Minimum = Double.NaN
                         .AxisY2.Maximum = Double.NaN
                     Else
-                        .AxisY2.Minimum = L1Min
-                        .AxisY2.Maximum = L1Max
+                        .AxisY2.Minimum = L2Min
+                        .AxisY2.Maximum = L2Max
                     End If
                     .AxisY2.Title = CY2Name
                     .AxisY2.TitleFont = New System.Drawing.Font("Verdana", 9, System.Drawing.FontStyle.Regular)
