@@ -466,7 +466,7 @@ Partial Friend Class MQTTASP
 
 
     ''' <summary>
-    ''' Regex holds pattern at index 0, extract at 1 and match at 2. The array is written back so
+    ''' Regex holds pattern at index 0, replace at 1 and match at 2. The array is written back so
     ''' the property setter runs, and an array shorter than three throws and is only logged.
     ''' </summary>
     Private Sub UpdateMatch(sSource As String, sValue As String)
@@ -483,7 +483,7 @@ Partial Friend Class MQTTASP
             hsWritelogEx("zalreVex", "UpdateMatch " & sSource, ex.Message)
         End Try
     End Sub
-    Private Sub UpdateExtract(sSource As String, sValue As String)
+    Private Sub UpdateReplace(sSource As String, sValue As String)
         Try
             If MQTTReceiveDictionary.ContainsKey(sSource) = True Then
                 Dim oRec As MqttReport = MQTTReceiveDictionary(sSource)
@@ -494,7 +494,7 @@ Partial Friend Class MQTTASP
                 SaveReceive(oRec)
             End If
         Catch ex As Exception
-            hsWritelogEx("zalreVex", "UpdateExtract " & sSource, ex.Message)
+            hsWritelogEx("zalreVex", "UpdateReplace " & sSource, ex.Message)
         End Try
     End Sub
 

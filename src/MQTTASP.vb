@@ -466,7 +466,7 @@ Partial Friend Class MQTTASP
                     Case "SubPattern"
                         UpdatePattern(sEditTopic, sNewText)
                     Case "SubReplace"
-                        UpdateExtract(sEditTopic, sNewText)
+                        UpdateReplace(sEditTopic, sNewText)
                     Case "SubExtract"
                         UpdateMatch(sEditTopic, sNewText)
                     Case "Expression", "FilterSensitivity", "RateSensitivity", "RateInt", "AccumReset", "RateDevice", "AccumDevice"
