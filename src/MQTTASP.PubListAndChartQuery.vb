@@ -120,7 +120,7 @@ Partial Class MQTTASP
             oFiles = Nothing
             Dim fs As New StringBuilder
             Dim sOut As String
-            Dim ichart As String
+            Dim sPubList As String
 
             Dim oPubListName As New clsJQuery.jqDropList(MyPageId & "PublistSelected", "MQTT Setup", False)
 
@@ -130,12 +130,12 @@ Partial Class MQTTASP
                 oPubListName.AddItem("", "", False)
             End If
 
-            For Each ichart In publistAry
+            For Each sPubList In publistAry
 
-                If sSelected = ichart Then
-                    oPubListName.AddItem(ichart, ichart, True)
+                If sSelected = sPubList Then
+                    oPubListName.AddItem(sPubList, sPubList, True)
                 Else
-                    oPubListName.AddItem(ichart, ichart, False)
+                    oPubListName.AddItem(sPubList, sPubList, False)
                 End If
             Next
             oPubListName.toolTip = "Select file that contains the list of messages to be published"
@@ -304,23 +304,23 @@ Partial Class MQTTASP
             Dim oNVC As NameValueCollection = HttpUtility.ParseQueryString(sQueryString)
             Dim fInfo1 As New ChartInfo
             Dim fInfo2 As ChartInfo
-            Dim fCounter As Boolean = False 'when true, a multichart is configured and only that internal fCounter does apply
+            Dim fSavedChart As Boolean = False 'when true, a chart saved in the CHART section is used
             Dim fInternal As Boolean = True
             Dim dateAry As DateTime()
 
-            Dim ichart As String
-            Dim isub As String
+            Dim sChartName As String
+            Dim sPart As String
 
             If gDebugLog Then hsCommon.hsWritelog("zalreVex Debug", "BuildChart " & sQueryString & ", Return=" & iReturn.ToString)
             ' sTitle names the query key holding the chart name, which is looked up in the CHART
             ' section of zalreVex.ini.
-            ichart = oNVC(sTitle)
-            Dim schart As String = hs.GetINISetting("CHART", ichart, "", "zalreVex.ini")
+            sChartName = oNVC(sTitle)
+            Dim schart As String = hs.GetINISetting("CHART", sChartName, "", "zalreVex.ini")
 
-            If Not ichart = "" Then
+            If Not sChartName = "" Then
                 If schart = "" Then
                     If iReturn = ReturnTypes.HTML Then 'invoked build_page.asp from browser with invalid Title, empty strings are ok, the define a url for a chart
-                        fInfo1.Name = ichart
+                        fInfo1.Name = sChartName
                         fInfo1.Axis = 0
                         fInfo1.YMin = ""
                         fInfo1.YMax = ""
@@ -328,38 +328,38 @@ Partial Class MQTTASP
                         ' with one series named after the chart.
                         fInfo1.XMax = Now.ToString("yyyy-MM-dd HH:mm:ss")
                         fInfo1.XMin = #1/1/2018#.ToString("yyyy-MM-dd HH:mm:ss")
-                        fInfo1.Title = ichart
+                        fInfo1.Title = sChartName
                         fInfo2.Name = ""
                         fInternal = False
                     End If
                 Else
-                    fCounter = True
+                    fSavedChart = True
                 End If
             End If
 
-            If fCounter Then 'a chart saved in the CHART section
+            If fSavedChart Then 'a chart saved in the CHART section
                 ' The stored setting has the form "{key:value,...}"; the first and last characters
                 ' are dropped without checking them.
-                Dim ichartelement As String = schart.Substring(1, schart.Length - 2)  'strip leading and trailing "{" "}"
+                Dim sChartSetting As String = schart.Substring(1, schart.Length - 2)  'strip leading and trailing "{" "}"
                 ' Values cannot contain commas because parts are split on every comma.
-                Dim ichartparts As String() = Split(ichartelement, ",")                                    'Put parts of ichartelement into multiple String entries
+                Dim arrChartParts As String() = Split(sChartSetting, ",")                                    'Put parts of sChartSetting into multiple String entries
 
                 Dim sCDate(3) As String
                 Dim sCTitle(1) As String
                 Dim sCMin(1) As String
                 Dim sCMax(1) As String
-                For Each isub In ichartparts                        'define for chart 1 or 2 
+                For Each sPart In arrChartParts                        'define for chart 1 or 2 
                     Dim sChKey As String
                     Dim sChValue As String
                     Dim i As Integer
 
                     ' Splits only at the first colon, so a value such as "08:30" keeps its own
                     ' colon; a part with no key is ignored.
-                    i = InStr(isub, ":")
+                    i = InStr(sPart, ":")
                     If i > 1 Then
-                        sChKey = isub.Substring(0, i - 1)
-                        If i < isub.Length Then
-                            sChValue = isub.Substring(i)
+                        sChKey = sPart.Substring(0, i - 1)
+                        If i < sPart.Length Then
+                            sChValue = sPart.Substring(i)
                         Else
                             sChValue = ""
                         End If
@@ -441,7 +441,7 @@ Partial Class MQTTASP
                 ' The format uses a 24-hour clock, e.g. 2018-01-01 13:05:00.
                 fInfo1.XMax = dTimes(1).ToString("yyyy-MM-dd HH:mm:ss")
                 fInfo1.XMin = dTimes(0).ToString("yyyy-MM-dd HH:mm:ss")
-                fInfo1.Title = ichart
+                fInfo1.Title = sChartName
 
                 fInfo2.Name = sCTitle(1)
                 fInfo2.Axis = 1
@@ -450,9 +450,9 @@ Partial Class MQTTASP
                 ' Both series share one time axis.
                 fInfo2.XMax = fInfo1.XMax
                 fInfo2.XMin = fInfo1.XMin
-                fInfo2.Title = ichart
+                fInfo2.Title = sChartName
             End If
-            If Not fCounter AndAlso fInternal Then
+            If Not fSavedChart AndAlso fInternal Then
                 dateAry = GetChartDates(oNVC("StartDate"), oNVC("EndDate"), oNVC("Duration"))       'convert duration into dateAry
                 fInfo1.Name = oNVC("Y1")
                 fInfo1.Axis = 0
