@@ -163,7 +163,7 @@ Partial Friend Class MQTTASP
     ''' iSegment is 1-based into the dictionary array. The result is one drop-down whose id is
     ''' MyPageId, sName and iSegment joined together. An empty string is returned on any error.
     ''' </summary>
-    Private Function FilterPulldown(ByVal SegmentDictionary() As List(Of String), ByVal iSegment As Short, ByVal sSelected As String, ByVal sName As String, ByVal sToolTip As String) As String
+    Private Function FilterPulldown(ByVal arrDictionary() As List(Of String), ByVal iSegment As Short, ByVal sSelected As String, ByVal sName As String, ByVal sToolTip As String) As String
         Dim Control As New StringBuilder
         Dim sDict As String
         Dim sItem As String
@@ -179,11 +179,11 @@ Partial Friend Class MQTTASP
                     ddl.AddItem("", "", False)
                 End If
                 ' A list that is Nothing or empty gives a drop-down holding only the blank entry.
-                If (Not SegmentDictionary(iSegment - 1) Is Nothing) AndAlso (SegmentDictionary(iSegment - 1).Count > 0) Then
+                If (Not arrDictionary(iSegment - 1) Is Nothing) AndAlso (arrDictionary(iSegment - 1).Count > 0) Then
                     ' The SortedSet gives an ordered list with duplicates removed. If sSelected is
                     ' not in the list, no non-blank item is selected.
                     Dim al As New SortedSet(Of String)
-                    For Each key As String In SegmentDictionary(iSegment - 1)
+                    For Each key As String In arrDictionary(iSegment - 1)
                         al.Add(key)
                     Next
                     For Each sItem In al
@@ -214,12 +214,12 @@ Partial Friend Class MQTTASP
         ' The Join is empty only when all twelve topic and JSON filters are blank, which lets
         ' every record that survives the reject/accept checks through without parsing.
         Dim bFilterProperty As Boolean = (Join(gFilter, "") <> "")
-        Dim Source() As String
-        Dim Topic() As String
+        Dim arrSegment() As String
+        Dim arrKey() As String
         Dim iFound As Integer
         Dim i As Integer
 
-        Dim sNdx As String
+        Dim sTopic As String
         Dim bAny As Boolean
         Try
             With oMqttReport
@@ -241,29 +241,29 @@ Partial Friend Class MQTTASP
                 For iSource As Integer = 0 To 1
                     bAny = True
                     If iSource = 0 Then
-                        sNdx = .Source
+                        sTopic = .Source
                     Else
-                        sNdx = .Topic
+                        sTopic = .Topic
                     End If
-                    If sNdx <> "" Then
+                    If sTopic <> "" Then
                         ' Text before the first colon is the topic path and text after it holds
                         ' the JSON keys. For "home/kitchen/temp:data:value", T1=home, T2=kitchen,
                         ' T3=temp, J1=data and J2=value.
-                        iFound = InStr(sNdx, ":")
+                        iFound = InStr(sTopic, ":")
                         If iFound > 0 Then
-                            sNdx = Microsoft.VisualBasic.Left(sNdx, iFound - 1)
+                            sTopic = Microsoft.VisualBasic.Left(sTopic, iFound - 1)
                         End If
                         For iCtr As Integer = 0 To 5
                             If gFilter(iCtr) <> "" Then
                                 ' do compare only when compare segment is not blank
-                                If sNdx <> "" Then
-                                    Source = Split(sNdx, "/")
+                                If sTopic <> "" Then
+                                    arrSegment = Split(sTopic, "/")
                                     ' Padding to six elements lets a short topic be indexed by any
                                     ' filter slot. The missing segments are Nothing, which never
                                     ' equals a non-empty filter, and segments past the sixth are
                                     ' dropped.
-                                    ReDim Preserve Source(5)
-                                    If gFilter(iCtr) <> Source(iCtr) Then
+                                    ReDim Preserve arrSegment(5)
+                                    If gFilter(iCtr) <> arrSegment(iCtr) Then
                                         bAny = False
                                         Exit For
                                     End If
@@ -278,20 +278,20 @@ Partial Friend Class MQTTASP
                             If iFound > 0 Then
                                 ' The remainder after the colon is split on further colons, one
                                 ' element per JSON key level.
-                                sNdx = Mid(If(iSource = 0, .Source, .Topic), iFound + 1)
+                                sTopic = Mid(If(iSource = 0, .Source, .Topic), iFound + 1)
                             Else
-                                sNdx = ""
+                                sTopic = ""
                             End If
                             For i = 6 To 11
                                 If gFilter(i) <> "" Then
-                                    If Not sNdx = "" Then
+                                    If Not sTopic = "" Then
                                         ' do compare only when compare segment is not blank
-                                        Topic = Split(sNdx, ":")
+                                        arrKey = Split(sTopic, ":")
                                         ' As with the topic segments, the keys are padded to six
                                         ' so that J1..J6 can be indexed without an out-of-range
                                         ' error.
-                                        ReDim Preserve Topic(5)
-                                        If gFilter(i) <> Topic(i - 6) Then
+                                        ReDim Preserve arrKey(5)
+                                        If gFilter(i) <> arrKey(i - 6) Then
                                             bAny = False
                                             Exit For
                                         End If
