@@ -60,7 +60,7 @@ Partial Friend Class MQTTASP
             divToUpdate.Add("SubMiscEntry", SubMiscEntry(MyReport.Misc))
 
             Dim iParent As Integer = 0
-            Dim iSixth As String = ""
+            Dim sParentRef As String = ""
 
             ' The parent field is filled only for a child device with at least one associated
             ' device. It then takes the first association.
@@ -70,11 +70,11 @@ Partial Friend Class MQTTASP
 
             ' iParent is an Integer tested as a Boolean. Any value other than zero counts as true.
             If (iParent) Then
-               Dim sAsc() As Integer = MyDevice.AssociatedDevices(hs)
-               iSixth = sAsc(0).ToString
+               Dim iAssociated() As Integer = MyDevice.AssociatedDevices(hs)
+               sParentRef = iAssociated(0).ToString
             End If
 
-            divToUpdate.Add("SubParentEntry", SubParentEntry(iSixth))
+            divToUpdate.Add("SubParentEntry", SubParentEntry(sParentRef))
 
             divToUpdate.Add("SubVGPEntry", SubVGPEntry())
             divToUpdate.Add("SubPayloadEntry", SubPayloadEntry(MyReport.Template))
