@@ -312,14 +312,14 @@ Partial Friend Class MQTTASP
                         ' Only the part of the source before the first ":" is passed. For example,
                         ' "home/sensor:temp" has ":" at 12, so the substring (0, 11) is
                         ' "home/sensor".
-                        Dim iHash As Integer = InStr(sSource, ":")
-                        Dim sOld As String
-                        If iHash > 0 Then
-                            sOld = sSource.Substring(0, iHash - 1)
+                        Dim iColon As Integer = InStr(sSource, ":")
+                        Dim sAddress As String
+                        If iColon > 0 Then
+                            sAddress = sSource.Substring(0, iColon - 1)
                         Else
-                            sOld = sSource
+                            sAddress = sSource
                         End If
-                        iParentRef = UseNextVirtualDevice(sSource, sOld, "MQTT_Receive", iParentRef, True)
+                        iParentRef = UseNextVirtualDevice(sSource, sAddress, "MQTT_Receive", iParentRef, True)
                     End If
                     ' The link is written on both devices: the child gets the Child relationship
                     ' plus the parent, and the parent gets the child.
