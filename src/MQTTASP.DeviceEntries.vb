@@ -100,21 +100,21 @@ Partial Friend Class MQTTASP
             Dim sTopic As String
             sTopic = MQTTReceiveRefDictionary.Item(iRef)
             If MQTTReceiveDictionary.ContainsKey(sTopic) Then
-                iType = CInt(MQTTReceiveDictionary.Item(sTopic).StatusType)
+                iType = MQTTReceiveDictionary.Item(sTopic).StatusType
                 If iType <> 0 Then Return CStr(iType)
             End If
             If hs.DeviceExistsRef(iRef) Then
                 Dim oDev As Scheduler.Classes.DeviceClass = hs.GetDeviceByRef(iRef)
-                Dim oName As Object() = hs.CAPIGetControl(iRef)
-                If oName.Length > 0 Then
-                    For Each po As Object In oName
+                Dim oControls As Object() = hs.CAPIGetControl(iRef)
+                If oControls.Length > 0 Then
+                    For Each po As Object In oControls
                         If po.ControlType = Enums.CAPIControlType.Button Then
                             po = Nothing
-                            oName = Nothing
+                            oControls = Nothing
                             Return "1"
                         ElseIf po.ControlType = Enums.CAPIControlType.Values Then
                             po = Nothing
-                            oName = Nothing
+                            oControls = Nothing
                             If IsNumeric(sPayload) Then Return "2"
                             Return "3"
                         End If
@@ -399,10 +399,10 @@ Partial Friend Class MQTTASP
         Dim iParentRef As Integer = -1
         Dim l As Integer = sParentTopic.Length
         Dim i As Integer
-        ' Up to eleven passes are made. A pass that throws sets bNotBusy and runs again; a pass
+        ' Up to eleven passes are made. A pass that throws sets bRetry and runs again; a pass
         ' that completes leaves at the Exit For below.
         For i = 0 To 10
-            Dim bNotBusy As Boolean = False
+            Dim bRetry As Boolean = False
             ' The busy count is raised for the whole scan and lowered after it, even when the scan
             ' throws. It is clamped at zero so an extra decrement cannot leave it negative.
             MQTTReceiveDictionary_Busy += 1
@@ -485,11 +485,11 @@ Partial Friend Class MQTTASP
                     End If
                 Next
             Catch ex As Exception
-                bNotBusy = True
+                bRetry = True
             End Try
             MQTTReceiveDictionary_Busy -= 1
             If MQTTReceiveDictionary_Busy < 0 Then MQTTReceiveDictionary_Busy = 0
-            If Not bNotBusy Then Exit For
+            If Not bRetry Then Exit For
         Next
         ' When every pass threw, this returns whatever iParentRef held at the last failure.
         Return iParentRef
