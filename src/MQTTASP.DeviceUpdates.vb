@@ -473,7 +473,7 @@ Partial Friend Class MQTTASP
     Private Sub UpdateVGP(sValue As String)
         If MQTTReceiveDictionary.ContainsKey(sEditTopic) Then
             Dim myReceive As MqttReport = MQTTReceiveDictionary(sEditTopic)
-            Dim ColorConstant As Dictionary(Of String, Integer) = Nothing
+            Dim oVGPList As Dictionary(Of String, Integer) = Nothing
             Dim sKey As String = ""
             With myReceive
                 Dim arrValues() As String = Split(sValue, ",")
@@ -519,13 +519,13 @@ Partial Friend Class MQTTASP
                             If arrValues.Length > 1 Then
                                 Dim newValue As Integer = CInt(arrValues(1))
                                 'does someother string have this value?
-                                ColorConstant = .GetVGP
+                                oVGPList = .GetVGP
                                 ' One value belongs to one name: the name already holding newValue is
                                 ' removed and, after the new pair is added, added back through
                                 ' AddVGPNew. sKey stays "" when no other name held the value.
-                                If ColorConstant.ContainsValue(newValue) Then
-                                    For Each sKey In ColorConstant.Keys
-                                        If ColorConstant(sKey) = newValue Then
+                                If oVGPList.ContainsValue(newValue) Then
+                                    For Each sKey In oVGPList.Keys
+                                        If oVGPList(sKey) = newValue Then
                                             .RemoveVGP(sKey)
                                             Exit For
                                         End If
