@@ -121,13 +121,13 @@ Partial Class MQTTASP
     ''' arrPublistSubstitution must hold at least four items.
     ''' </summary>
     Private Sub SavePublist()
-        Dim sPublistText As String = gDataPath & gPublistSelect & ".pub"
+        Dim sPublistFile As String = gDataPath & gPublistSelect & ".pub"
         ' False means no byte-order mark is written at the start of the file.
         Dim encoding As New System.Text.UTF8Encoding(False)
-        If IO.File.Exists(sPublistText) Then
-            IO.File.Delete(sPublistText)
+        If IO.File.Exists(sPublistFile) Then
+            IO.File.Delete(sPublistFile)
         End If
-        Dim writeStream As New IO.StreamWriter(sPublistText, False, encoding)
+        Dim writeStream As New IO.StreamWriter(sPublistFile, False, encoding)
         For i As Integer = 0 To 3
             writeStream.WriteLine("$$" & (i + 1).ToString & ":=" & arrPublistSubstitution(i))
         Next
@@ -516,7 +516,7 @@ Partial Class MQTTASP
     ''' Nothing.
     ''' </summary>
     Public Function GetSelectedData(ByVal YInfo As ChartInfo, ByVal sLine As String) As DataInfo
-        Dim bIsRef As Boolean, bHasTopic As Boolean, yMin As Date, yMax As Date, sWhere As StringBuilder
+        Dim bIsRef As Boolean, bHasTopic As Boolean, dStart As Date, dEnd As Date, sWhere As StringBuilder
         Dim sTopic As String = YInfo.Name
         bIsRef = IsNumeric(sTopic)
         GetSelectedData.VSP = Nothing
@@ -542,13 +542,13 @@ Partial Class MQTTASP
             sWhere.Append(" WHERE ")
 
             sWhere.Append("(")
-            yMin = CDate(YInfo.XMin)
-            yMax = CDate(YInfo.XMax)
+            dStart = CDate(YInfo.XMin)
+            dEnd = CDate(YInfo.XMax)
             sWhere.Append("(")
             ' The range includes XMin and excludes XMax.
-            sWhere.Append(Database.SQLDateWhereGE(yMin))
+            sWhere.Append(Database.SQLDateWhereGE(dStart))
             sWhere.Append(" AND ")
-            sWhere.Append(Database.SQLDateWhereLT(yMax))
+            sWhere.Append(Database.SQLDateWhereLT(dEnd))
             sWhere.Append(")")
 
             sWhere.Append(" AND (")
