@@ -154,8 +154,7 @@ Partial Class MQTTASP
                                         ' does not throw. Rows without a Source fall back to the
                                         ' counter as their key.
                                         If MqttRep.Source Is Nothing Then
-                                            Dim x As String = iAssocTableSize.ToString
-                                            SortedAssociationDictionary.Add(x, MqttRep)
+                                            SortedAssociationDictionary.Add(iAssocTableSize.ToString, MqttRep)
 
                                         Else
                                             SortedAssociationDictionary.Add(If(SortedAssociationDictionary.ContainsKey(MqttRep.Source), MqttRep.Source & " " & iAssocTableSize.ToString, MqttRep.Source), MqttRep)
@@ -256,8 +255,7 @@ Partial Class MQTTASP
                                         'Add it to local dictionary
                                         iAssocTableSize += 1
                                         If MqttRep.Source = "" Then
-                                            Dim x As String = iAssocTableSize.ToString
-                                            SortedAssociationDictionary.Add(x, MqttRep)
+                                            SortedAssociationDictionary.Add(iAssocTableSize.ToString, MqttRep)
 
                                         Else
                                             SortedAssociationDictionary.Add(If(SortedAssociationDictionary.ContainsKey(MqttRep.Source), MqttRep.Source & " " & iAssocTableSize.ToString, MqttRep.Source), MqttRep)

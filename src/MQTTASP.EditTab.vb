@@ -39,9 +39,7 @@ Partial Friend Class MQTTASP
         ' -1 marks an entry with no device reference and leaves sRefIndexString empty. Together
         ' with an empty Source, that suppresses the whole detail section below.
         If oMQTTEntry.Ref <> -1 Then
-            Dim iR As Integer
-            iR = oMQTTEntry.Ref
-            sRefIndexString = iR.ToString
+            sRefIndexString = oMQTTEntry.Ref.ToString
         End If
 
         Try

@@ -290,7 +290,7 @@ Partial Class MQTTASP
             If IsDate(sEnd) Then
                 da(1) = CDate(sEnd)
             Else
-                da(1) = CDate(Date.Now)
+                da(1) = Date.Now
             End If
         Else
             ' The duration is "hh:mm:ss" or "dd hh:mm:ss". Only Hour, Minute and Second of the

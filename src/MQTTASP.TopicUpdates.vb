@@ -616,7 +616,7 @@ Partial Friend Class MQTTASP
     Private Sub UpdateEditPub(oMQTT As MqttReport)
         If oMQTT.Accept Then
             iEditRef = oMQTT.Ref
-            divToUpdate.Add("PubRefEntry", PubRefEntry(CStr(oMQTT.Ref)).ToString)
+            divToUpdate.Add("PubRefEntry", PubRefEntry(CStr(oMQTT.Ref)))
             divToUpdate.Add("PubTopicEntry", PubTopicEntry(oMQTT.Topic))
             divToUpdate.Add("PubChangeEntry", PubChangeEntry(oMQTT))
             divToUpdate.Add("PubTemplateEntry", PubTemplateEntry(oMQTT.Template))

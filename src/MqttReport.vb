@@ -283,7 +283,7 @@ Friend Class MqttReport
          "",
          "0"}
     Private VGPList As New Dictionary(Of String, Int32)
-    Private iStatusType As Integer = "0"
+    Private iStatusType As Integer = StatusTypes.StatusOnly
     Private iQOS As Byte = gDefaultQOS
     ''' <summary>
     ''' -1 means no HS device is linked yet.
