@@ -118,7 +118,7 @@ Partial Friend Class MQTTASP
         Dim result As String = ""
         Dim value As String = ""
         Dim sNewText As String = ""
-        Dim S1, S2 As String
+        Dim sLetter, sRowNum As String
         Try
             ' Until MqttPage has built the page once, MyPageId and the tables behind it are not
             ' set up, so posts go straight to the base class.
@@ -680,25 +680,25 @@ Partial Friend Class MQTTASP
 
                 ' Row controls: one letter and the row number. The row's record is
                 ' Source~Ref~send~marker in arrIndex; a send row's record is the send entry.
-                S1 = value.Substring(0, 1)
-                S2 = value.Substring(1)
-                If IsNumeric(S2) Then
-                    If S1 = "Q" Then
+                sLetter = value.Substring(0, 1)
+                sRowNum = value.Substring(1)
+                If IsNumeric(sRowNum) Then
+                    If sLetter = "Q" Then
                         ' Pub List row "topic=payload": the list is saved and redrawn, which adds
                         ' a new empty row.
-                        arrPubList(CInt(S2)) = sNewText
+                        arrPubList(CInt(sRowNum)) = sNewText
                         SavePublist()
                         PubListTableUpdate()
-                    ElseIf "ALNSCTDRHYM".Contains(S1) Then
-                        Dim a() As String = Split(arrIndex(CInt(S2)), "~")
-                        Dim bSend As Boolean = (a(2) = MQTTSEND AndAlso MQTTSendDictionary.ContainsKey(CInt(a(1))))
+                    ElseIf "ALNSCTDRHYM".Contains(sLetter) Then
+                        Dim arrRow() As String = Split(arrIndex(CInt(sRowNum)), "~")
+                        Dim bSend As Boolean = (arrRow(2) = MQTTSEND AndAlso MQTTSendDictionary.ContainsKey(CInt(arrRow(1))))
                         Dim oRec As MqttReport
-                        If bSend Then oRec = MQTTSendDictionary(CInt(a(1))) Else oRec = MQTTReceiveDictionary(a(0))
+                        If bSend Then oRec = MQTTSendDictionary(CInt(arrRow(1))) Else oRec = MQTTReceiveDictionary(arrRow(0))
                         Dim bChecked As Boolean = (sNewText = "checked")
-                        Select Case S1
+                        Select Case sLetter
                             Case "A"
                                 If bChecked Then
-                                    If bSend Then sEditTopic = EditRefEntry(a(1)) Else PopulatePluginTable(a(0))
+                                    If bSend Then sEditTopic = EditRefEntry(arrRow(1)) Else PopulatePluginTable(arrRow(0))
                                 ElseIf bSend Then
                                     ' The device also loses its subscribe topic, as with ManDelete,
                                     ' so a later A starts from EditRefEntry's defaults.
@@ -709,7 +709,7 @@ Partial Friend Class MQTTASP
                                     End If
                                     oRec.Accept = False
                                     SaveSend(oRec)
-                                    divToUpdate.Add("K" & S2, HSTopicEntry(oRec, S2))
+                                    divToUpdate.Add("K" & sRowNum, HSTopicEntry(oRec, sRowNum))
                                 ElseIf MQTTSendDictionary.ContainsKey(oRec.Ref) Then
                                     UpdateSubRef(oRec, "")
                                 Else
@@ -720,32 +720,32 @@ Partial Friend Class MQTTASP
                                     oRec.Ref = -1
                                     oRec.Accept = False
                                     SaveReceive(oRec)
-                                    divToUpdate.Add("K" & S2, TopicEntry(oRec, S2))
-                                    divToUpdate.Add("I" & S2, RefEntry(oRec, S2))
+                                    divToUpdate.Add("K" & sRowNum, TopicEntry(oRec, sRowNum))
+                                    divToUpdate.Add("I" & sRowNum, RefEntry(oRec, sRowNum))
                                 End If
                             Case "L"
                                 Dim sDuplicate As String = ""
                                 If bChecked Then sDuplicate = CheckExpressDuplicate(oRec.Source, oRec)
                                 If sDuplicate <> "" Then
                                     pageCommands.Add("popmessage", sDuplicate & " is already in Express mode for this topic")
-                                    divToUpdate.Add("J" & S2, ExpressEntry(False, S2))
+                                    divToUpdate.Add("J" & sRowNum, ExpressEntry(False, sRowNum))
                                 Else
                                     oRec.Express = bChecked
                                     If bChecked Then UpdateExpress("", oRec.Source, oRec) Else UpdateExpress(oRec.Source, "", oRec)
                                 End If
                             Case "N"
-                                If UpdateRefNumber(a(0), sNewText) Then
-                                    divToUpdate.Add("B" & S2, AcceptEntry(True, S2, "Check to associate new HS Device with MQTT Topic.  If Topic is to be associated with existing HS Device then use the Ref box to the right to enter the non-plugin Device Reference."))
-                                    divToUpdate.Add("I" & S2, RefEntry(MQTTReceiveDictionary(a(0)), S2))
+                                If UpdateRefNumber(arrRow(0), sNewText) Then
+                                    divToUpdate.Add("B" & sRowNum, AcceptEntry(True, sRowNum, "Check to associate new HS Device with MQTT Topic.  If Topic is to be associated with existing HS Device then use the Ref box to the right to enter the non-plugin Device Reference."))
+                                    divToUpdate.Add("I" & sRowNum, RefEntry(MQTTReceiveDictionary(arrRow(0)), sRowNum))
                                 End If
                             Case "S"
-                                UpdatePluginTopic(a(0), sNewText)
+                                UpdatePluginTopic(arrRow(0), sNewText)
                             Case "C"
-                                UpdateCommandTopic(CInt(a(1)), sNewText)
+                                UpdateCommandTopic(CInt(arrRow(1)), sNewText)
                             Case "T"
-                                UpdateStatusTopic(CInt(a(1)), sNewText)
+                                UpdateStatusTopic(CInt(arrRow(1)), sNewText)
                             Case "D"
-                                UpdatePayloadTopic(CInt(a(1)), sNewText)
+                                UpdatePayloadTopic(CInt(arrRow(1)), sNewText)
                             Case "R"
                                 oRec.Reject = bChecked
                             Case "H"
@@ -754,15 +754,15 @@ Partial Friend Class MQTTASP
                                 oRec.Chart = bChecked
                             Case "M"
                                 ' Marked rows are removed by the Obsolete column's button.
-                                If bChecked AndAlso Not ObsoleteList.Contains(a(0)) Then ObsoleteList.Add(a(0))
-                                If Not bChecked Then ObsoleteList.Remove(a(0))
+                                If bChecked AndAlso Not ObsoleteList.Contains(arrRow(0)) Then ObsoleteList.Add(arrRow(0))
+                                If Not bChecked Then ObsoleteList.Remove(arrRow(0))
                                 divToUpdate.Add("V", ObsoleteHeader())
                         End Select
-                        If "LRHY".Contains(S1) Then
+                        If "LRHY".Contains(sLetter) Then
                             If bSend Then SaveSend(oRec) Else SaveReceive(oRec)
                         End If
                         ' A changed row is shown as changed after Prev/Next/PageNum.
-                        If S1 <> "M" Then gSendRebuildNeeded = True
+                        If sLetter <> "M" Then gSendRebuildNeeded = True
                     End If
                 End If
 
