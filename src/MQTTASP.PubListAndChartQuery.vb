@@ -13,18 +13,18 @@ Partial Class MQTTASP
     Private Function DeleteButtonEntry(oMQTT As MqttReport) As String
         ' No button is rendered for an entry without a source topic.
         If oMQTT.Source = "" Then Return ""
-        Dim dsrc As String
+        Dim sLabel As String
         Dim tip As String
         Dim cButton As clsJQuery.jqButton
         Dim sOut As String
         If oMQTT.PluginDevice Then
-            dsrc = "Delete Sub and Ref"
+            sLabel = "Delete Sub and Ref"
             tip = "Press to remove the subscription topic from database and referenced device from HS"
         Else
-            dsrc = "Delete Sub Topic"
+            sLabel = "Delete Sub Topic"
             tip = "Press to remove the subscription topic from database"
         End If
-        cButton = New clsJQuery.jqButton(MyPageId & "ManDelete", dsrc, "MQTT Setup", False)
+        cButton = New clsJQuery.jqButton(MyPageId & "ManDelete", sLabel, "MQTT Setup", False)
         cButton.toolTip = tip
         sOut = cButton.Build
         cButton = Nothing
