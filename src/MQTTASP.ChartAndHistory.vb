@@ -21,7 +21,7 @@ Partial Class MQTTASP
         Dim sChartFile As String
         Dim sL1Name As String = ""
         Dim sL2Name As String = ""
-        Dim JsonFileName As String
+        Dim sDataFileName As String
         Dim bOneAxisChart As Boolean
         Dim dFirstDateTime As Date
         Dim dLastDateTime As Date
@@ -55,13 +55,13 @@ Partial Class MQTTASP
                 CYName = sL1Name           'Topic name we are charting  
                 CY2Name = ""
                 bOneAxisChart = True
-                JsonFileName = GNUDataPath & "Line2.dat"
+                sDataFileName = GNUDataPath & "Line2.dat"
                 i1start = iL1Count - 1
             Else
                 CYName = sL1Name           'Topic name we are charting  
                 CY2Name = sL2Name
                 bOneAxisChart = False
-                JsonFileName = GNUDataPath & "Line1.dat"
+                sDataFileName = GNUDataPath & "Line1.dat"
                 i1start = iL1Count - 1
             End If
 
