@@ -94,7 +94,7 @@ Partial Friend Class MQTTASP
             Dim dDate2 As DateTime
 
             Dim sWhere As New StringBuilder()
-            Dim sPart1 As New StringBuilder()
+            Dim sCountQuery As New StringBuilder()
 
             sWhere.Append(" WHERE ")
             sWhere.Append("(")
@@ -165,13 +165,13 @@ Partial Friend Class MQTTASP
                 End If
             Next
 
-            sPart1.Append("SELECT count(*) FROM ")
-            sPart1.Append("MQTT_HISTORY")
+            sCountQuery.Append("SELECT count(*) FROM ")
+            sCountQuery.Append("MQTT_HISTORY")
             ' The date clause is always appended, so this always holds here. The ")" closes the
             ' "(" opened after WHERE.
             If (sWhere.Length <> " WHERE (".Length) Then
-                sPart1.Append(sWhere.ToString)
-                sPart1.Append(")")
+                sCountQuery.Append(sWhere.ToString)
+                sCountQuery.Append(")")
             End If
 
             Dim sb As System.Text.StringBuilder = New StringBuilder()
@@ -198,8 +198,8 @@ Partial Friend Class MQTTASP
             sb.Append(" ")
             sb.Append(sHistDirection)
 
-            PopulateHistoryTable(sb.ToString, sPart1.ToString, arrHistoryTable)
-            sPart1 = Nothing
+            PopulateHistoryTable(sb.ToString, sCountQuery.ToString, arrHistoryTable)
+            sCountQuery = Nothing
             sb = Nothing
 
         Catch ex As Exception
