@@ -232,22 +232,22 @@ Partial Friend Class MQTTASP
     End Sub
 
     Private Function HistDisplayRowEntry() As String
-        Dim Row2 As String = (New clsJQuery.jqTextBox(MyPageId & "HistPageNum", "text", iHistDisplayRow.ToString, "MQTT Setup", 4, False) With
+        Dim sEntry As String = (New clsJQuery.jqTextBox(MyPageId & "HistPageNum", "text", iHistDisplayRow.ToString, "MQTT Setup", 4, False) With
             {.dialogCaption = "Enter starting row of Association table to be shown",
             .toolTip = "Association table is shown " & iRowPerPage.ToString & " rows at a time.  Enter the starting row"}).Build
-        Row2 &= "&nbsp;of "
+        sEntry &= "&nbsp;of "
         If arrHistoryTable IsNot Nothing Then
             If arrHistoryTable.Length > 0 Then
                 ' The count shown is Length - 1, so one element is not counted; an empty or
                 ' Nothing array shows "Null".
-                Row2 &= (arrHistoryTable.Length - 1).ToString
+                sEntry &= (arrHistoryTable.Length - 1).ToString
             Else
-                Row2 &= "Null"
+                sEntry &= "Null"
             End If
         Else
-            Row2 &= "Null"
+            sEntry &= "Null"
         End If
-        Return Row2
+        Return sEntry
     End Function
 
     Private Sub HistoryTableUpdate()
@@ -287,23 +287,23 @@ Partial Friend Class MQTTASP
 
     Private Function DisplayRowEntry() As String
 
-        Dim Row2 As String = (New clsJQuery.jqTextBox(MyPageId & "PageNum", "text", iDisplayRow.ToString, "MQTT Setup", 4, False) With
+        Dim sEntry As String = (New clsJQuery.jqTextBox(MyPageId & "PageNum", "text", iDisplayRow.ToString, "MQTT Setup", 4, False) With
             {.dialogCaption = "Enter starting row of Association table to be shown",
             .toolTip = "Association table is shown " & iRowPerPage.ToString & " rows at a time.  Enter the starting row"}).Build
-        Row2 &= "&nbsp;of "
+        sEntry &= "&nbsp;of "
 
         If arrAssociationTable IsNot Nothing Then
             If arrAssociationTable.Length > 0 Then
                 ' Same count rule as the history table: Length - 1, or "Null" when empty or
                 ' Nothing.
-                Row2 &= (arrAssociationTable.Length - 1).ToString
+                sEntry &= (arrAssociationTable.Length - 1).ToString
             Else
-                Row2 &= "Null"
+                sEntry &= "Null"
             End If
         Else
-            Row2 &= "Null"
+            sEntry &= "Null"
         End If
-        Return Row2
+        Return sEntry
 
     End Function
 
