@@ -50,20 +50,20 @@ Partial Friend Class MQTTASP
             End If
             ' The full topic is passed so that the device name and location come from its slash
             ' segments. The address is the part before the colon.
-            Dim iHCRef As Integer = UseNextVirtualDevice(sMTopic, sTopicName, "MQTT_Receive", iRefParent, False)
+            Dim iNewRef As Integer = UseNextVirtualDevice(sMTopic, sTopicName, "MQTT_Receive", iRefParent, False)
 
             ' When device creation fails, no ref mapping is recorded. UpdateDeviceProperties is
             ' still called with -1.
-            If iHCRef <> -1 Then
-                If Not UpdateRefDictionary(iHCRef) Then
+            If iNewRef <> -1 Then
+                If Not UpdateRefDictionary(iNewRef) Then
                     ' The mapping is added only when UpdateRefDictionary returns False for this
                     ' ref.
-                    MQTTReceiveRefDictionary.Add(iHCRef, sMTopic)
+                    MQTTReceiveRefDictionary.Add(iNewRef, sMTopic)
                 End If
             End If
 
-            UpdateDeviceProperties(iHCRef, True)
-            Return iHCRef
+            UpdateDeviceProperties(iNewRef, True)
+            Return iNewRef
 
         Catch ex As Exception
             hsCommon.hsWritelogEx("zalreVex", "InitNewSensor", ex.Message)
