@@ -114,16 +114,16 @@ Partial Friend Class MQTTASP
 
         fsg.Append("</tr><tr>")
         fsg.Append(FormatCell("Last Received Timestamp", "tablecell", "1", "Left"))
-        Dim lrt As String
+        Dim sLastReceiveTime As String
         ' The sentinel renders as a blank cell rather than a misleading 2000-01-01 timestamp.
         If gLastReceiveTime = NoLastReceivedTime Then
-            lrt = "&nbsp;"
+            sLastReceiveTime = "&nbsp;"
         Else
             ' A fixed format string keeps the timestamp layout the same whatever the server
             ' culture.
-            lrt = gLastReceiveTime.ToString("yyyy-MM-dd HH:mm:ss")
+            sLastReceiveTime = gLastReceiveTime.ToString("yyyy-MM-dd HH:mm:ss")
         End If
-        fsg.Append(FormatCell("<b><div id='LastReceiveTime'>" & lrt & "</div><b>", "tablecell", "1", "Left"))
+        fsg.Append(FormatCell("<b><div id='LastReceiveTime'>" & sLastReceiveTime & "</div><b>", "tablecell", "1", "Left"))
 
         fsg.Append("</tr><tr>")
         fsg.Append(FormatCell("&nbsp;", "tablecell", "1", "Left"))
