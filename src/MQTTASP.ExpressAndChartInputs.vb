@@ -438,18 +438,18 @@ Partial Class MQTTASP
         Dim sb As New System.Text.StringBuilder, sbuttonLine As String
 
         sb.Append("Left Min:")
-        Dim oParamTime As New clsJQuery.jqTextBox(MyPageId & "ChartMin1", "text", sChartMin1, "MQTT Setup", 4, False)
-        oParamTime.dialogCaption = "Enter Left Axis Minimum"
-        oParamTime.toolTip = "Minimum value to be used on Left Y axis. Blank is autoscale."
-        sb.Append(oParamTime.Build())
+        Dim oParamTxt As New clsJQuery.jqTextBox(MyPageId & "ChartMin1", "text", sChartMin1, "MQTT Setup", 4, False)
+        oParamTxt.dialogCaption = "Enter Left Axis Minimum"
+        oParamTxt.toolTip = "Minimum value to be used on Left Y axis. Blank is autoscale."
+        sb.Append(oParamTxt.Build())
         sb.Append("&nbsp;")
         sb.Append("&nbsp;")
         sb.Append("Left Max: ")
-        oParamTime = New clsJQuery.jqTextBox(MyPageId & "ChartMax1", "text", sChartMax1, "MQTT Setup", 4, False)
-        oParamTime.dialogCaption = "Enter Left Axis Maximum"
-        oParamTime.toolTip = "Maximum value to be used on Left Y axis. Blank is autoscale."
-        sb.Append(oParamTime.Build())
-        oParamTime = Nothing
+        oParamTxt = New clsJQuery.jqTextBox(MyPageId & "ChartMax1", "text", sChartMax1, "MQTT Setup", 4, False)
+        oParamTxt.dialogCaption = "Enter Left Axis Maximum"
+        oParamTxt.toolTip = "Maximum value to be used on Left Y axis. Blank is autoscale."
+        sb.Append(oParamTxt.Build())
+        oParamTxt = Nothing
 
         sbuttonLine = sb.ToString
         sb = Nothing
@@ -460,18 +460,18 @@ Partial Class MQTTASP
         Dim sb As New System.Text.StringBuilder, sbuttonLine As String
 
         sb.Append("Right Min:")
-        Dim oParamTime As New clsJQuery.jqTextBox(MyPageId & "ChartMin2", "text", sChartMin2, "MQTT Setup", 4, False)
-        oParamTime.dialogCaption = "Enter Right Axis Minimum"
-        oParamTime.toolTip = "Minimum value to be used on Right Y axis. Blank is autoscale."
-        sb.Append(oParamTime.Build())
+        Dim oParamTxt As New clsJQuery.jqTextBox(MyPageId & "ChartMin2", "text", sChartMin2, "MQTT Setup", 4, False)
+        oParamTxt.dialogCaption = "Enter Right Axis Minimum"
+        oParamTxt.toolTip = "Minimum value to be used on Right Y axis. Blank is autoscale."
+        sb.Append(oParamTxt.Build())
         sb.Append("&nbsp;")
         sb.Append("&nbsp;")
         sb.Append("Right Max: ")
-        oParamTime = New clsJQuery.jqTextBox(MyPageId & "ChartMax2", "text", sChartMax2, "MQTT Setup", 4, False)
-        oParamTime.dialogCaption = "Enter Right Axis Maximum"
-        oParamTime.toolTip = "Maximum value to be used on Right Y axis. Blank is autoscale."
-        sb.Append(oParamTime.Build())
-        oParamTime = Nothing
+        oParamTxt = New clsJQuery.jqTextBox(MyPageId & "ChartMax2", "text", sChartMax2, "MQTT Setup", 4, False)
+        oParamTxt.dialogCaption = "Enter Right Axis Maximum"
+        oParamTxt.toolTip = "Maximum value to be used on Right Y axis. Blank is autoscale."
+        sb.Append(oParamTxt.Build())
+        oParamTxt = Nothing
 
         sbuttonLine = sb.ToString
         sb = Nothing
