@@ -115,18 +115,18 @@ Partial Friend Class MQTTASP
                 sbEdit.Append(Scheduler.PageBuilderAndMenu.clsPageBuilder.DivEnd)
                 .Append(hsCommon.FormatCell(sbEdit.ToString, "tablecell", "1", "Left"))
                 'end of row
-                Dim bEditRefDefined As Integer
+                Dim iEditRefDefined As Integer
                 ' This reads the class-level iEditRef and sEditTopic, not the entry loaded above.
                 ' The change row shows only when both are already set, whatever was selected.
                 If iEditRef <> -1 AndAlso sEditTopic <> "" Then
-                    bEditRefDefined = 1
+                    iEditRefDefined = 1
                 Else
-                    bEditRefDefined = 0
+                    iEditRefDefined = 0
                 End If
 
-                ' bEditRefDefined is an Integer used as a condition. With Option Strict Off, 1
+                ' iEditRefDefined is an Integer used as a condition. With Option Strict Off, 1
                 ' counts as True and 0 as False.
-                If bEditRefDefined Then
+                If iEditRefDefined Then
                     .Append("</tr><tr>")
                     .Append(hsCommon.FormatCell("Change association between HS Device Reference and MQTT Subscribe Topic", "tablecell", "1", "Left"))
                     sbEdit.Clear()
