@@ -133,7 +133,7 @@ Partial Friend Class MQTTASP
             Dim MySource As String = BuildChart(sQueryString, "Payload", ReturnTypes.HTML)
             Return "<HTML><body>" & MySource & "</body></HTML>"
          Else
-            Return MQTT_ASP()
+            Return BuildMainPage()
          End If
 
       Catch ex As Exception
@@ -158,7 +158,7 @@ Partial Friend Class MQTTASP
       End If
    End Sub
 
-   Private Function MQTT_ASP() As String
+   Private Function BuildMainPage() As String
       Try
          If gDebugLog Then hsCommon.hsWritelog("zalreVex Debug", "Page Timing Start")
 
