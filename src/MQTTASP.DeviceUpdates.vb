@@ -92,7 +92,7 @@ Partial Friend Class MQTTASP
                             If Not .Accept Then
                                 .Ref = iEditRef
                                 .LastDate = #1/1/1900#
-                                .PluginDevice = 0
+                                .PluginDevice = RecordType.NonPlugin
                                 .Accept = True
                                 .Reject = False
                                 .Express = gExpressModeDefault
@@ -165,7 +165,7 @@ Partial Friend Class MQTTASP
                     iRef = myReceive.Ref
                     ' A topic already linked to a non-plugin device is edited through that
                     ' device's send entry, so the Ref, Express and save below apply to that entry.
-                    If myReceive.PluginDevice = 0 AndAlso iRef <> -1 Then
+                    If myReceive.PluginDevice = RecordType.NonPlugin AndAlso iRef <> -1 Then
                         If MQTTSendDictionary.ContainsKey(iRef) Then
                             myReceive = MQTTSendDictionary(iRef)
                         End If
@@ -177,9 +177,9 @@ Partial Friend Class MQTTASP
                         .Source = sValue
                         ManageExpress(myReceive)
                         .Express = gExpressModeDefault
-                        .StatusType = 0
+                        .StatusType = StatusTypes.StatusOnly
                         .Subscribe = True
-                        .PluginDevice = 1
+                        .PluginDevice = RecordType.Child
                     End With
                     Dim bWait As Boolean = False
                     gDictionaryChangedBy = "PopulatePluginTable"
@@ -232,22 +232,22 @@ Partial Friend Class MQTTASP
     End Sub
 
     Private Function HistDisplayRowEntry() As String
-        Dim Row2 As String = (New clsJQuery.jqTextBox(MyPageId & "HistPageNum", "text", iHistDisplayRow.ToString, "MQTT Setup", 4, False) With
+        Dim sEntry As String = (New clsJQuery.jqTextBox(MyPageId & "HistPageNum", "text", iHistDisplayRow.ToString, "MQTT Setup", 4, False) With
             {.dialogCaption = "Enter starting row of Association table to be shown",
             .toolTip = "Association table is shown " & iRowPerPage.ToString & " rows at a time.  Enter the starting row"}).Build
-        Row2 &= "&nbsp;of "
+        sEntry &= "&nbsp;of "
         If arrHistoryTable IsNot Nothing Then
             If arrHistoryTable.Length > 0 Then
                 ' The count shown is Length - 1, so one element is not counted; an empty or
                 ' Nothing array shows "Null".
-                Row2 &= (arrHistoryTable.Length - 1).ToString
+                sEntry &= (arrHistoryTable.Length - 1).ToString
             Else
-                Row2 &= "Null"
+                sEntry &= "Null"
             End If
         Else
-            Row2 &= "Null"
+            sEntry &= "Null"
         End If
-        Return Row2
+        Return sEntry
     End Function
 
     Private Sub HistoryTableUpdate()
@@ -287,23 +287,23 @@ Partial Friend Class MQTTASP
 
     Private Function DisplayRowEntry() As String
 
-        Dim Row2 As String = (New clsJQuery.jqTextBox(MyPageId & "PageNum", "text", iDisplayRow.ToString, "MQTT Setup", 4, False) With
+        Dim sEntry As String = (New clsJQuery.jqTextBox(MyPageId & "PageNum", "text", iDisplayRow.ToString, "MQTT Setup", 4, False) With
             {.dialogCaption = "Enter starting row of Association table to be shown",
             .toolTip = "Association table is shown " & iRowPerPage.ToString & " rows at a time.  Enter the starting row"}).Build
-        Row2 &= "&nbsp;of "
+        sEntry &= "&nbsp;of "
 
         If arrAssociationTable IsNot Nothing Then
             If arrAssociationTable.Length > 0 Then
                 ' Same count rule as the history table: Length - 1, or "Null" when empty or
                 ' Nothing.
-                Row2 &= (arrAssociationTable.Length - 1).ToString
+                sEntry &= (arrAssociationTable.Length - 1).ToString
             Else
-                Row2 &= "Null"
+                sEntry &= "Null"
             End If
         Else
-            Row2 &= "Null"
+            sEntry &= "Null"
         End If
-        Return Row2
+        Return sEntry
 
     End Function
 
@@ -344,32 +344,32 @@ Partial Friend Class MQTTASP
                 ' log, 5 value+update, 6 value+log, 7 update+log, 3 all. Each checkbox moves
                 ' between these codes by table, so adding or removing one kind must never be done
                 ' with Or/And. A code that already includes the kind is left as it is.
-                If mySend.ChangeType = 0 Then 'none
-                    mySend.ChangeType = 2 'update
-                ElseIf mySend.ChangeType = 1 Then 'value
-                    mySend.ChangeType = 5 'value+update
-                ElseIf mySend.ChangeType = 4 Then 'log
-                    mySend.ChangeType = 7 'update+log
-                ElseIf mySend.ChangeType = 6 Then 'value+log
-                    mySend.ChangeType = 3 'all
+                If mySend.ChangeType = EventChangeType.IgnoreChange Then 'none
+                    mySend.ChangeType = EventChangeType.StringChange 'update
+                ElseIf mySend.ChangeType = EventChangeType.ValueChange Then 'value
+                    mySend.ChangeType = EventChangeType.ValueAndStringChange 'value+update
+                ElseIf mySend.ChangeType = EventChangeType.LogChange Then 'log
+                    mySend.ChangeType = EventChangeType.StringAndLogChange 'update+log
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndLogChange Then 'value+log
+                    mySend.ChangeType = EventChangeType.AnyChange 'all
                 End If
             Else
-                If mySend.ChangeType = 3 Then 'all
-                    mySend.ChangeType = 6 'value+log
-                ElseIf mySend.ChangeType = 2 Then 'update
-                    mySend.ChangeType = 0 'none
-                ElseIf mySend.ChangeType = 5 Then 'value+update
-                    mySend.ChangeType = 1 'value
-                ElseIf mySend.ChangeType = 7 Then 'update+log
-                    mySend.ChangeType = 4 'log
+                If mySend.ChangeType = EventChangeType.AnyChange Then 'all
+                    mySend.ChangeType = EventChangeType.ValueAndLogChange 'value+log
+                ElseIf mySend.ChangeType = EventChangeType.StringChange Then 'update
+                    mySend.ChangeType = EventChangeType.IgnoreChange 'none
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndStringChange Then 'value+update
+                    mySend.ChangeType = EventChangeType.ValueChange 'value
+                ElseIf mySend.ChangeType = EventChangeType.StringAndLogChange Then 'update+log
+                    mySend.ChangeType = EventChangeType.LogChange 'log
                 End If
             End If
             ' Once the string callback is registered the global flag stays True and clearing the
             ' box never unregisters it, so RegisterEvents(2) runs only while the flag is still
             ' False.
             If Not gStringCallback Then
-                If mySend.ChangeType = 2 OrElse mySend.ChangeType = 7 OrElse
-                        mySend.ChangeType = 5 OrElse mySend.ChangeType = 3 Then
+                If mySend.ChangeType = EventChangeType.StringChange OrElse mySend.ChangeType = EventChangeType.StringAndLogChange OrElse
+                        mySend.ChangeType = EventChangeType.ValueAndStringChange OrElse mySend.ChangeType = EventChangeType.AnyChange Then
                     gStringCallback = True
                     RegisterEvents(2)
                 End If
@@ -392,14 +392,14 @@ Partial Friend Class MQTTASP
             End If
 
             If sValue = "checked" Then
-                If mySend.ChangeType = 0 Then 'none
-                    mySend.ChangeType = 4 'log
-                ElseIf mySend.ChangeType = 1 Then 'value
-                    mySend.ChangeType = 6 'value+log
-                ElseIf mySend.ChangeType = 2 Then 'update
-                    mySend.ChangeType = 7 'update+log
-                ElseIf mySend.ChangeType = 5 Then 'value+update
-                    mySend.ChangeType = 3 'all
+                If mySend.ChangeType = EventChangeType.IgnoreChange Then 'none
+                    mySend.ChangeType = EventChangeType.LogChange 'log
+                ElseIf mySend.ChangeType = EventChangeType.ValueChange Then 'value
+                    mySend.ChangeType = EventChangeType.ValueAndLogChange 'value+log
+                ElseIf mySend.ChangeType = EventChangeType.StringChange Then 'update
+                    mySend.ChangeType = EventChangeType.StringAndLogChange 'update+log
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndStringChange Then 'value+update
+                    mySend.ChangeType = EventChangeType.AnyChange 'all
                 End If
                 ' Keyed by Location2, Location and Name joined without a separator; a device with
                 ' no such name is not added, and a repeated display name keeps the first ref.
@@ -407,14 +407,14 @@ Partial Friend Class MQTTASP
                     LogDeviceDictionary.Add(sDisplayName, iRef)
                 End If
             Else
-                If mySend.ChangeType = 3 Then 'all
-                    mySend.ChangeType = 5 'value+update
-                ElseIf mySend.ChangeType = 7 Then 'update+log
-                    mySend.ChangeType = 2 'update
-                ElseIf mySend.ChangeType = 6 Then 'value+log
-                    mySend.ChangeType = 1 'value
+                If mySend.ChangeType = EventChangeType.AnyChange Then 'all
+                    mySend.ChangeType = EventChangeType.ValueAndStringChange 'value+update
+                ElseIf mySend.ChangeType = EventChangeType.StringAndLogChange Then 'update+log
+                    mySend.ChangeType = EventChangeType.StringChange 'update
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndLogChange Then 'value+log
+                    mySend.ChangeType = EventChangeType.ValueChange 'value
                 Else
-                    mySend.ChangeType = 0 'none
+                    mySend.ChangeType = EventChangeType.IgnoreChange 'none
                 End If
                 If sDisplayName <> "" AndAlso LogDeviceDictionary.ContainsKey(sDisplayName) Then
                     LogDeviceDictionary.Remove(sDisplayName)
@@ -423,8 +423,8 @@ Partial Friend Class MQTTASP
             ' Likewise RegisterEvents(3) runs only the first time a code containing log (4, 6, 7
             ' or 3) is set.
             If Not gLogCallback Then
-                If mySend.ChangeType = 4 OrElse mySend.ChangeType = 7 OrElse
-                        mySend.ChangeType = 6 OrElse mySend.ChangeType = 3 Then
+                If mySend.ChangeType = EventChangeType.LogChange OrElse mySend.ChangeType = EventChangeType.StringAndLogChange OrElse
+                        mySend.ChangeType = EventChangeType.ValueAndLogChange OrElse mySend.ChangeType = EventChangeType.AnyChange Then
                     gLogCallback = True
                     RegisterEvents(3)
                 End If
@@ -437,31 +437,31 @@ Partial Friend Class MQTTASP
         If MQTTSendDictionary.ContainsKey(iRef) Then
             Dim mySend As MqttReport = MQTTSendDictionary(iRef)
             If sValue = "checked" Then
-                If mySend.ChangeType = 0 Then 'none
-                    mySend.ChangeType = 1 'value
-                ElseIf mySend.ChangeType = 4 Then 'log
-                    mySend.ChangeType = 6 'value+log
-                ElseIf mySend.ChangeType = 2 Then 'update
-                    mySend.ChangeType = 5 'value+update
-                ElseIf mySend.ChangeType = 7 Then 'update+log
-                    mySend.ChangeType = 3 'all
+                If mySend.ChangeType = EventChangeType.IgnoreChange Then 'none
+                    mySend.ChangeType = EventChangeType.ValueChange 'value
+                ElseIf mySend.ChangeType = EventChangeType.LogChange Then 'log
+                    mySend.ChangeType = EventChangeType.ValueAndLogChange 'value+log
+                ElseIf mySend.ChangeType = EventChangeType.StringChange Then 'update
+                    mySend.ChangeType = EventChangeType.ValueAndStringChange 'value+update
+                ElseIf mySend.ChangeType = EventChangeType.StringAndLogChange Then 'update+log
+                    mySend.ChangeType = EventChangeType.AnyChange 'all
                 End If
             Else
-                If mySend.ChangeType = 3 Then 'all
-                    mySend.ChangeType = 7 'update+log
-                ElseIf mySend.ChangeType = 1 Then 'value
-                    mySend.ChangeType = 0 'none
-                ElseIf mySend.ChangeType = 5 Then 'value+update
-                    mySend.ChangeType = 2 'update
-                ElseIf mySend.ChangeType = 6 Then 'value+log
-                    mySend.ChangeType = 4 'log
+                If mySend.ChangeType = EventChangeType.AnyChange Then 'all
+                    mySend.ChangeType = EventChangeType.StringAndLogChange 'update+log
+                ElseIf mySend.ChangeType = EventChangeType.ValueChange Then 'value
+                    mySend.ChangeType = EventChangeType.IgnoreChange 'none
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndStringChange Then 'value+update
+                    mySend.ChangeType = EventChangeType.StringChange 'update
+                ElseIf mySend.ChangeType = EventChangeType.ValueAndLogChange Then 'value+log
+                    mySend.ChangeType = EventChangeType.LogChange 'log
                 End If
             End If
             ' Likewise RegisterEvents(1) runs only the first time a code containing value (1, 5, 6
             ' or 3) is set.
             If Not gValueCallback Then
-                If mySend.ChangeType = 1 OrElse mySend.ChangeType = 6 OrElse
-                        mySend.ChangeType = 5 OrElse mySend.ChangeType = 3 Then
+                If mySend.ChangeType = EventChangeType.ValueChange OrElse mySend.ChangeType = EventChangeType.ValueAndLogChange OrElse
+                        mySend.ChangeType = EventChangeType.ValueAndStringChange OrElse mySend.ChangeType = EventChangeType.AnyChange Then
                     gValueCallback = True
                     RegisterEvents(1)
                 End If
@@ -473,7 +473,7 @@ Partial Friend Class MQTTASP
     Private Sub UpdateVGP(sValue As String)
         If MQTTReceiveDictionary.ContainsKey(sEditTopic) Then
             Dim myReceive As MqttReport = MQTTReceiveDictionary(sEditTopic)
-            Dim ColorConstant As Dictionary(Of String, Integer) = Nothing
+            Dim oVGPList As Dictionary(Of String, Integer) = Nothing
             Dim sKey As String = ""
             With myReceive
                 Dim arrValues() As String = Split(sValue, ",")
@@ -486,9 +486,9 @@ Partial Friend Class MQTTASP
                         .AddVGPNew(arrValues(idx).Trim)
                     Next
                     If arrValues.Length > 3 Then
-                        .StatusType = 4
+                        .StatusType = StatusTypes.List
                     Else
-                        .StatusType = 1
+                        .StatusType = StatusTypes.Button
                     End If
                     divToUpdate.Add("SubTypeEntry", SubTypeEntry(.Ref, .Payload))
                 Else
@@ -519,13 +519,13 @@ Partial Friend Class MQTTASP
                             If arrValues.Length > 1 Then
                                 Dim newValue As Integer = CInt(arrValues(1))
                                 'does someother string have this value?
-                                ColorConstant = .GetVGP
+                                oVGPList = .GetVGP
                                 ' One value belongs to one name: the name already holding newValue is
                                 ' removed and, after the new pair is added, added back through
                                 ' AddVGPNew. sKey stays "" when no other name held the value.
-                                If ColorConstant.ContainsValue(newValue) Then
-                                    For Each sKey In ColorConstant.Keys
-                                        If ColorConstant(sKey) = newValue Then
+                                If oVGPList.ContainsValue(newValue) Then
+                                    For Each sKey In oVGPList.Keys
+                                        If oVGPList(sKey) = newValue Then
                                             .RemoveVGP(sKey)
                                             Exit For
                                         End If

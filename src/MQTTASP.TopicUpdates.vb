@@ -22,7 +22,7 @@ Partial Friend Class MQTTASP
             ' Only a subscription whose Ref also has a publish entry is unlinked here. Either way,
             ' its row is still redrawn below.
             If MQTTSendDictionary.ContainsKey(iRef) Then 'Unassociate regular device
-                oMQTT.PluginDevice = 1
+                oMQTT.PluginDevice = RecordType.Child
                 ' This must run before Ref is set to -1 because it uses the old Ref.
                 UpdateRefDictionary(oMQTT.Ref) 'Remove old Ref reference
                 oMQTT.Ref = -1
@@ -34,7 +34,7 @@ Partial Friend Class MQTTASP
                     .Topic = ""
                     .Accept = False
                     UpdateEditPub(oPub)
-                    .PluginDevice = 0
+                    .PluginDevice = RecordType.NonPlugin
                 End With
                 SaveSend(oPub)
 
@@ -74,7 +74,7 @@ Partial Friend Class MQTTASP
                         DeleteDeviceAndParentLink(oldRef)
                         UpdateRefDictionary(oldRef) 'Remove old Ref reference
                         oMQTT.Ref = iRef
-                        oMQTT.PluginDevice = 0
+                        oMQTT.PluginDevice = RecordType.NonPlugin
                         DeleteRefRecord(iRef)
                         SaveReceive(oMQTT)
 
@@ -143,13 +143,13 @@ Partial Friend Class MQTTASP
         Else
             ' PDevice stays 1 unless the Ref already has a publish entry. In that case the link
             ' goes to the existing device (0).
-            Dim PDevice As Integer = 1
+            Dim PDevice As Integer = RecordType.Child
             Dim sPubTopic As String = ""
             If MQTTSendDictionary.ContainsKey(iRef) = True Then
                 Dim oPub As MqttReport = MQTTSendDictionary(iRef)
                 Dim sStoredSource As String = oPub.Source
                 sPubTopic = oPub.Topic
-                PDevice = 0
+                PDevice = RecordType.NonPlugin
                 If sStoredSource <> "" AndAlso sStoredSource <> sSource Then
                     pageCommands.Add("popmessage", "Ref " & sValue & " has already been associated with subscription " & sStoredSource)
                     Dim iRow As Integer = CInt(ReceiveRowDictionary(sSource))
@@ -160,7 +160,7 @@ Partial Friend Class MQTTASP
             Dim sOtherTopic As String = ""
             Dim oOtherSub As MqttReport = Nothing
             Dim sTemplate As String = gDefaultPayloadTemplate
-            Dim iChange As Integer = 1
+            Dim iChange As Integer = EventChangeType.ValueChange
             ' The device is checked again because the receive entry may be missing. Then only the
             ' edit state below is set.
             If MQTTReceiveDictionary.ContainsKey(sSource) = True AndAlso hs.DeviceExistsRef(iRef) Then
@@ -179,7 +179,7 @@ Partial Friend Class MQTTASP
                 ' The publish topic comes from the first of these that is set: the other
                 ' subscription's topic, this subscription's Topic, the existing publish topic, or
                 ' DefaultTopic.
-                If PDevice = 0 Then
+                If PDevice = RecordType.NonPlugin Then
                     If oOtherSub Is Nothing Then
                         If ESub.Topic = "" Then
                             If sPubTopic = "" Then
@@ -205,7 +205,7 @@ Partial Friend Class MQTTASP
                         ESub = MQTTSendDictionary(iRef)
                         ESub.Source = sSource
                         ESub.Topic = sPubTopic
-                        ESub.PluginDevice = 0
+                        ESub.PluginDevice = RecordType.NonPlugin
                         ESub.Template = sTemplate
                         ESub.Accept = True
                         ESub.ChangeType = iChange
@@ -312,14 +312,14 @@ Partial Friend Class MQTTASP
                         ' Only the part of the source before the first ":" is passed. For example,
                         ' "home/sensor:temp" has ":" at 12, so the substring (0, 11) is
                         ' "home/sensor".
-                        Dim iHash As Integer = InStr(sSource, ":")
-                        Dim sOld As String
-                        If iHash > 0 Then
-                            sOld = sSource.Substring(0, iHash - 1)
+                        Dim iColon As Integer = InStr(sSource, ":")
+                        Dim sAddress As String
+                        If iColon > 0 Then
+                            sAddress = sSource.Substring(0, iColon - 1)
                         Else
-                            sOld = sSource
+                            sAddress = sSource
                         End If
-                        iParentRef = UseNextVirtualDevice(sSource, sOld, "MQTT_Receive", iParentRef, True)
+                        iParentRef = UseNextVirtualDevice(sSource, sAddress, "MQTT_Receive", iParentRef, True)
                     End If
                     ' The link is written on both devices: the child gets the Child relationship
                     ' plus the parent, and the parent gets the child.
@@ -379,7 +379,7 @@ Partial Friend Class MQTTASP
                 ' A plugin-owned subscription is deleted along with its device. A subscription
                 ' linked to an existing device only loses its source and is saved as a send record
                 ' if it has a Ref.
-                If oRec.PluginDevice <> 0 Then
+                If oRec.PluginDevice <> RecordType.NonPlugin Then
                     Dim iOtherRef As Integer = oRec.Ref
                     If iOtherRef <> -1 Then DeleteDeviceAndParentLink(iOtherRef)
                     DeleteSourceRecord(sValue)
@@ -466,7 +466,7 @@ Partial Friend Class MQTTASP
 
 
     ''' <summary>
-    ''' Regex holds pattern at index 0, extract at 1 and match at 2. The array is written back so
+    ''' Regex holds pattern at index 0, replace at 1 and match at 2. The array is written back so
     ''' the property setter runs, and an array shorter than three throws and is only logged.
     ''' </summary>
     Private Sub UpdateMatch(sSource As String, sValue As String)
@@ -483,7 +483,7 @@ Partial Friend Class MQTTASP
             hsWritelogEx("zalreVex", "UpdateMatch " & sSource, ex.Message)
         End Try
     End Sub
-    Private Sub UpdateExtract(sSource As String, sValue As String)
+    Private Sub UpdateReplace(sSource As String, sValue As String)
         Try
             If MQTTReceiveDictionary.ContainsKey(sSource) = True Then
                 Dim oRec As MqttReport = MQTTReceiveDictionary(sSource)
@@ -494,7 +494,7 @@ Partial Friend Class MQTTASP
                 SaveReceive(oRec)
             End If
         Catch ex As Exception
-            hsWritelogEx("zalreVex", "UpdateExtract " & sSource, ex.Message)
+            hsWritelogEx("zalreVex", "UpdateReplace " & sSource, ex.Message)
         End Try
     End Sub
 
@@ -596,7 +596,7 @@ Partial Friend Class MQTTASP
         divToUpdate.Add("SubReplaceEntry", SubReplaceEntry(""))
         divToUpdate.Add("SubExtractEntry", SubExtractEntry(""))
         divToUpdate.Add("SubTopicEntry", SubTopicEntry(""))
-        divToUpdate.Add("SubMiscEntry", SubMiscEntry(262160))
+        divToUpdate.Add("SubMiscEntry", SubMiscEntry(DEFAULTMISC))
         divToUpdate.Add("SubParentEntry", SubParentEntry(""))
         divToUpdate.Add("SubTypeEntry", SubTypeEntry(-1, ""))
         divToUpdate.Add("SubVGPEntry", SubVGPEntry())
@@ -616,7 +616,7 @@ Partial Friend Class MQTTASP
     Private Sub UpdateEditPub(oMQTT As MqttReport)
         If oMQTT.Accept Then
             iEditRef = oMQTT.Ref
-            divToUpdate.Add("PubRefEntry", PubRefEntry(CStr(oMQTT.Ref)).ToString)
+            divToUpdate.Add("PubRefEntry", PubRefEntry(CStr(oMQTT.Ref)))
             divToUpdate.Add("PubTopicEntry", PubTopicEntry(oMQTT.Topic))
             divToUpdate.Add("PubChangeEntry", PubChangeEntry(oMQTT))
             divToUpdate.Add("PubTemplateEntry", PubTemplateEntry(oMQTT.Template))

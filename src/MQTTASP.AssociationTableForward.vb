@@ -20,7 +20,7 @@ Partial Class MQTTASP
         'Purpose is to associate Plugin Subscription with sort index so when HS selects items the same items are selected on MQTT side.
 
         Dim SortedAssociationDictionary As New SortedDictionary(Of String, MqttReport)
-        Dim fPlugIn As Boolean
+        Dim fNonPlugin As Boolean
         Dim sbRow As StringBuilder
         Dim sB As StringBuilder
         Dim iRow, i, iColSpan As Integer
@@ -154,8 +154,7 @@ Partial Class MQTTASP
                                         ' does not throw. Rows without a Source fall back to the
                                         ' counter as their key.
                                         If MqttRep.Source Is Nothing Then
-                                            Dim x As String = iAssocTableSize.ToString
-                                            SortedAssociationDictionary.Add(x, MqttRep)
+                                            SortedAssociationDictionary.Add(iAssocTableSize.ToString, MqttRep)
 
                                         Else
                                             SortedAssociationDictionary.Add(If(SortedAssociationDictionary.ContainsKey(MqttRep.Source), MqttRep.Source & " " & iAssocTableSize.ToString, MqttRep.Source), MqttRep)
@@ -256,8 +255,7 @@ Partial Class MQTTASP
                                         'Add it to local dictionary
                                         iAssocTableSize += 1
                                         If MqttRep.Source = "" Then
-                                            Dim x As String = iAssocTableSize.ToString
-                                            SortedAssociationDictionary.Add(x, MqttRep)
+                                            SortedAssociationDictionary.Add(iAssocTableSize.ToString, MqttRep)
 
                                         Else
                                             SortedAssociationDictionary.Add(If(SortedAssociationDictionary.ContainsKey(MqttRep.Source), MqttRep.Source & " " & iAssocTableSize.ToString, MqttRep.Source), MqttRep)
@@ -302,10 +300,10 @@ Partial Class MQTTASP
                     sbRow.Clear()
                     sbRow.Append("<tr>")
 
-                    fPlugIn = False
-                    ' fPlugIn is True only when PluginDevice is 0. Those rows take the send layout
+                    fNonPlugin = False
+                    ' fNonPlugin is True only when PluginDevice is 0. Those rows take the send layout
                     ' further down and are keyed by Ref in SendRowDictionary.
-                    If MqttRep.PluginDevice = 0 Then fPlugIn = True
+                    If MqttRep.PluginDevice = RecordType.NonPlugin Then fNonPlugin = True
 
                     With MqttRep
                         sRow = iRow.ToString
@@ -318,7 +316,7 @@ Partial Class MQTTASP
                         If NonPluginSubscriptionList.Contains(MqttRep.Ref) Then
                             sBackColor = arrHistoryStyle(iRow Mod 2)
                         Else
-                            If fPlugIn = False Then
+                            If fNonPlugin = False Then
                                 sBackColor = arrPluginStyle(If(InStr(.Source, ":", CompareMethod.Binary) = 0, 0, 1))
                             Else
                                 sBackColor = arrNonPluginStyle(iRow Mod 2)
@@ -333,13 +331,13 @@ Partial Class MQTTASP
                         Else
                             i = 1
                         End If
-                        ' Entry format is Source~Ref~fPlugIn~marker. For example, Source
-                        ' "home/temp", Ref 12, fPlugIn False and no colon give
+                        ' Entry format is Source~Ref~fNonPlugin~marker. For example, Source
+                        ' "home/temp", Ref 12, fNonPlugin False and no colon give
                         ' "home/temp~12~false~0".
-                        arrIndex(iRow - 1) = .Source & "~" & iIndex.ToString & "~" & fPlugIn.ToString.ToLower & "~"
+                        arrIndex(iRow - 1) = .Source & "~" & iIndex.ToString & "~" & fNonPlugin.ToString.ToLower & "~"
                         ' PluginDevice 2 marks a parent row. It gets "Parent" as its marker and,
                         ' in the receive layout, a single spanning topic cell.
-                        If MqttRep.PluginDevice = 2 Then
+                        If MqttRep.PluginDevice = RecordType.Parent Then
                             arrIndex(iRow - 1) = arrIndex(iRow - 1) & "Parent"
                         Else
                             arrIndex(iRow - 1) = arrIndex(iRow - 1) & i.ToString
@@ -355,13 +353,13 @@ Partial Class MQTTASP
                         End If
 
                         sbRow.Append(hsCommon.formatCell(ExpressColumn(sRow, MqttRep), sBackColor, "1", "Center"))
-                        If fPlugIn = False Then
+                        If fNonPlugin = False Then
                             ' A Source of Nothing has no row key, and a repeated Source keeps its
                             ' first row, so the build goes on with the rows after it.
                             If .Source IsNot Nothing AndAlso Not ReceiveRowDictionary.ContainsKey(.Source) Then ReceiveRowDictionary.Add(.Source, sRow)
                             sbRow.Append(hsCommon.formatCell(AcceptColumn(sRow, MqttRep, "Check to associate new HS Device with MQTT Topic.  If Topic is to be associated with existing HS Device then use the Ref box to the right to enter the non-plugin Device Reference."), sBackColor, "1", "Center"))
                             sbRow.Append(hsCommon.formatCell(RefColumn(sRow, MqttRep), sBackColor, "1", "Center"))
-                            If MqttRep.PluginDevice = 2 Then
+                            If MqttRep.PluginDevice = RecordType.Parent Then
                                 If gHandDcheckboxes = True Then
                                     ' The span covers Topic, Payload, History, Chart and Date when
                                     ' the H and D checkboxes are shown, and Topic, Payload and

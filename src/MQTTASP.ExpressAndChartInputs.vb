@@ -4,7 +4,7 @@ Imports Scheduler
 Imports Scheduler.Classes
 Imports Scheduler.PageBuilderAndMenu
 Imports System.Web
-Imports M2MqttLib
+Imports uPLibrary.Networking.M2Mqtt
 Imports Scheduler.clsJQuery
 Imports System.Web.UI.DataVisualization.Charting
 Imports System.Web.UI
@@ -121,13 +121,13 @@ Partial Class MQTTASP
     ''' arrPublistSubstitution must hold at least four items.
     ''' </summary>
     Private Sub SavePublist()
-        Dim sPublistText As String = gDataPath & gPublistSelect & ".pub"
+        Dim sPublistFile As String = gDataPath & gPublistSelect & ".pub"
         ' False means no byte-order mark is written at the start of the file.
         Dim encoding As New System.Text.UTF8Encoding(False)
-        If IO.File.Exists(sPublistText) Then
-            IO.File.Delete(sPublistText)
+        If IO.File.Exists(sPublistFile) Then
+            IO.File.Delete(sPublistFile)
         End If
-        Dim writeStream As New IO.StreamWriter(sPublistText, False, encoding)
+        Dim writeStream As New IO.StreamWriter(sPublistFile, False, encoding)
         For i As Integer = 0 To 3
             writeStream.WriteLine("$$" & (i + 1).ToString & ":=" & arrPublistSubstitution(i))
         Next
@@ -290,7 +290,7 @@ Partial Class MQTTASP
             If IsDate(sEnd) Then
                 da(1) = CDate(sEnd)
             Else
-                da(1) = CDate(Date.Now)
+                da(1) = Date.Now
             End If
         Else
             ' The duration is "hh:mm:ss" or "dd hh:mm:ss". Only Hour, Minute and Second of the
@@ -438,18 +438,18 @@ Partial Class MQTTASP
         Dim sb As New System.Text.StringBuilder, sbuttonLine As String
 
         sb.Append("Left Min:")
-        Dim oParamTime As New clsJQuery.jqTextBox(MyPageId & "ChartMin1", "text", sChartMin1, "MQTT Setup", 4, False)
-        oParamTime.dialogCaption = "Enter Left Axis Minimum"
-        oParamTime.toolTip = "Minimum value to be used on Left Y axis. Blank is autoscale."
-        sb.Append(oParamTime.Build())
+        Dim oParamTxt As New clsJQuery.jqTextBox(MyPageId & "ChartMin1", "text", sChartMin1, "MQTT Setup", 4, False)
+        oParamTxt.dialogCaption = "Enter Left Axis Minimum"
+        oParamTxt.toolTip = "Minimum value to be used on Left Y axis. Blank is autoscale."
+        sb.Append(oParamTxt.Build())
         sb.Append("&nbsp;")
         sb.Append("&nbsp;")
         sb.Append("Left Max: ")
-        oParamTime = New clsJQuery.jqTextBox(MyPageId & "ChartMax1", "text", sChartMax1, "MQTT Setup", 4, False)
-        oParamTime.dialogCaption = "Enter Left Axis Maximum"
-        oParamTime.toolTip = "Maximum value to be used on Left Y axis. Blank is autoscale."
-        sb.Append(oParamTime.Build())
-        oParamTime = Nothing
+        oParamTxt = New clsJQuery.jqTextBox(MyPageId & "ChartMax1", "text", sChartMax1, "MQTT Setup", 4, False)
+        oParamTxt.dialogCaption = "Enter Left Axis Maximum"
+        oParamTxt.toolTip = "Maximum value to be used on Left Y axis. Blank is autoscale."
+        sb.Append(oParamTxt.Build())
+        oParamTxt = Nothing
 
         sbuttonLine = sb.ToString
         sb = Nothing
@@ -460,18 +460,18 @@ Partial Class MQTTASP
         Dim sb As New System.Text.StringBuilder, sbuttonLine As String
 
         sb.Append("Right Min:")
-        Dim oParamTime As New clsJQuery.jqTextBox(MyPageId & "ChartMin2", "text", sChartMin2, "MQTT Setup", 4, False)
-        oParamTime.dialogCaption = "Enter Right Axis Minimum"
-        oParamTime.toolTip = "Minimum value to be used on Right Y axis. Blank is autoscale."
-        sb.Append(oParamTime.Build())
+        Dim oParamTxt As New clsJQuery.jqTextBox(MyPageId & "ChartMin2", "text", sChartMin2, "MQTT Setup", 4, False)
+        oParamTxt.dialogCaption = "Enter Right Axis Minimum"
+        oParamTxt.toolTip = "Minimum value to be used on Right Y axis. Blank is autoscale."
+        sb.Append(oParamTxt.Build())
         sb.Append("&nbsp;")
         sb.Append("&nbsp;")
         sb.Append("Right Max: ")
-        oParamTime = New clsJQuery.jqTextBox(MyPageId & "ChartMax2", "text", sChartMax2, "MQTT Setup", 4, False)
-        oParamTime.dialogCaption = "Enter Right Axis Maximum"
-        oParamTime.toolTip = "Maximum value to be used on Right Y axis. Blank is autoscale."
-        sb.Append(oParamTime.Build())
-        oParamTime = Nothing
+        oParamTxt = New clsJQuery.jqTextBox(MyPageId & "ChartMax2", "text", sChartMax2, "MQTT Setup", 4, False)
+        oParamTxt.dialogCaption = "Enter Right Axis Maximum"
+        oParamTxt.toolTip = "Maximum value to be used on Right Y axis. Blank is autoscale."
+        sb.Append(oParamTxt.Build())
+        oParamTxt = Nothing
 
         sbuttonLine = sb.ToString
         sb = Nothing
@@ -516,7 +516,7 @@ Partial Class MQTTASP
     ''' Nothing.
     ''' </summary>
     Public Function GetSelectedData(ByVal YInfo As ChartInfo, ByVal sLine As String) As DataInfo
-        Dim bIsRef As Boolean, bHasTopic As Boolean, yMin As Date, yMax As Date, sWhere As StringBuilder
+        Dim bIsRef As Boolean, bHasTopic As Boolean, dStart As Date, dEnd As Date, sWhere As StringBuilder
         Dim sTopic As String = YInfo.Name
         bIsRef = IsNumeric(sTopic)
         GetSelectedData.VSP = Nothing
@@ -542,13 +542,13 @@ Partial Class MQTTASP
             sWhere.Append(" WHERE ")
 
             sWhere.Append("(")
-            yMin = CDate(YInfo.XMin)
-            yMax = CDate(YInfo.XMax)
+            dStart = CDate(YInfo.XMin)
+            dEnd = CDate(YInfo.XMax)
             sWhere.Append("(")
             ' The range includes XMin and excludes XMax.
-            sWhere.Append(Database.SQLDateWhereGE(yMin))
+            sWhere.Append(Database.SQLDateWhereGE(dStart))
             sWhere.Append(" AND ")
-            sWhere.Append(Database.SQLDateWhereLT(yMax))
+            sWhere.Append(Database.SQLDateWhereLT(dEnd))
             sWhere.Append(")")
 
             sWhere.Append(" AND (")
