@@ -36,12 +36,16 @@ Public Class BrokerTests
     End Function
 
     ''' <summary>Publishes until the receive table has sKey (the plug-in subscribes some seconds
-    ''' after its start).</summary>
+    ''' after its start). A page built before the first topic under the prefix arrived drops the
+    ''' segment filter, and the table then lists every test's topics, 20 rows a page; so the filter
+    ''' is set again until the key shows.</summary>
     Friend Shared Sub PublishUntil(p As PluginProcess, sTopic As String, sPayload As String, sKey As String)
         PluginProcess.WaitFor(Function()
                                   Publish(sTopic, sPayload)
                                   Threading.Thread.Sleep(300)
-                                  Return Rows(p).ContainsKey(sKey)
+                                  If Rows(p).ContainsKey(sKey) Then Return True
+                                  p.Post("MQTT Setup", p.PageId("MQTT Setup") & "SegmentFilter1=" & sKey.Split("/"c)(0))
+                                  Return False
                               End Function, 40, sKey & " did not reach the receive table")
     End Sub
 
