@@ -702,7 +702,7 @@ Partial Friend Class MQTTASP
                                 ElseIf bSend Then
                                     ' The device also loses its subscribe topic, as with ManDelete,
                                     ' so a later A starts from EditRefEntry's defaults.
-                                    If MQTTReceiveDictionary.ContainsKey(oRec.Source) Then
+                                    If oRec.Source <> "" AndAlso MQTTReceiveDictionary.ContainsKey(oRec.Source) Then
                                         UpdateExpress(oRec.Source, "", oRec)
                                         MQTTReceiveDictionary.Remove(oRec.Source)
                                         oRec.Source = ""

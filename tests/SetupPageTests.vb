@@ -230,8 +230,11 @@ Public Class SetupPageTests
     <Fact>
     Public Sub EditTabAndPopupChangesAreSavedAndShownAfterRestart()
         Dim sTopic As String = NewTopic("level")
-        Using p As PluginProcess = NewPlugin()
+        Using p As PluginProcess = NewPlugin("ShowMQTTSourced=0" & vbLf & "ShowHomeseerSourced=1")
             Dim sTab As String = Open(p)
+            ' A device row with A ticked and no subscribe topic.
+            Post(p, sTab, "PubRef", Regex.Match(p.Post("", "add=1&name=lamp&location=h7"), "Device (\d+) added").Groups(1).Value)
+            Assert.Contains("id=\""A0\"" checked", Post(p, sTab, "ShowAssociations", "x"))
             Assert.Contains("SubPayload", DivOf(Post(p, sTab, "ManSource", sTopic), "EditPage"))
             Post(p, sTab, "SubPayload", "{""v"":$$VALUE:}")
             Dim sEdit As String = "?Edit=" & Uri.EscapeDataString(sTopic)
@@ -242,6 +245,9 @@ Public Class SetupPageTests
             Post(p, sId, "SubExtract", "1")
             p.Stop()
             p.Start()
+            sTab = Open(p)
+            Assert.Contains("|h7|lamp", Post(p, sTab, "A0", "unchecked"))
+            Assert.Contains("id=\""A0\""\u003e", Post(p, sTab, "ShowAssociations", "x"))
             Dim sPage As String = p.Get("MQTT%20Setup" & sEdit)
             Assert.Matches("SubPayload""[^>]*value=""\{&quot;v&quot;:\$\$VALUE:\}""", sPage)
             For Each sChecked As String In {"SubType_2", "SubRetain_1", "SubQOS_2", "SubExtract_1"}
