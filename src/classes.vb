@@ -61,7 +61,7 @@ Namespace classes
 
         Public Sub Start(iMinutes As Integer)
             If oTimer Is Nothing Then oTimer = New Timer(AddressOf Expired)
-            oTimer.Change(CLng(iMinutes) * 60000, Timeout.Infinite)
+            oTimer.Change(If(iMinutes > 0, CLng(iMinutes) * 60000, Timeout.Infinite), Timeout.Infinite)
         End Sub
 
         Private Sub Expired(state As Object)

@@ -139,13 +139,15 @@ Public Class TimeoutEventTests
             Dim sBase As String = "h8t/" & sId
             Dim q = EventTests.Listen(sBase & "/out")
             EventTests.MakeEvent(p, 2, New Dictionary(Of String, String) From {{"MqttTopic", sBase & "/heartbeat"}, {"MqttTimeout", "1"}}, sBase & "/out=silent")
+            ' A non-numeric timeout is stored as 0: no countdown, so a message does not fire it.
+            EventTests.MakeEvent(p, 2, New Dictionary(Of String, String) From {{"MqttTopic", sBase & "/heartbeat"}, {"MqttTimeout", "abc"}}, sBase & "/out=unset")
             Dim dMade As Date = Now
             Threading.Thread.Sleep(20000)
             EventTests.Publish(sBase & "/heartbeat", "alive")
             PluginProcess.WaitFor(Function() q.Count > 0, 75, "the timeout event did not run")
             Assert.True((Now - dMade).TotalSeconds > 75, "the message did not restart the count")
             Threading.Thread.Sleep(1000)
-            Assert.Equal(1, q.Count)
+            Assert.Equal({"silent"}, q.ToArray)
             Assert.True(p.Stop())
         End Using
     End Sub
